@@ -52,7 +52,7 @@ namespace Launcher
 
             Program.appInstance.InitLauncher();
 
-            if (CheckForTimeStudioOnUser())
+            if (CheckForTimeStudioOnUser() && !Program.appInstance.GetArg("uninstall", true).ToBool())
                 Application.Exit();
 
             flp_buttons.AutoScroll = false; // IMPORTANTE, altrimenti cambiano le dimensioni del flp.
@@ -490,7 +490,7 @@ namespace Launcher
             {
                 int PID = IniCommands.Read("Info", "PID", -1, launchIniPath).ToInt();
 
-                run = PID == -1 || !Process.GetProcesses().Any(p => p.Id == PID);
+                run = PID == -1 || PID == Process.GetCurrentProcess().Id || !Process.GetProcesses().Any(p => p.Id == PID);
 
                 if (!run)
                 {
@@ -613,7 +613,8 @@ namespace Launcher
 
         private async void StartTs()
         {
-            await CheckTools();
+            if (Program.appInstance.system_online)
+                await CheckTools();
 
             lLog.Text = tsglobal.GLS(Program.LauncherLanguageSection, "Llog_TimeStudioStart");
             string PathToBaseEXE = Program.appInstance.Folders.TS_Folders.TimeStudioInstallation + "TimeStudio_main.exe";

@@ -125,6 +125,7 @@ namespace Launcher
 
             // imposta la user interface
             SetUI();
+            populate();
 
             //disabilita il pulsante salva
             Bu_Save.Enabled = false;
@@ -372,7 +373,7 @@ namespace Launcher
             set_proxy();
 
             // verifica la connessione HTTP
-            if (p.test_http(null))
+            if (p.test_http(Program.appInstance.URL_Test))
             {
                 // notifica l'utente
                 MessageBox.Show(tsglobal.GLS(Program.LauncherLanguageSection, "connection_success"), tsglobal.GLS(Program.LauncherLanguageSection, "validProxy"), MessageBoxButtons.OK, MessageBoxIcon.Information);

@@ -7,13 +7,19 @@ namespace CModule
         /// </summary>
         off = 0,
         ie,
-        manual
+        manual,
+        Off = off,
+        IPS = ie,
+        Manual = manual
     }
 
     public enum ts_proxy_credentials
     {
         off = 0,
         load_default,
-        manual
+        manual,
+        Off = off,
+        DefCred = load_default,
+        Specific = manual
     }
 }

@@ -1,3 +1,4 @@
+using System;
 using System.Net;
 using ToolKit;
 using telvetix;
@@ -77,10 +78,10 @@ namespace CModule
             switch (mode)
             {
                 case ts_proxy_mode.ie:
-                    proxy = (WebProxy)WebRequest.GetSystemWebProxy();
+                    // no proxy of its own: the clients keep the system (IE) proxy
                     break;
                 case ts_proxy_mode.manual:
-                    proxy = new WebProxy(url, port);
+                    proxy = new WebProxy(new UriBuilder(url) { Port = port }.Uri);
                     proxy.BypassProxyOnLocal = BypassProxyOnLocal;
                     switch (credentials_mode)
                     {
