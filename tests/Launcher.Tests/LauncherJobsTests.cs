@@ -175,6 +175,21 @@ namespace Launcher.Tests
         }
 
         [Fact]
+        public void DiskSpace_TooLittle_WarnsAndExitsWithItsCode()
+        {
+            using (var rig = new LauncherRig())
+            {
+                rig.Install();
+                string shim = Path.Combine(rig.Dir, "lowdisk.so");
+                Process.Start("gcc", $"-shared -fPIC -o \"{shim}\" \"{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lowdisk.c")}\" -ldl").WaitForExit();
+                rig.ExtraEnvironment["LD_PRELOAD"] = shim;
+                Assert.Equal((int)ExitCodes.DiskSpaceInsufficient, rig.Drive(""));
+                Assert.Contains("msgbox: Disk space: Not enough free space on drive /", rig.DriverLines);
+                Assert.False(File.Exists(rig.StartedFile));
+            }
+        }
+
+        [Fact]
         public void SingleInstance_ALiveLauncherInLaunchIni_ClosesTheSecond()
         {
             using (var rig = new LauncherRig())

@@ -26,6 +26,7 @@ namespace Launcher.Tests
         public static string AppData => tsglobal.Folder.App;
         public string DriverLog => Path.Combine(Dir, "driver.log");
         public int Port;
+        public readonly Dictionary<string, string> ExtraEnvironment = new Dictionary<string, string>();
         Process server;
 
         public LauncherRig()
@@ -95,6 +96,8 @@ namespace Launcher.Tests
             psi.EnvironmentVariables["MONO_IOMAP"] = "all";
             psi.EnvironmentVariables["Username"] = Environment.UserName;
             psi.EnvironmentVariables["DRIVER_LOG"] = DriverLog;
+            foreach (var pair in ExtraEnvironment)
+                psi.EnvironmentVariables[pair.Key] = pair.Value;
             if (script != null)
             {
                 File.WriteAllText(Path.Combine(Dir, "script.txt"), script);
