@@ -66,6 +66,8 @@ static class LauncherDriver
             Log("msgbox: " + box.Text + ": " + Field(box, "msgbox_text"));
             box.DialogResult = DialogResult.OK;
             box.Close();
+            // disposed here: Mono would finalize it at exit, after GDI+ and X11 are shut down, and crash
+            box.Dispose();
             return;
         }
 

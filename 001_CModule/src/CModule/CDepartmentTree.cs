@@ -332,8 +332,7 @@ namespace CModule
             if (MaxDept == null)
                 return;
             MaxDept.IsVisible = true;
-            // The lambda reads IsVisible and does not assign it.
-            MaxDept.RecurseDown(d => d.IsVisible);
+            MaxDept.RecurseDown(d => d.IsVisible = true);
         }
     }
 

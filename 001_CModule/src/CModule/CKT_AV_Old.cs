@@ -738,6 +738,16 @@ namespace CModule
             {
                 return CKT_AV_Old_interop.CKT_RegisterNetWithPort(sno, port, Addr);
             }
+
+            public int CKT_RegisterNet_Login(int Sno, string Addr, string username, string userpass)
+            {
+                return CKT_AV_Old_interop.CKT_RegisterNet_Login(Sno, Addr, username, userpass);
+            }
+
+            public int CKT_RegisterNetWithPort_Login(int sno, int port, string Addr, string username, string userpass)
+            {
+                return CKT_AV_Old_interop.CKT_RegisterNetWithPort_Login(sno, port, Addr, username, userpass);
+            }
         }
     }
 }

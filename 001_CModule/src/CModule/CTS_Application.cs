@@ -1,14 +1,10 @@
 using CMITech.Client.Entities;
-using CMITech.UareUClient;
 using CModule.Classes;
 using CModule.Classes.Database;
 using CModule.Classes.Moduli;
 using CModule.Classes.Presence;
-using CModule.Database;
 using CModule.Devices;
 using CModule.Interfaces;
-using CModule.LocalDB;
-using CModule.User_Control;
 using Devart.Data.MySql;
 using ICSharpCode.SharpZipLib.Zip;
 using iTextSharp.text;
@@ -25,6 +21,16 @@ using Microsoft.VisualBasic.CompilerServices;
 
 namespace CModule
 {
+    /// <summary>
+    /// What the presence classes need of the running application (Comune.APP): its PC token and the
+    /// names of the days in its language. The main program's application object implements it.
+    /// </summary>
+    public interface CTS_Application
+    {
+        string PCTOKEN { get; }
+        string WriteDay(System.DayOfWeek day);
+    }
+
     #region ENUMS
     public enum EFillDirection
     {

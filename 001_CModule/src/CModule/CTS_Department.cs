@@ -224,6 +224,15 @@ namespace CModule
 
         public void FillAbsences(DateTime DateStart, DateTime DateEnd)
         {
+            MySqlConnection cn = mysql.NewCN();
+            try
+            {
+                FillAbsences(ref cn, DateStart, DateEnd);
+            }
+            finally
+            {
+                cn.Dispose();
+            }
         }
         /// <summary>
         /// The department gets a fresh absence list, and every ancestor up to the root has its list

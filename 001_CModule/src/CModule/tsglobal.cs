@@ -1,5 +1,11 @@
 using System;
+using System.Collections.Concurrent;
+using System.ComponentModel;
+using System.Diagnostics;
 using System.IO;
+using System.Threading;
+using System.Threading.Tasks;
+using CModule.Classes.Moduli;
 using telvetix;
 
 namespace CModule
@@ -92,6 +98,94 @@ namespace CModule
         public static void WriteException(string where, Exception ex)
         {
             WriteLog($"[Ex] {where}: {ex?.GetType().Name}: {ex?.Message}{ToolKit.common.NL}{ex?.StackTrace}");
+        }
+
+        /// <summary>
+        /// Asks every running job to stop (the same flag as Comune.STOP_ALL).
+        /// </summary>
+        public static bool STOP_ALL
+        {
+            get => Comune.STOP_ALL;
+            set => Comune.STOP_ALL = value;
+        }
+
+        public static bool DEBUG => Iapp != null && Iapp.Debug;
+
+        /// <summary>
+        /// The PC token of the running application.
+        /// </summary>
+        public static string token => Iapp?.PCTOKEN;
+
+        /// <summary>
+        /// Password of the web requests: the web token of the session.
+        /// </summary>
+        public static string WebPW() => Comune.WEBTOKEN;
+
+        /// <summary>
+        /// Profile of the operator logged in, written with what the operator creates.
+        /// </summary>
+        public static int app_profile_id = 0;
+
+        /// <summary>
+        /// Workers that report the progress of the background downloads, one a device family.
+        /// </summary>
+        public static BackgroundWorker bgDownload_ZK = NewWorker(), bgDownload_AV = NewWorker(), bgDownload_AV_old = NewWorker(),
+            bgDownload_AVCom = NewWorker(), bgDownload_CV = NewWorker(), bgDownload_CMI = NewWorker();
+
+        private static BackgroundWorker NewWorker() => new BackgroundWorker { WorkerReportsProgress = true, WorkerSupportsCancellation = true };
+
+        /// <summary>
+        /// The waits the background jobs made, with where and how long.
+        /// </summary>
+        public static ConcurrentBag<AsyncOperationLog> async_logs = new ConcurrentBag<AsyncOperationLog>();
+
+        private static void LogAsync(Stopwatch sw, string operation, string module, string stack, string note, bool log)
+        {
+            if (log)
+                async_logs?.Add(new AsyncOperationLog { Operation = operation, Module = module, StackTrace = stack, Note = note, Waited = sw.Elapsed });
+        }
+
+        /// <summary>
+        /// Waits for the task to end (a null task is not waited for).
+        /// </summary>
+        public static void LogWait(ref Task task, string operation, string module, string stack, string note, bool log)
+        {
+            var sw = Stopwatch.StartNew();
+            task?.Wait();
+            LogAsync(sw, operation, module, stack, note, log);
+        }
+
+        public static void LogSleep(int milliseconds, string operation, string module, string stack, string note, bool log)
+        {
+            var sw = Stopwatch.StartNew();
+            Thread.Sleep(milliseconds);
+            LogAsync(sw, operation, module, stack, note, log);
+        }
+
+        /// <summary>
+        /// Pauses a polling loop for <paramref name="milliseconds"/>, or less when STOP_ALL is raised.
+        /// </summary>
+        public static void LogSpinUntil(int milliseconds, string operation, string module, string stack)
+        {
+            var sw = Stopwatch.StartNew();
+            SpinWait.SpinUntil(() => STOP_ALL, milliseconds);
+            LogAsync(sw, operation, module, stack, "", true);
+        }
+
+        /// <summary>
+        /// A text read from a device without its NUL padding and surrounding blanks.
+        /// </summary>
+        public static string Pulisci(string text)
+        {
+            return (text ?? "").Replace("\0", "").Trim();
+        }
+
+        /// <summary>
+        /// Integer value of a text as VB's CInt reads it (0 for no number).
+        /// </summary>
+        public static int CInt(string text)
+        {
+            return ToolKit.extensions.ToInt(Pulisci(text));
         }
     }
 }

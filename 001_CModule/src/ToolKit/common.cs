@@ -95,6 +95,57 @@ namespace ToolKit
             return aes;
         }
 
+        public static bool IsDBNullOrNothing(object value)
+        {
+            return value == null || value is DBNull;
+        }
+
+        /// <summary>
+        /// MD5 of the UTF-8 text as 32 lower-case hex digits.
+        /// </summary>
+        public static string SimpleMD5(string text)
+        {
+            using (var md5 = MD5.Create())
+            {
+                var sb = new StringBuilder(32);
+                foreach (byte b in md5.ComputeHash(Encoding.UTF8.GetBytes(text ?? "")))
+                    sb.Append(b.ToString("x2"));
+                return sb.ToString();
+            }
+        }
+
+        private static readonly Random random = new Random();
+
+        /// <summary>
+        /// Random letters and digits, in lower case when <paramref name="lowerCase"/>.
+        /// </summary>
+        public static string RandomString(int length, bool lowerCase)
+        {
+            const string chars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789";
+            var sb = new StringBuilder(length);
+            lock (random)
+                for (int i = 0; i < length; i++)
+                    sb.Append(chars[random.Next(chars.Length)]);
+            return lowerCase ? sb.ToString().ToLowerInvariant() : sb.ToString();
+        }
+
+        /// <summary>
+        /// Centimetres in typographic points (1/72 inch).
+        /// </summary>
+        public static float CMtoP(double centimetres)
+        {
+            return (float)(centimetres / 2.54 * 72);
+        }
+
+        /// <summary>
+        /// True for an address of the form name@domain.tld.
+        /// </summary>
+        public static bool EmailAddressCheck(string address)
+        {
+            return !string.IsNullOrWhiteSpace(address)
+                && System.Text.RegularExpressions.Regex.IsMatch(address.Trim(), @"^[^@\s]+@[^@\s]+\.[^@\s]+$");
+        }
+
         public static string ToJson(object obj, JsonSerializerSettings settings = null)
         {
             return JsonConvert.SerializeObject(obj, settings);

@@ -1,8 +1,11 @@
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Text;
+using System.Threading.Tasks;
 
 namespace ToolKit
 {
@@ -61,6 +64,85 @@ namespace ToolKit
                 default:
                     return value.ToInt() != 0;
             }
+        }
+
+        public static decimal ToDecimal(this object value)
+        {
+            switch (value)
+            {
+                case null:
+                case DBNull _:
+                    return 0;
+                case string s:
+                    return decimal.TryParse(s.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out decimal d) ? d : 0;
+                default:
+                    try { return Convert.ToDecimal(value, CultureInfo.InvariantCulture); }
+                    catch { return 0; }
+            }
+        }
+
+        public static float ToFloat(this object value)
+        {
+            return (float)value.ToDecimal();
+        }
+
+        public static bool IsDBNullOrNothing(this object value)
+        {
+            return common.IsDBNullOrNothing(value);
+        }
+
+        /// <summary>
+        /// True for a text that reads as a number.
+        /// </summary>
+        public static bool IsNumeric(this string text)
+        {
+            return double.TryParse(text, NumberStyles.Any, CultureInfo.InvariantCulture, out _);
+        }
+
+        /// <summary>
+        /// The text cut into pieces of <paramref name="length"/> characters (the last may be shorter).
+        /// </summary>
+        public static IEnumerable<string> SplitInSegmentsOf(this string text, int length)
+        {
+            var segments = new List<string>();
+            for (int i = 0; i < text.Length; i += length)
+                segments.Add(text.Substring(i, Math.Min(length, text.Length - i)));
+            return segments;
+        }
+
+        public static IEnumerable<string> explode(string text, int length)
+        {
+            return text.SplitInSegmentsOf(length);
+        }
+
+        /// <summary>
+        /// True for a dotted IPv4 address.
+        /// </summary>
+        public static bool IsValidIP(this string text)
+        {
+            string[] parts = (text ?? "").Split('.');
+            return parts.Length == 4 && parts.All(p => byte.TryParse(p, NumberStyles.None, CultureInfo.InvariantCulture, out _));
+        }
+
+        public static int CountCharacter(this string text, char c)
+        {
+            return text.Count(x => x == c);
+        }
+
+        /// <summary>
+        /// True while the task runs; false for no task.
+        /// </summary>
+        public static bool IsBusy(this Task task)
+        {
+            return task != null && !task.IsCompleted;
+        }
+
+        /// <summary>
+        /// True for no buffer or one holding only zeros.
+        /// </summary>
+        public static bool empty(this byte[] buffer)
+        {
+            return buffer == null || buffer.All(b => b == 0);
         }
 
         public static string ToJson(this object obj)

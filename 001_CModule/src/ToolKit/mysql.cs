@@ -44,10 +44,13 @@ namespace ToolKit
     {
         public static string ConnectionString { get; set; }
 
-        /// <summary>A new connection on ConnectionString, opened unless open is false.</summary>
-        public static MySqlConnection NewCN(bool open = true)
+        /// <summary>
+        /// A new connection on ConnectionString, opened (ready for a transaction) unless
+        /// <paramref name="transaction"/> is false, which leaves it closed for the helpers to open.
+        /// </summary>
+        public static MySqlConnection NewCN(bool transaction = true)
         {
-            return NewCN(ConnectionString, open);
+            return NewCN(ConnectionString, transaction);
         }
 
         public static MySqlConnection NewCN(string connectionString, bool open)

@@ -16,6 +16,7 @@ namespace telvetix
     public enum AreaTreeObjectType
     {
         area = 0,
+        Adg = area,
         device = 1
     }
 

@@ -9,7 +9,9 @@ namespace telvetix
         Undefind = 0,
         InsertUser = 1,
         UpdateUser = 2,
-        DeleteUser = 3
+        DeleteUser = 3,
+        AddUser = InsertUser,
+        EditUser = UpdateUser
     }
 
 

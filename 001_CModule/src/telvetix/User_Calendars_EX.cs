@@ -5,7 +5,8 @@ namespace telvetix
     public enum UserDeptType
     {
         Dept,
-        User
+        User,
+        Department = Dept
     }
 
     /// <summary>

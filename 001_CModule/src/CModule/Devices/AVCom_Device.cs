@@ -82,7 +82,7 @@ namespace CModule.Devices
                         catch (Exception ex)
                         {
                             checkHost = false;
-                            telvetix.tsglobal.WriteLog("Ex[connect_av] " + ex.Message, false);
+                            tsglobal.WriteLog("Ex[connect_av] " + ex.Message, false);
                             ret = -1;
                         }
 
@@ -141,7 +141,7 @@ namespace CModule.Devices
             }
             catch (Exception ex)
             {
-                telvetix.tsglobal.WriteLog("Ex[connect_AVCom]:" + ex.Message, true);
+                tsglobal.WriteLog("Ex[connect_AVCom]:" + ex.Message, true);
                 return false;
             }
 

@@ -1,5 +1,6 @@
 using CModule;
 using System;
+using ToolKit;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
@@ -7,8 +8,7 @@ using System.Net;
 using System.Text;
 using System.Windows.Forms;
 using telvetix;
-using static CModule.devices_shared;
-using static telvetix.ts_enum;
+using static CModule.Devices.devices_shared;
 
 namespace CModule.Devices
 {

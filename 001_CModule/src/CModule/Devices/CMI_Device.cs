@@ -907,5 +907,27 @@ namespace CModule.Devices
         }
 
 
+    
+
+        // Iris and face templates go to the device with SetUsers, from ts_users_bio.
+        public List<bioInfo> GetBiometricData()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void SetBiometricData(bioInfo BioData)
+        {
+            throw new NotSupportedException();
+        }
+
+        public List<bioInfo> GetBiometricData(int idUser)
+        {
+            throw new NotSupportedException();
+        }
+
+        public void SetBiometricData(List<bioInfo> BioDataList)
+        {
+            throw new NotSupportedException();
+        }
     }
 }

@@ -1,20 +1,15 @@
 using System.Collections.Concurrent;
 using System.Windows.Forms;
 using CMITech.Client.Entities;
-using CMITech.UareUClient;
 using Devart.Data.MySql;
 using CModule;
 using CModule.Classes;
 using CModule.Classes.Database;
 using CModule.Classes.Moduli;
 using CModule.Classes.Presence;
-using CModule.Database;
 using CModule.Devices;
-using CModule.Hrms;
 
 using CModule.Interfaces;
-using CModule.LocalDB;
-using CModule.User_Control;
 using iTextSharp.text;
 using iTextSharp.text.pdf;
 using ToolKit;
@@ -23,7 +18,6 @@ using Microsoft.VisualBasic;
 using Devart.Data;
 using System.Security.Policy;
 using System.IO.Ports;
-using ToolKit.Integrations;
 
 namespace CModule.Devices
 {

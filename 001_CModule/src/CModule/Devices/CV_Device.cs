@@ -1,4 +1,4 @@
-using CModule.CVIOACCESS_COM;
+using CVIOACCESS_COM;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -894,6 +894,36 @@ namespace CModule.Devices
             public string Card;
             public string HexCard;
             public string HexPwd;
+        }
+    
+
+        /// <summary>
+        /// The card controller has no door command.
+        /// </summary>
+        public bool OpenDoor()
+        {
+            throw new NotSupportedException();
+        }
+
+        // Card controller: no biometric templates.
+        public List<bioInfo> GetBiometricData()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void SetBiometricData(bioInfo BioData)
+        {
+            throw new NotSupportedException();
+        }
+
+        public List<bioInfo> GetBiometricData(int idUser)
+        {
+            throw new NotSupportedException();
+        }
+
+        public void SetBiometricData(List<bioInfo> BioDataList)
+        {
+            throw new NotSupportedException();
         }
     }
 }

@@ -53,6 +53,11 @@ namespace CModule.Devices
         SendUsersCount,
         DeviceOccupied,
         Waiting,
+
+        // no event
+        none = Undefinded,
+        NothingToReport = Undefinded,
+        Unknown = Undefinded,
     }
 
     /// <summary>

@@ -45,7 +45,9 @@ namespace CModule.Devices
         QVisioPro = 14,
         M4XP = 15,
         M6XP = 16,
-        M8P = 17
+        M8P = 17,
+        avcom_face = 18,
+        avcom_palm = 19
     }
 
     /// <summary>

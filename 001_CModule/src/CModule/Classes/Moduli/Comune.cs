@@ -10,8 +10,6 @@ using CModule.Classes.Database;
 using CModule.Classes.Moduli;
 using CModule.Classes.Presence;
 using CModule.Devices;
-using CModule.LocalDB;
-using CModule.User_Control;
 using Devart.Data;
 using Devart.Data.MySql;
 using ToolKit;

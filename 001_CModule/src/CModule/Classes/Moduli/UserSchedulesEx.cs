@@ -1,3 +1,4 @@
+using System;
 using CModule.Classes.Presence;
 using Devart.Data.MySql;
 using ToolKit;
@@ -19,10 +20,15 @@ namespace CModule.Classes.Moduli
         /// </summary>
         public class UserSchedulesEx_Record
         {
-            /// <summary>
-            /// Only the id of the record is held here.
-            /// </summary>
             public int idEx;
+            public DateTime dayStart;
+            /// <summary>
+            /// Days of the absence from dayStart; minutes a day, or -1 for whole days.
+            /// </summary>
+            public int exLen_days;
+            public int exLen_time;
+            public string exWhy;
+            public string exCode;
         }
     }
 }

@@ -1,4 +1,3 @@
-using CModule.Classes.Anagraph;
 using CModule.Interfaces;
 using Devart.Data.MySql;
 using Microsoft.VisualBasic;
@@ -93,7 +92,7 @@ namespace CModule.Classes.Presence
 		{
 			get
 			{
-				if (UserDept.type == IUserDept.Enum_UserDept.User)
+				if (UserDept.type == telvetix.UserDeptType.User)
 				{
 					return UserDept.id;
 				}
@@ -150,8 +149,25 @@ namespace CModule.Classes.Presence
 			return mysql.Scalar("Select * from Ts_Schedules Where Idplan = @Idplan LIMIT 1", new object[] { id }) == null;
 		}
 
+		/// <summary>
+		/// Loads the ts_schedules row; its owner is a minimal user or department holding only its id.
+		/// </summary>
 		public CTS_Calendar(string IdSched, MySqlConnection Conn)
 		{
+			System.Data.DataRow dr = mysql.FillDR("Select * from Ts_Schedules Where Idplan = @Idplan", Conn, IdSched.ToInt());
+			this.IdSched = dr["IdPlan"].ToInt();
+			int owner = dr["IdDeptUser"].ToInt();
+			if ((telvetix.UserDeptType)dr["TypeDeptUser"].ToInt() == telvetix.UserDeptType.User)
+				UserDept = new telvetix.CTS_User { idUser_db = owner, idUser = owner, IsMinimal = true };
+			else
+				UserDept = new CTS_Department { IdDept = owner, IsMinimal = true };
+			Order = 0;
+			IdTime = dr["IdTime"].ToInt();
+			StartDate = Convert.ToDateTime(dr["StartDate"]);
+			EndDate = Convert.ToDateTime(dr["EndDate"]);
+			Priority = dr["Priority"].ToInt();
+			AlternateWeeks = new Set1Structure(dr["Set1"].ToString());
+			set2 = "";
 		}
 	}
 }

@@ -216,7 +216,7 @@ namespace CModule.Classes.Presence
             get { return this.Pause_Mode == EPauseMode.flexible; }
             // Setting this raises Pause_Mode first (through that setter, which also updates every
             // day) and then Pause_ModeFlexEnabled.
-            set { this.Pause_Mode = value ? EPauseMode.flexible : EPauseMode.fix; Invoker(PropertyChanged, new PropertyChangedEventArgs("Pause_ModeFlexEnabled")); }
+            set { this.Pause_Mode = value ? EPauseMode.flexible : EPauseMode.@fixed; Invoker(PropertyChanged, new PropertyChangedEventArgs("Pause_ModeFlexEnabled")); }
         }
 
         /// <summary>
@@ -361,7 +361,7 @@ namespace CModule.Classes.Presence
             //  normalmente sugli orari di lavoro la pausa e' flessibile
             //  mentre in alcuni casi (Minimo 1,Minimo 2)   la pausa viene forzata a Rigida
             // è anche possibile inserire delle pause rigide all'interno di uno stesso segmento di lavoro
-            _Pause_Mode = _Type == CModule.Classes.Presence.ESegmentType.Pause ? EPauseMode.flexible : EPauseMode.fix;
+            _Pause_Mode = _Type == CModule.Classes.Presence.ESegmentType.Pause ? EPauseMode.flexible : EPauseMode.@fixed;
 
             _fliprange = 30;
             // 2400 minutes is 40 hours a week.
