@@ -108,7 +108,14 @@ namespace telvetix
     {
         Entrance = 0,
         Exit = 1,
-        OpenDoor = 4
+        OpenDoor = 4,
+        // the names the VB library uses
+        entrata = Entrance, ent = Entrance, IN = Entrance, CheckIn = Entrance, work_start = Entrance,
+        uscita = Exit, usc = Exit, OUT = Exit, CheckOut = Exit, work_end = Exit,
+        /// <summary>
+        /// No direction.
+        /// </summary>
+        nessuna = -1
     }
 
 }
