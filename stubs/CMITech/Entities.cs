@@ -140,15 +140,3 @@ namespace CMITech.Client.Entities
         }
     }
 }
-
-namespace CMITech.UareUClient
-{
-    // CTS_Device.cs imports this namespace of the library; nothing in it is used.
-    internal static class NamespaceInUse { }
-}
-
-namespace CmiCLIENT
-{
-    /// <summary>Imported by the VB mdlComune.vb; none of its members is used.</summary>
-    public static class Constants { }
-}

@@ -1,4 +1,3 @@
-using LLV3QRCodeSDK;
 using System;
 using System.Drawing;
 using System.Linq;

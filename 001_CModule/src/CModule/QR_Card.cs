@@ -209,7 +209,7 @@ namespace CModule
                 table_page.HorizontalAlignment = Element.ALIGN_CENTER;
   
                 //logo image
-                iTextSharp.text.Image logo_image = iTextSharp.text.Image.GetInstance(this.logo, ImageFormat.Jpeg);
+                iTextSharp.text.Image logo_image = iTextSharp.text.Image.GetInstance(ImageBytes(this.logo, ImageFormat.Jpeg));
                 logo_image.ScaleToFit(ToolKit.common.CMtoP(8.11), ToolKit.common.CMtoP(2.10));
 
                 PdfPCell logo_cell = new PdfPCell(logo_image);
@@ -237,7 +237,7 @@ namespace CModule
                 logo_cell.PaddingBottom = 2;
                 table_page.AddCell(logo_cell);               
 
-                iTextSharp.text.Image qrcode_image = iTextSharp.text.Image.GetInstance(this.qrimage, ImageFormat.Bmp);
+                iTextSharp.text.Image qrcode_image = iTextSharp.text.Image.GetInstance(ImageBytes(this.qrimage, ImageFormat.Bmp));
                 qrcode_image.ScaleToFit(ToolKit.common.CMtoP(5.93), ToolKit.common.CMtoP(5.93));
 
                 PdfPCell qrcode_cell = new PdfPCell(qrcode_image);
@@ -267,7 +267,7 @@ namespace CModule
                     // first one.
                     if (ph_info.Chunks.Count > 0)
                     {
-                        ph_info.Add(QR_Card.NL);
+                        ph_info.Add(new Chunk(QR_Card.NL));
                         ph_info.Add(ph_newline);
                     }
                     Phrase phmp = new Phrase(ss);
@@ -284,7 +284,7 @@ namespace CModule
                 info_cell.Colspan = 3;
                 table_page.AddCell(info_cell);
 
-                iTextSharp.text.Image hand_qr_image = iTextSharp.text.Image.GetInstance(tsglobal.ia_hand_qr, ImageFormat.Bmp);
+                iTextSharp.text.Image hand_qr_image = iTextSharp.text.Image.GetInstance(ImageBytes(tsglobal.ia_hand_qr, ImageFormat.Bmp));
                 hand_qr_image.ScaleToFit(common.CMtoP(2.05), common.CMtoP(2.05));
                 PdfPCell hqr_image_cell = new PdfPCell(hand_qr_image);
                 hqr_image_cell.HorizontalAlignment = Element.ALIGN_RIGHT;
@@ -309,6 +309,18 @@ namespace CModule
                 if (direct_print) { tsglobal.direct_print(this.qr_pdf_location); }
             }
             return _ret;
+        }
+
+        /// <summary>
+        /// The image encoded in <paramref name="format"/>, for the PDF library.
+        /// </summary>
+        private static byte[] ImageBytes(System.Drawing.Image image, ImageFormat format)
+        {
+            using (MemoryStream ms = new MemoryStream())
+            {
+                image.Save(ms, format);
+                return ms.ToArray();
+            }
         }
 
         public byte[] ImageToByteArray(System.Drawing.Image imageIn)

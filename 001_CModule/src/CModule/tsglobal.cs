@@ -3,6 +3,7 @@ using System.Collections.Concurrent;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using CModule.Classes.Moduli;
@@ -179,6 +180,75 @@ namespace CModule
         {
             return (text ?? "").Replace("\0", "").Trim();
         }
+
+        #region QR visitor cards
+
+        /// <summary>
+        /// Where the QR cards (image and PDF) are made.
+        /// </summary>
+        public static string qr_tmpFolder => Folder.Tmp + "QR" + Path.DirectorySeparatorChar;
+
+        /// <summary>
+        /// The logo printed on the cards and the picture of a hand holding a card.
+        /// </summary>
+        public static System.Drawing.Bitmap ia_logo => Properties.Resources.ia_logo;
+        public static System.Drawing.Bitmap ia_hand_qr => Properties.Resources.ia_hand_qr;
+
+        /// <summary>
+        /// The TrueType font embedded in the card PDF.
+        /// </summary>
+        public static byte[] qrcard_font => Properties.Resources.qrcard_font;
+
+        /// <summary>
+        /// The HTML body of the card e-mail; [$INFO] and [$NOTE] take the card's text.
+        /// </summary>
+        public static string qrcard_email_text => Properties.Resources.qrcard_email_text;
+
+        /// <summary>
+        /// Sends a document to the default printer.
+        /// </summary>
+        public static void direct_print(string path)
+        {
+            Process.Start(new ProcessStartInfo(path) { Verb = "print", UseShellExecute = true, CreateNoWindow = true });
+        }
+
+        /// <summary>
+        /// The image drawn at <paramref name="size"/>; with <paramref name="keepAspect"/> it keeps its
+        /// proportions and fits inside that size.
+        /// </summary>
+        public static System.Drawing.Image ResizeImage(System.Drawing.Image image, System.Drawing.Size size, bool keepAspect)
+        {
+            int width = size.Width, height = size.Height;
+            if (keepAspect)
+            {
+                double scale = Math.Min((double)size.Width / image.Width, (double)size.Height / image.Height);
+                width = Math.Max(1, (int)(image.Width * scale));
+                height = Math.Max(1, (int)(image.Height * scale));
+            }
+            var result = new System.Drawing.Bitmap(width, height);
+            using (var g = System.Drawing.Graphics.FromImage(result))
+            {
+                g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
+                g.DrawImage(image, 0, 0, width, height);
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// The image encoded again as JPEG at <paramref name="quality"/> (0-100).
+        /// </summary>
+        public static System.Drawing.Image CompressImage(ref System.Drawing.Image image, int quality)
+        {
+            var jpeg = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
+                .First(c => c.FormatID == System.Drawing.Imaging.ImageFormat.Jpeg.Guid);
+            var parameters = new System.Drawing.Imaging.EncoderParameters(1);
+            parameters.Param[0] = new System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, (long)quality);
+            var ms = new MemoryStream();
+            image.Save(ms, jpeg, parameters);
+            return System.Drawing.Image.FromStream(ms);
+        }
+
+        #endregion
 
         /// <summary>
         /// Integer value of a text as VB's CInt reads it (0 for no number).
