@@ -4,4 +4,8 @@
 Public Enum PauseMode
     fixed
     flexible
+    ''' <summary>
+    ''' A break taken once a day wherever it falls, with no fixed start: the flexible mode.
+    ''' </summary>
+    eachday = flexible
 End Enum

@@ -235,6 +235,13 @@ Public Class TS_WorkCode
     End Function
 
 
+    ''' <summary>
+    ''' A copy bound to no record, as the work-code catalog keeps them.
+    ''' </summary>
+    Public Function Clone() As TS_WorkCode
+        Return CType(Clone(Nothing), TS_WorkCode)
+    End Function
+
     Public LastFunctions As List(Of IWorkCode_Function) = New List(Of IWorkCode_Function)
 
     Private Sub ParentHasModified(sender As Object, e As PropertyChangedEventArgs)

@@ -479,7 +479,7 @@ Public Class TS_CalculationEngine
         Next
         ' Virtual records are kept only when they ended up in a valid pair. All others are
         ' removed from the period's records.
-        Records.RemoveAll(Function(r) r.RecordState = RecordSource.Virtual And Not r.Corrections.CalculationState = RecordCalculationState.Valid)
+        Records.RemoveAll(Function(r) r.RecordState = RecordSource.Virtual And Not r.Corrections.CalculationState = RecordCalculationState.Pair)
     End Sub
 
     ''' <summary>

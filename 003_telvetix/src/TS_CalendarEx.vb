@@ -17,7 +17,7 @@ Public Class TS_Calendar
     Public Sub New()
         'Lasciare! Utilizzato per salvare
         Me.IdSched = 0
-        Me.UserDept = IUserDept.NewIUserDept(UserDeptType.Dept, 0, 0)
+        Me.UserDept = telvetix_IUserDept.NewIUserDept(UserDeptType.Dept, 0, 0)
         Me.Order = 0
         Me.IdTime = 0
         Me.StartDate = Date.Now
@@ -57,7 +57,7 @@ Public Class TS_Calendar
         Using Rdr = mysql.Reader("Select * from Ts_Schedules Where Idplan = @Idplan", Conn, CommandBehavior.SingleRow, IdSched)
             Rdr.Read()
             Me.IdSched = CInt(Rdr("IDplan"))
-            Me.UserDept = IUserDept.NewIUserDept(CInt(Rdr("typeDeptUser")), CInt(Rdr("IdDeptUser")), 0)
+            Me.UserDept = telvetix_IUserDept.NewIUserDept(CInt(Rdr("typeDeptUser")), CInt(Rdr("IdDeptUser")), 0)
             ' Order is not stored in the table. For user schedules the getter returns the user id
             ' instead.
             Me.Order = 0

@@ -361,7 +361,7 @@ Public Class TS_ProjectsManager
                 Dim Rec As TS_Record = LS.Parent.ParentWC.Record
                 ' The parameter is read as minutes. A value of 90 shows as "01:30" in base sixty
                 ' and as "01,50" otherwise, because 30 * 100 \ 60 = 50.
-                If APP.TimeSettings.TimeFormat = TS_TimeFormat.Basedsixty Then
+                If APP.TimeSettings.TimeFormat = TS_TimeSettings.TimeFormats.HourMinute Then
                     Day.Observations.WorkCodeMessages.Add(GPS(languageSection, "WCmaxStra", Rec.logTime.ToString("HH:mm"), String.Format("{0}:{1}", (LS(0).Value \ 60).ToString.PadLeft(2, "0"), (LS(0).Value Mod 60).ToString.PadLeft(2, "0")), Rec.WorkCode.Number))
                 Else
                     Day.Observations.WorkCodeMessages.Add(GPS(languageSection, "WCmaxStra", Rec.logTime.ToString("HH:mm"), String.Format("{0},{1}", (LS(0).Value \ 60).ToString.PadLeft(2, "0"), ((LS(0).Value Mod 60) * 100 \ 60).ToString.PadLeft(2, "0")), Rec.WorkCode.Number))

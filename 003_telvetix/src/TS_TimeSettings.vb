@@ -108,6 +108,10 @@ Public Class TS_TimeSettings
         None = 0
         CompensateParityDay = 1
         CompensateParityNight = 2
+        ''' <summary>
+        ''' No compensation: the day and night parts are rounded each on its own.
+        ''' </summary>
+        KeepSeparate = None
     End Enum
 
     ''' <summary>regola arrotonamento ordinario</summary>
@@ -127,7 +131,7 @@ Public Class TS_TimeSettings
 
             ' The special overtime rounding applies only in Demo or when the Planner module is
             ' active; otherwise the stored flag is ignored.
-            Return Overtime_UseSpecialRound AndAlso (Demo OrElse APP.Mods.Planner.Active)
+            Return Overtime_UseSpecialRound AndAlso (APP.Demo OrElse APP.Mods.Planner.Active)
         End Get
     End Property
 

@@ -17,14 +17,21 @@ Public Class TS_WorkCode_Function
     Public FunctionToRun As Dictionary(Of WorkCodeHooks, TS_WorkCode_Delegate) = New Dictionary(Of WorkCodeHooks, TS_WorkCode_Delegate)
     Public Parameters As TS_WorkCode_Parameter.TS_WorkCode_ParameterCollection
 
-    Public Property DelegateID As Integer = -1
-    Public Property ID As Integer = -1
-    Public Property Title As String = ""
-    Public Property hook As WorkCodeHooks
+    Public Property DelegateID As Integer = -1 Implements IWorkCode_Function.DelegateID
+    Public Property ID As Integer = -1 Implements IWorkCode_Function.ID
+    Public Property Title As String = "" Implements IWorkCode_Function.Title
+    Public Property hook As WorkCodeHooks Implements IWorkCode_Function.hook
     Public Repeatable As Boolean = False
-    Public Property Order As Integer = 1
+    Public Property Order As Integer = 1 Implements IWorkCode_Function.Order
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged, IWorkCode_Function.PropertyChanged
+
+    ''' <summary>
+    ''' A function of the catalog, not attached to a work code; Clone attaches a copy to one.
+    ''' </summary>
+    Sub New()
+        Me.New(Nothing)
+    End Sub
 
     Sub New(Pe As TS_WorkCode)
         ParentWC = Pe
@@ -64,6 +71,6 @@ Public Class WorkCodeSComparer
     Public Function Compare(x As TS_WorkCode, y As TS_WorkCode) As Integer Implements IComparer(Of TS_WorkCode).Compare
         ' Orders work codes by Number with a logical string comparison, where digit runs compare
         ' as numbers, so "2" sorts before "10".
-        Return NaturalSorter.StrCmpLogicalW(x.Number, y.Number)
+        Return MdlSorting.StrCmpLogicalW(x.Number, y.Number)
     End Function
 End Class

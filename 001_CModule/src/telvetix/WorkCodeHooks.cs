@@ -11,6 +11,10 @@ namespace telvetix
     public enum WorkCodeHooks
     {
         OnPreValidation = 1,
-        OnPreCalc = 2
+        OnPreCalc = 2,
+        // the names the VB library uses: the day's work-code functions run while the period is
+        // prepared (TS_CalcPeriod.PreProccess), before its punches are paired and validated
+        PreProcess = OnPreValidation,
+        BeforeCalculateWholeDay = OnPreValidation
     }
 }

@@ -24,7 +24,20 @@ namespace telvetix
         Pair = 1,
         Invalid = 2,
         NotAuthorized = 5,
-        SingleRecord = 6
+        SingleRecord = 6,
+        // the names the VB library uses
+        /// <summary>
+        /// A record no calculation has classified yet: the state a record starts in.
+        /// </summary>
+        NotCalculated = Valid,
+        /// <summary>
+        /// Left waiting for its pair (a lone or invalidated punch).
+        /// </summary>
+        Pending = Invalid,
+        /// <summary>
+        /// Kept out of the calculation (no service, or a work code the user may not use).
+        /// </summary>
+        CalculationLocked = NotAuthorized
     }
 
     /// <summary>
@@ -42,7 +55,17 @@ namespace telvetix
         /// Value 2 is unused.
         /// </summary>
         VirtualCalendar = 3,
-        VirtualWorkcode = 4
+        VirtualWorkcode = 4,
+        // the names the VB library uses
+        /// <summary>
+        /// A real punch, from the database or a device (the engine rounds and aligns these).
+        /// </summary>
+        Standard = UserGenerated, CorrectedRecord = UserGenerated,
+        /// <summary>
+        /// A punch the calendar puts in (schedule points, pauses without punch, automatic exits).
+        /// </summary>
+        Virtual = VirtualCalendar, ShiftRecord = VirtualCalendar, AutoOut = VirtualCalendar,
+        WorkCodeRecord = VirtualWorkcode
     }
 
     public enum RecordStateUpdate
@@ -55,7 +78,19 @@ namespace telvetix
         BreakGenerated = 5,
         FlipEnter = 6,
         FlipExit = 7,
-        Pair = 8
+        Pair = 8,
+        // the names the VB library uses
+        NoService = NotForService,
+        ValidPair = Pair,
+        /// <summary>
+        /// A punch found where an entrance belongs is corrected to an entrance.
+        /// </summary>
+        UnvalidCorrection = FlipEnter,
+        /// <summary>
+        /// A punch found where an exit belongs is corrected to an exit.
+        /// </summary>
+        UnvalidPair = FlipExit,
+        InvalidWorkCode = WorkCodeNotAuthorized, InvalidForWorkCode = WorkCodeNotAuthorized
     }
 
     [Flags]
@@ -69,7 +104,17 @@ namespace telvetix
         GetGeo = 2, //<-get geo
         GetExtra = 4, //<-get extra
         GetInvalid = 8, //get even if NOT AUTHORIZED or INVALID
-        GetHistory = 16
+        GetHistory = 16,
+        // the names the VB library uses
+        Positioning = GetGeo,
+        ManualInsertReason = GetExtra,
+        Validity = GetInvalid,
+        Changelog = GetHistory,
+        /// <summary>
+        /// Only the punch itself: its work code comes from logCode, not from a joined table.
+        /// </summary>
+        WorkCode = None,
+        All = None | GetGeo | GetExtra | GetInvalid | GetHistory
     }
 
     [Flags]
@@ -82,7 +127,12 @@ namespace telvetix
         /// </summary>
         GetPresence = 3, //<-get entrance and exits
         GetOpenDoor = 4, //<-get door openings
-        GetAllRecords = GetPresence | GetOpenDoor
+        GetAllRecords = GetPresence | GetOpenDoor,
+        // the names the VB library uses
+        CheckIn = GetEntrance,
+        CheckOut = GetExits,
+        Both = GetPresence,
+        All = GetAllRecords
     }
 
     [Flags]
