@@ -10,6 +10,7 @@ Imports System.Globalization
 Public Class TS_Application
     Inherits appbase
     Implements ITS_Application
+    Implements CModule.CTS_Application
 
     Sub New(app_cod As String)
         MyBase.New(app_cod, "app")
@@ -38,19 +39,19 @@ Public Class TS_Application
         Me.Status = EApplicationStatus.NOT_STARTED
     End Sub
 
-    Public ReadOnly Property shortcut_smartsync_clearafter As Integer
+    Public ReadOnly Property shortcut_smartsync_clearafter As Integer Implements ITS_Application.shortcut_smartsync_clearafter
         Get
             Return Services.SmartSync.ClearAfter
         End Get
     End Property
 
-    Public ReadOnly Property shortcut_smartsync_logger As Boolean
+    Public ReadOnly Property shortcut_smartsync_logger As Boolean Implements ITS_Application.shortcut_smartsync_logger
         Get
             Return Services.SmartSync.Logger
         End Get
     End Property
 
-    Public ReadOnly Property shortcut_PersonalInfo_use As Boolean
+    Public ReadOnly Property shortcut_PersonalInfo_use As Boolean Implements ITS_Application.shortcut_PersonalInfo_use
         Get
             Return Advanced.PersonalInfo_use
         End Get
@@ -65,7 +66,7 @@ Public Class TS_Application
     ''' Lingua coi metadati dell'account di riferimento
     ''' </summary>
     ''' <remarks>Non estende tsaccount perchè è controindicato.</remarks>
-    Public Property Lang As CModule.AppMultilanguage.MultilanguageLangs Implements ITS_Application.Lang
+    Public Property Lang As CModule.AppMultilanguage.MultilanguageLangs
         Get
             Return Advanced.Lang
         End Get
@@ -121,7 +122,7 @@ Public Class TS_Application
     Private Cultures As Collections.Generic.Dictionary(Of Integer, CultureInfo)
 
 #Region "Properties for account in context and its collegted sub data"
-    Public Property Account As TS_Account Implements ITS_Application.Account
+    Public Property Account As TS_Account
         Get
             Return Me.Context.account
         End Get
@@ -129,7 +130,7 @@ Public Class TS_Application
             Me.Context.account = value
         End Set
     End Property
-    Public Property Unlicensed_Trial As TS_Unlicensed_Trial Implements ITS_Application.Unlicensed_Trial
+    Public Property Unlicensed_Trial As TS_Unlicensed_Trial
         Get
             Return Me.Context.demo
         End Get
@@ -165,7 +166,7 @@ Public Class TS_Application
     ''' <summary>
     ''' PC_Token è la stringa utilizzata per proteggere la password locale
     ''' </summary>
-    Public Property PCTOKEN As String Implements ITS_Application.PCTOKEN
+    Public Property PCTOKEN As String Implements ITS_Application.PCTOKEN, CModule.CTS_Application.PCTOKEN
         Set(value As String)
             '' contiene l'id del PC e dell'utente del PC. Non può mutare nel runtime.
             '' l'unica valanga assegnabile è String.Empty
@@ -348,6 +349,13 @@ Public Class TS_Application
             Return culture.DateTimeFormat.GetDayName(idDay).FirstCharToUpper
         End Get
     End Property
+
+    ''' <summary>
+    ''' The day's name in the application language, for CModule's presence classes.
+    ''' </summary>
+    Private Function CTS_Application_WriteDay(day As DayOfWeek) As String Implements CModule.CTS_Application.WriteDay
+        Return WriteDay(day)
+    End Function
     Public ReadOnly Property WriteDayShort(idDay As DayOfWeek, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = -1) As String
         Get
             If LangToUse = -1 Then LangToUse = Me.Lang
@@ -409,7 +417,7 @@ Public Class TS_Application
     ''' <param name="CorrectionsEnabled"></param>
     ''' <param name="ProjectManager">Pre-existing Project Manager, originally used as reference but then sets a local clone to work on. This is intentional and done through the manager getter method.</param>
     ''' <returns></returns>
-    Public Function CreateCalculationEngine(Optional CorrectionsEnabled As Boolean = True, Optional ByRef ProjectManager As TS_ProjectsManager = Nothing, Optional IgnorePersonalRules As Boolean = False) As TS_CalculationEngine Implements ITS_Application.CreateCalculationEngine
+    Public Function CreateCalculationEngine(Optional CorrectionsEnabled As Boolean = True, Optional ByRef ProjectManager As TS_ProjectsManager = Nothing, Optional IgnorePersonalRules As Boolean = False) As TS_CalculationEngine
         ' ByRef: when nothing is passed, the caller's variable receives the fresh clone of the
         ' shared manager.
         If ProjectManager Is Nothing Then ProjectManager = TS_ProjectsManager.GetManager(True).Clone
@@ -437,7 +445,7 @@ Public Class TS_Application
         If forceNumeric Then res = res.Replace(".", "")
         Return res
     End Function
-    Public ReadOnly Property GetVersionWithBuild As String Implements ITS_Application.GetVersionWithBuild
+    Public ReadOnly Property GetVersionWithBuild As String
         Get
             ' Appends the build date as yyMMdd after the version string.
             Return String.Format("{0} (build {1})", GetVersion(False), Version.TimeStudio_Build_Date.ToString("yyMMdd"))
@@ -498,7 +506,7 @@ Public Class TS_Application
             Return False
         End Try
     End Function
-    Public Sub GetProxy() Implements ITS_Application.GetProxy
+    Public Sub GetProxy()
         Try
             ProxyConf = ts_proxy.from_ini("")
             tsProxy = ProxyConf 'required!! otherwise the app use a non initialized proxy var
@@ -515,7 +523,7 @@ Public Class TS_Application
         End If
     End Sub
 
-    Public Sub SetProxy() Implements ITS_Application.SetProxy
+    Public Sub SetProxy()
         Try
             ProxyConf.ini = ""
             WriteLog("SetProxy: new valid proxy configuration saved!", False)

@@ -14,7 +14,7 @@ Public Class ProjectTree
             FillTree(cn)
         End Using
     End Sub
-    Public Sub FillTree(ByRef SqlConn As MySqlConnection)
+    Public Overloads Sub FillTree(ByRef SqlConn As MySqlConnection)
         Dim dt As DataTable = mysql.FillDT(SqlConn, "SELECT prj_project_id FROM ts_projects")
 
         Dim ProjectsToSort As New List(Of TS_Project)

@@ -70,7 +70,7 @@ Public Class TS_ProjectsManager
     ''' <param name="SqlConn">The database connection to use if the method will do another query</param>
     ''' <param name="TryUpdate">True to allow the method to update the data if this is the first time</param>
     ''' <returns></returns>
-    Public Shared Function GetManager(ByRef SqlConn As Devart.Data.MySql.MySqlConnection, TryUpdate As Boolean) As TS_ProjectsManager
+    Public Overloads Shared Function GetManager(ByRef SqlConn As Devart.Data.MySql.MySqlConnection, TryUpdate As Boolean) As TS_ProjectsManager
         ' On the first call, TryUpdate False yields an empty manager with no database load. Later
         ' calls reload the existing instance in place only when TryUpdate is True, so every caller
         ' shares the same data.

@@ -45,6 +45,37 @@ Public Class TS_User
         End Set
     End Property
 
+    ''' <summary>
+    ''' As a tree subject a user is known by its database id; its number is the terminal user
+    ''' number and its parent is its department.
+    ''' </summary>
+    Private Property IUserDept_id As Integer Implements IUserDept.id
+        Get
+            Return idUser_db
+        End Get
+        Set(value As Integer)
+            idUser_db = value
+        End Set
+    End Property
+
+    Private Property IUserDept_num As Integer Implements IUserDept.num
+        Get
+            Return idUser
+        End Get
+        Set(value As Integer)
+            idUser = value
+        End Set
+    End Property
+
+    Private Property IUserDept_parent_id As Integer Implements IUserDept.parent_id
+        Get
+            Return idDept
+        End Get
+        Set(value As Integer)
+            idDept = value
+        End Set
+    End Property
+
 #End Region
 
 #Region "Rules Propeties"

@@ -14,32 +14,32 @@ Partial Public Module mdlCloud
         Public trl_last_start As Date?
         Public trl_days_left As Int32?
 
-        Public ReadOnly Property Started As Boolean
+        <Newtonsoft.Json.JsonIgnore> Public ReadOnly Property Started As Boolean
             Get
                 Return Not IsNothing(trl_start_date)
             End Get
         End Property
 
-        Public ReadOnly Property Expired As Boolean
+        <Newtonsoft.Json.JsonIgnore> Public ReadOnly Property Expired As Boolean
             Get
-                Return (trl_days_left < 0).Value
+                Return (trl_days_left < 0).GetValueOrDefault
             End Get
         End Property
 
-        Public ReadOnly Property DaysDone As Int32
+        <Newtonsoft.Json.JsonIgnore> Public ReadOnly Property DaysDone As Int32
             Get
                 Return 1 + Math.Abs(extensions.ToInt(ToolKit.common.DateDiff(ToolKit.DateInterval.Day, trl_start_date.Value, trl_today, False)))
             End Get
         End Property
 
-        Public ReadOnly Property DaysLeft As Int32
+        <Newtonsoft.Json.JsonIgnore> Public ReadOnly Property DaysLeft As Int32
             Get
                 If Not Started Then Return 0
                 Return GetMaxDays - DaysDone
             End Get
         End Property
 
-        Public ReadOnly Property GetMaxDays As Int32
+        <Newtonsoft.Json.JsonIgnore> Public ReadOnly Property GetMaxDays As Int32
             Get
                 Dim retval As Int32 = 0
                 Try

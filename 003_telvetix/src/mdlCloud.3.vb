@@ -81,7 +81,7 @@ Partial Public Module mdlCloud
 
         End Sub
 
-        Public Function go(URL_ As String, Optional proxy_ As Net.WebProxy = Nothing, Optional encoding_ As Text.Encoding = Nothing) As String
+        Public Function go(URL_ As String, Optional proxy_ As Net.WebProxy = Nothing, Optional encoding_ As System.Text.Encoding = Nothing) As String
 
             req = New SecureReq(URL_, proxy_, Nothing, encoding_)
             With DirectCast(req, WebCommBase)

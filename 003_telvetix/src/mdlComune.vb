@@ -73,17 +73,6 @@ Public Class TS_Database
         End Set
     End Property
 
-    Public Structure TS_Database_defualts
-        Dim DefAddr As String
-        Dim DefPort As Integer
-        Dim DefName As String
-        Dim DefUser As String
-        Dim DefPsw As String
-        Dim DefAutoDump As Boolean
-        Dim DefDumpPath As String
-        Dim DefMaxDump As Integer
-    End Structure
-
     Public DefualtValues As TS_Database_defualts
 
     Public Property RestoreAllowed As Boolean = True

@@ -13,12 +13,25 @@ using CModule.Interfaces;
 namespace CModule
 {
     /// <summary>
+    /// The department node of the C# trees. The VB library's TS_Department derives from
+    /// CTS_Department&lt;TS_Department&gt;, so that its tree links are typed on its own class.
+    /// </summary>
+    public class CTS_Department : CTS_Department<CTS_Department>
+    {
+        public CTS_Department() : base() { }
+        public CTS_Department(string IdDept, MySqlConnection SqlConn = null) : base(IdDept, SqlConn) { }
+        public CTS_Department(string IdDept, ref List<CTS_Department> Depts, MySqlConnection SqlConn = null) : base(IdDept, ref Depts, SqlConn) { }
+        public CTS_Department(string IdDept, string DeptName, string IdUpDept) : base(IdDept, DeptName, IdUpDept) { }
+    }
+
+    /// <summary>
     /// A tree node for a department that also serves as an IUserDept, where both id and num map to
     /// IdDept. Staff, calendars and absences stay empty until the Get and Fill methods load them.
+    /// T is the node class of the tree.
     /// </summary>
-    public class CTS_Department : TS_TreeNode<CTS_Department>, IUserDept, ITS_Rules
+    public class CTS_Department<T> : TS_TreeNode<T>, IUserDept, ITS_Rules where T : CTS_Department<T>
     {
-        private Dictionary<int, CTS_Department> NodeIDS;
+        private Dictionary<int, T> NodeIDS;
         public UserDeptType type { get { return UserDeptType.Dept; } }
 
         public int IdDept { get; set; }
@@ -53,7 +66,7 @@ namespace CModule
             this.Calendars = new List<CTS_Calendar>();
             this.Absences = new List<CUserSchedulesEx>();
             this.Users = new List<CTS_User>();
-            this.SubNodes = new List<CTS_Department>();
+            this.SubNodes = new List<T>();
             this.Parent = null;
             IsMinimal = true;
         }
@@ -64,7 +77,7 @@ namespace CModule
             this.Calendars = new List<CTS_Calendar>();
             this.Absences = new List<CUserSchedulesEx>();
             this.Users = new List<CTS_User>();
-            this.SubNodes = new List<CTS_Department>();
+            this.SubNodes = new List<T>();
             this.Parent = null;
             IsMinimal = false;
         }
@@ -72,7 +85,7 @@ namespace CModule
         /// The caller's list becomes SubNodes directly, so later changes to either are shared.
         /// Calendars, Absences and Users are not created here.
         /// </summary>
-        public CTS_Department(string IdDept, ref List<CTS_Department> Depts, MySqlConnection SqlConn = null)
+        public CTS_Department(string IdDept, ref List<T> Depts, MySqlConnection SqlConn = null)
             : base()
         {
             GetDept(IdDept, SqlConn);
@@ -92,7 +105,7 @@ namespace CModule
             this.Calendars = new List<CTS_Calendar>();
             this.Absences = new List<CUserSchedulesEx>();
             this.Users = new List<CTS_User>();
-            this.SubNodes = new List<CTS_Department>();
+            this.SubNodes = new List<T>();
             this.Parent = null;
             IsMinimal = false;
             IsVisible = false;
@@ -146,6 +159,22 @@ namespace CModule
 
         public void GetUsers(ref MySqlConnection Conn, DTreeUserOptions UserOptions)
         {
+            foreach (System.Data.DataRow item in SelectUsers(Conn, UserOptions).Rows)
+            {
+                CTS_User user = new CTS_User(item);
+                if (UserOptions.GetBio)
+                    user.GetBio(true);
+
+                Users.Add(user);
+            }
+        }
+
+        /// <summary>
+        /// The rows of the department's staff, one per user with its rules; GetUsers makes a user of
+        /// each.
+        /// </summary>
+        protected System.Data.DataTable SelectUsers(MySqlConnection Conn, DTreeUserOptions UserOptions)
+        {
             // Pictures are selected only when requested; otherwise NULL keeps the same column set
             // for CTS_User.
             string selPict = UserOptions.GetPict ? "pict" : "NULL as pict";
@@ -156,21 +185,14 @@ namespace CModule
                 + ", r.*";
 
 
-            // The LEFT JOIN keeps staff who have no rules row. Results are appended to Users, so
-            // calling this twice duplicates entries.
-            foreach (System.Data.DataRow item in mysql.FillDT("Select " + selectFields +
+            // The LEFT JOIN keeps staff who have no rules row. GetUsers appends to Users, so calling
+            // it twice duplicates entries.
+            return mysql.FillDT("Select " + selectFields +
                 " from Ts_users u LEFT OUTER JOIN ts_users_rules r ON r.rls_user_index = u.id "
                 + " where u.idDept = @IdDept "
                 + ((UserOptions.ShowInactive == false) ? "and u.Enabled = 1 " : "") +
                 "ORDER BY u.name_last, u.name_first, u.idUser"
-                    , Conn, IdDept).Rows)
-            {
-                CTS_User user = new CTS_User(item);
-                if (UserOptions.GetBio)
-                    user.GetBio(true);
-
-                Users.Add(user);
-            }
+                    , Conn, IdDept);
         }
 
         public void FillCalendars(DateTime DateStart, DateTime DateEnd)
@@ -243,7 +265,7 @@ namespace CModule
             Absences = new List<CUserSchedulesEx>();
             Absences.Add(new CUserSchedulesEx(cn, this.IdDept, Date1, Date2, false));
 
-            CTS_Department ParentDept = Parent;
+            T ParentDept = Parent;
             while (ParentDept != null)
             {
                 ParentDept.Absences.Clear();

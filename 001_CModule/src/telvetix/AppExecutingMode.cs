@@ -13,7 +13,16 @@ namespace telvetix
         full = 1,
         limited = 2,
         demo = 3,
-        developer = 4
+        developer = 4,
+        /// <summary>
+        /// VB names: ReadOnly is the limited mode and LiveDemo the demo mode (the title bar shows
+        /// them as such); SuperAdmin and the database signature states are flags of their own.
+        /// </summary>
+        ReadOnly = limited,
+        LiveDemo = demo,
+        SuperAdmin = 8,
+        DbValid = 16,
+        DbInvalid = 32
     }
 
 }

@@ -63,7 +63,9 @@ namespace CModule.Classes.Database
             // = 7)". If no node is visited, count stays 0 and no department filter is added.
             if (ISel.type == UserDeptType.Department)
             {
-                ((CTS_Department)ISel).RecurseDown(delegate(CTS_Department DtNode)
+                // Any department node class (C# CTS_Department, VB TS_Department) is walked through
+                // its untyped tree links; a department id is its IUserDept id.
+                foreach (IUserDept DtNode in NodesDown((ITreeNode)ISel))
                 {
                     count++;
                     if (count > 1)
@@ -71,15 +73,17 @@ namespace CModule.Classes.Database
                     else
                         UserDeptWhere += " AND (";
 
-                    UserDeptWhere += string.Format("d.idDept = {0}", DtNode.IdDept);
-                });
+                    UserDeptWhere += string.Format("d.idDept = {0}", DtNode.id);
+                }
 
                 if (count > 0)
                     UserDeptWhere += ")";
             }
 
+            // ts_records.idUser holds the user number, not the database id that IUserDept.num gives
+            // for a CTS_User.
             else if (ISel.type == UserDeptType.User)
-                UserDeptWhere = string.Format(" AND r.iduser = {0}", ISel.num);
+                UserDeptWhere = string.Format(" AND r.iduser = {0}", ISel is CTS_User user ? user.idUser : ISel.num);
 
             else
                 throw new Exception("IUserDept does not have type set");
@@ -95,6 +99,17 @@ namespace CModule.Classes.Database
             Query.Append(" ORDER BY LogTime");
 
             return Query.ToString();
+        }
+
+        /// <summary>
+        /// The node, then each node below it, depth first.
+        /// </summary>
+        private static IEnumerable<ITreeNode> NodesDown(ITreeNode node)
+        {
+            yield return node;
+            foreach (ITreeNode sub in node._SubNodes)
+                foreach (ITreeNode below in NodesDown(sub))
+                    yield return below;
         }
 
         /// <summary>
