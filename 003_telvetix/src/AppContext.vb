@@ -1,3 +1,4 @@
+Imports CModule
 Imports Newtonsoft.Json
 Imports ToolKit
 

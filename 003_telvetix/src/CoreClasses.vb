@@ -481,7 +481,14 @@ Public Class TS_Application
     ''' Decrypt runtime data 
     ''' </summary>
     Function fromAES(input As String) As String
-        Return AES_Decrypt(input, String.Format("{0}.{1}", aes_key, PCTOKEN))
+        ' Nothing to decrypt (a file that is missing or empty), or text written under another key,
+        ' reads as empty.
+        If String.IsNullOrEmpty(input) Then Return ""
+        Try
+            Return AES_Decrypt(input, String.Format("{0}.{1}", aes_key, PCTOKEN))
+        Catch ex As Exception
+            Return ""
+        End Try
     End Function
 #End Region
     Public Sub GetTheme()

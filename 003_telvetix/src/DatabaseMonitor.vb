@@ -1,3 +1,4 @@
+Imports CModule
 Imports Devart.Data.MySql
 Imports ToolKit
 

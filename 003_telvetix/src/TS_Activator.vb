@@ -1,3 +1,4 @@
+Imports CModule
 Imports ToolKit
 
 ''' <summary>

@@ -23,7 +23,7 @@ Public Class TS_Department
     ''' The department with this id, read from ts_depts.
     ''' </summary>
     Public Sub New(IdDept As Integer)
-        MyBase.New(IdDept.ToString, Nothing)
+        MyBase.New(IdDept.ToString, CType(Nothing, MySqlConnection))
         InitLists()
     End Sub
 

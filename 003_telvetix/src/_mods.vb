@@ -24,6 +24,8 @@ Public Class TS_Modules
         ' path is the app folder followed by "mvc.tsd".
         mvc = FromJson(Of ModuleValidationController)(APP.fromAES(FileRead(
                                                                                  String.Format("{0}mvc.tsd", tsglobal.Folder.App))))
+        ' Without a readable mvc.tsd there are no lists yet: only the licence service can give them.
+        If mvc Is Nothing Then mvc = New ModuleValidationController
         ' When validation fails, no module is loaded and each keeps the state it had before this
         ' call.
         If Not mvc.Load(system_online) Then
