@@ -1,146 +1,149 @@
+Imports System.ComponentModel
+
 ''' <summary>
-''' One editable value with what is needed to show it in a form: its type, a title, a size, the
-''' choices of a combo box or the step of a time editor. GenarateControl_New builds the controls
-''' and writes what the user enters back into Value. Base of the work-code function parameters;
-''' the Smart Export rules keep their inputs in it.
+''' One input value shown in a form (the parameters of a work-code function, the values of a Smart
+''' Export rule): its type, value, title and size, and for a list of choices the list; a TimeSpan is
+''' edited as a number in NumMode with steps of Increment. GenarateControl_New makes the controls
+''' that edit it.
 ''' </summary>
 Public Class TS_ControlBinding
-    Implements System.ComponentModel.INotifyPropertyChanged
+    Implements INotifyPropertyChanged
 
-    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    ''' <summary>The type of Value, which decides the editor.</summary>
-    Public Property Type As System.Type
-    ''' <summary>Choices of a combo box; Value holds the value of the one chosen.</summary>
-    Public Property ComboElements As System.ComponentModel.BindingList(Of mdlComune.ComboElement)
-    ''' <summary>Size of the editor; an empty size keeps the editor's own.</summary>
-    Public Property ControlSize As Size
-    Public Property ControlTitle As String
-    ''' <summary>Step of a numeric or time editor.</summary>
-    Public Property Increment As Double = 1
-    ''' <summary>How a time editor shows and keeps its value.</summary>
-    Public Property NumMode As ToolKit.Controls.TimeUpDownMode = ToolKit.Controls.TimeUpDownMode.TotalMinutes
-
+    Public Property Type As Type
     Private _Value As Object
     Public Property Value As Object
         Get
             Return _Value
         End Get
         Set(value As Object)
-            _Value = value
-            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Value"))
+            If Not Object.Equals(_Value, value) Then
+                _Value = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Me.Value)))
+            End If
         End Set
     End Property
+    Public Property ComboElements As BindingList(Of ComboElement)
+    Public Property ControlSize As Size = Size.Empty
+    Public Property ControlTitle As String = ""
+    Public Property Increment As Double = 1
+    Public Property NumMode As ToolKit.Controls.TimeUpDownMode = ToolKit.Controls.TimeUpDownMode.TotalMinutes
 
     Public Sub New()
     End Sub
 
-    Public Sub New(ByVal Val As Object, ByVal Typ As System.Type, ByVal Title As String)
-        _Value = Val
+    Public Sub New(Val As Object, Typ As Type, ContTitle As String)
         Type = Typ
-        ControlTitle = Title
+        _Value = Val
+        ControlTitle = ContTitle
     End Sub
 
-    Public Sub New(ByVal Val As Object, ByVal Typ As System.Type, ByVal Title As String, ByVal Size As Size)
-        Me.New(Val, Typ, Title)
-        ControlSize = Size
-    End Sub
-
-    ''' <summary>
-    ''' A choice among Elements; Val is the value of the element chosen.
-    ''' </summary>
-    Public Sub New(ByVal Elements As System.ComponentModel.BindingList(Of mdlComune.ComboElement), ByVal Val As Object, ByVal Title As String)
-        Me.New(Val, If(Val Is Nothing, GetType(Object), Val.GetType), Title)
-        ComboElements = Elements
+    Public Sub New(Val As Object, Typ As Type, ContTitle As String, ControlSize As Size)
+        Me.New(Val, Typ, ContTitle)
+        Me.ControlSize = ControlSize
     End Sub
 
     ''' <summary>
-    ''' A numeric or time value edited in steps of inc; Mode says how a time is kept.
+    ''' A choice among the elements of List; Val is the value of the chosen element.
     ''' </summary>
-    Public Sub New(ByVal Val As Object, ByVal Typ As System.Type, ByVal Title As String, ByVal inc As Double, ByVal Mode As ToolKit.Controls.TimeUpDownMode)
-        Me.New(Val, Typ, Title)
+    Public Sub New(List As BindingList(Of ComboElement), Val As Object, ContTitle As String)
+        Me.New(Val, GetType(ComboElement), ContTitle)
+        ComboElements = List
+    End Sub
+
+    Public Sub New(Val As Object, Typ As Type, ContTitle As String, inc As Double, NumericMode As ToolKit.Controls.TimeUpDownMode)
+        Me.New(Val, Typ, ContTitle)
         Increment = inc
-        NumMode = Mode
+        NumMode = NumericMode
     End Sub
 
     ''' <summary>
-    ''' A copy with the same settings and value; the choice list is shared.
+    ''' A copy with the same settings and value (the list of choices is shared) and no listeners.
     ''' </summary>
     Public Function Clone() As TS_ControlBinding
-        Dim Copy As New TS_ControlBinding(_Value, Type, ControlTitle)
-        Copy.ComboElements = ComboElements
-        Copy.ControlSize = ControlSize
-        Copy.Increment = Increment
-        Copy.NumMode = NumMode
-        Return Copy
+        Return New TS_ControlBinding(_Value, Type, ControlTitle) With {
+            .ComboElements = ComboElements,
+            .ControlSize = ControlSize,
+            .Increment = Increment,
+            .NumMode = NumMode
+        }
     End Function
 
     ''' <summary>
-    ''' Builds a label with the title and, below it, the editor for Value: a combo box when there
-    ''' are choices, a check box for a Boolean, a numeric editor for numbers and times (a time kept
-    ''' as its total minutes), a text box otherwise. Index places the pair in a column of rows and
-    ''' names its controls. With a Container the controls are added to it. A MaxValue of 0 or
-    ''' less leaves the numeric editor its default maximum (a day, for a time).
+    ''' A TimeSpan as the number its NumMode shows.
     ''' </summary>
-    Public Function GenarateControl_New(ByVal Index As Integer, Optional ByVal Container As Control = Nothing, Optional ByVal MaxValue As Decimal = -1D) As List(Of Control)
-        Const RowHeight As Integer = 50
-        Dim Title As New Label With {.Name = "lbl_param" & Index, .Text = ControlTitle, .AutoSize = True, .Left = 3, .Top = Index * RowHeight}
-        Dim Editor As Control
+    Private Function TimeToNumber(v As Object) As Decimal
+        Dim ts As TimeSpan = TimeSpan.Zero
+        If TypeOf v Is TimeSpan Then
+            ts = DirectCast(v, TimeSpan)
+        ElseIf v IsNot Nothing AndAlso Not TimeSpan.TryParse(v.ToString, ts) Then
+            ts = TimeSpan.FromMinutes(ToolKit.extensions.ToInt(v))
+        End If
+        Return CDec(ts.TotalMinutes)
+    End Function
+
+    ''' <summary>
+    ''' The controls that edit the value: a label with the title and the editor (a combo box for a
+    ''' list of choices, a number box for numbers and times, a check box for a flag, a date box for a
+    ''' date, a text box otherwise), named after index. Editing writes Value. When Container is given
+    ''' the controls are added to it; MaxValue, when not negative, limits a number box.
+    ''' </summary>
+    Public Function GenarateControl_New(index As Integer, Optional Container As Control = Nothing, Optional MaxValue As Decimal = -1D) As List(Of Control)
+        Dim lbl As New Label With {.Name = String.Format("lbl_param_{0}", index), .Text = ControlTitle, .AutoSize = True}
+        Dim editor As Control
 
         If ComboElements IsNot Nothing Then
-            Dim Combo As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .DisplayMember = "text", .ValueMember = "value", .DataSource = ComboElements}
-            AddHandler Combo.HandleCreated, Sub(s, e) If _Value IsNot Nothing Then Combo.SelectedValue = _Value
-            AddHandler Combo.SelectionChangeCommitted, Sub(s, e) Value = Combo.SelectedValue
-            Editor = Combo
-        ElseIf Type Is GetType(Boolean) Then
-            Dim Check As New CheckBox With {.Checked = CBool(If(_Value, False)), .AutoSize = True}
-            AddHandler Check.CheckedChanged, Sub(s, e) Value = Check.Checked
-            Editor = Check
-        ElseIf Type Is GetType(TimeSpan) OrElse Type Is GetType(Integer) OrElse Type Is GetType(Long) OrElse Type Is GetType(Short) OrElse
-               Type Is GetType(Decimal) OrElse Type Is GetType(Double) OrElse Type Is GetType(Single) Then
-            Dim IsTime As Boolean = Type Is GetType(TimeSpan)
-            Dim IsWhole As Boolean = IsTime OrElse Type Is GetType(Integer) OrElse Type Is GetType(Long) OrElse Type Is GetType(Short)
-            Dim Numeric As New NumericUpDown With {.Minimum = If(IsTime, 0D, Decimal.MinValue),
-                                                  .Maximum = If(MaxValue > 0, MaxValue, If(IsTime, 1440D, Decimal.MaxValue)),
-                                                  .DecimalPlaces = If(IsWhole, 0, 2),
-                                                  .Increment = CDec(If(Increment > 0, Increment, 1))}
-            Dim Current As Decimal = 0D
-            If TypeOf _Value Is TimeSpan Then
-                Current = CDec(CType(_Value, TimeSpan).TotalMinutes)
-            ElseIf _Value IsNot Nothing AndAlso IsNumeric(_Value) Then
-                Current = CDec(_Value)
+            Dim cb As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .DisplayMember = "text", .ValueMember = "value"}
+            cb.BindingContext = New BindingContext
+            cb.DataSource = ComboElements
+            Dim selected As ComboElement = ComboElements.FirstOrDefault(Function(c) Object.Equals(c.value, _Value) OrElse (c.value IsNot Nothing AndAlso _Value IsNot Nothing AndAlso c.value.ToString = _Value.ToString))
+            If selected IsNot Nothing Then cb.SelectedItem = selected
+            AddHandler cb.SelectedIndexChanged, Sub()
+                                                    Dim el As ComboElement = TryCast(cb.SelectedItem, ComboElement)
+                                                    If el IsNot Nothing Then Value = el.value
+                                                End Sub
+            editor = cb
+
+        ElseIf Type Is GetType(TimeSpan) OrElse Type Is GetType(Integer) OrElse Type Is GetType(Decimal) OrElse Type Is GetType(Double) Then
+            Dim nud As New NumericUpDown With {.Minimum = Decimal.MinValue, .Maximum = If(MaxValue >= 0, MaxValue, Decimal.MaxValue)}
+            If Type Is GetType(TimeSpan) Then
+                nud.Increment = CDec(Increment)
+                nud.Minimum = 0
+                nud.Value = Math.Min(nud.Maximum, Math.Max(nud.Minimum, TimeToNumber(_Value)))
+                AddHandler nud.ValueChanged, Sub() Value = TimeSpan.FromMinutes(CDbl(nud.Value))
+            Else
+                If Type IsNot GetType(Integer) Then nud.DecimalPlaces = 2
+                nud.Increment = CDec(Increment)
+                nud.Value = Math.Min(nud.Maximum, Math.Max(nud.Minimum, ToolKit.extensions.ToDecimal(_Value)))
+                AddHandler nud.ValueChanged, Sub() Value = Convert.ChangeType(nud.Value, Type)
             End If
-            Numeric.Value = Math.Min(Numeric.Maximum, Math.Max(Numeric.Minimum, Current))
-            AddHandler Numeric.ValueChanged, Sub(s, e)
-                                                 If IsWhole Then
-                                                     Value = CInt(Numeric.Value)
-                                                 ElseIf Type Is GetType(Decimal) Then
-                                                     Value = Numeric.Value
-                                                 Else
-                                                     Value = CDbl(Numeric.Value)
-                                                 End If
-                                             End Sub
-            Editor = Numeric
+            editor = nud
+
+        ElseIf Type Is GetType(Boolean) Then
+            Dim chk As New CheckBox With {.Text = "", .AutoSize = True, .Checked = ToolKit.extensions.ToBool(_Value)}
+            AddHandler chk.CheckedChanged, Sub() Value = chk.Checked
+            editor = chk
+
+        ElseIf Type Is GetType(Date) Then
+            Dim dtp As New DateTimePicker With {.Format = DateTimePickerFormat.Short}
+            If TypeOf _Value Is Date Then dtp.Value = DirectCast(_Value, Date)
+            AddHandler dtp.ValueChanged, Sub() Value = dtp.Value
+            editor = dtp
+
         Else
-            Dim Box As New TextBox With {.Text = If(_Value Is Nothing, "", _Value.ToString)}
-            If Type Is GetType(Char) Then Box.MaxLength = 1
-            AddHandler Box.TextChanged, Sub(s, e)
-                                            If Type Is GetType(Char) Then
-                                                Value = If(Box.Text.Length > 0, Box.Text(0), Nothing)
-                                            Else
-                                                Value = Box.Text
-                                            End If
-                                        End Sub
-            Editor = Box
+            Dim txt As New TextBox With {.Text = If(_Value Is Nothing, "", _Value.ToString)}
+            AddHandler txt.TextChanged, Sub() Value = txt.Text
+            editor = txt
         End If
 
-        Editor.Name = "ctl_param" & Index
-        Editor.Left = 3
-        Editor.Top = Title.Top + 20
-        If Not ControlSize.IsEmpty Then Editor.Size = ControlSize
+        editor.Name = String.Format("param_{0}", index)
+        editor.Tag = Me
+        If ControlSize <> Size.Empty Then editor.Size = ControlSize
 
-        Dim Result As New List(Of Control) From {Title, Editor}
-        If Container IsNot Nothing Then Container.Controls.AddRange(Result.ToArray)
-        Return Result
+        Dim controls As New List(Of Control) From {lbl, editor}
+        If Container IsNot Nothing Then Container.Controls.AddRange(controls.ToArray)
+        Return controls
     End Function
+
 End Class

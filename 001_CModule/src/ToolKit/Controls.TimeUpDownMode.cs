@@ -1,8 +1,7 @@
 namespace ToolKit.Controls
 {
     /// <summary>
-    /// How a time editor shows and stores its value. TotalMinutes: a time span edited and kept as
-    /// its whole number of minutes (90 is 01:30).
+    /// How a time box shows and steps a TimeSpan: TotalMinutes shows it as its total minutes.
     /// </summary>
     public enum TimeUpDownMode
     {
