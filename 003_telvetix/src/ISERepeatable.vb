@@ -7,5 +7,8 @@ Public Interface ISERepeatable
     ReadOnly Property TreeNodeView() As TreeNode
     Property AttachConditonal() As SE_Conditional_Attach
     Property AttachSums() As SE_Arithmatic_Attach
+    Property Parent() As ISERepeatable
+    Property LoopType() As LoopType
+    Function Clone() As ISERepeatable
 
 End Interface

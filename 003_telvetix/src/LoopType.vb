@@ -13,4 +13,6 @@ Public Enum LoopType
     AbsencePeriod = 64
     CalcRecords = 128
     AbsencePeriodGroup = 256
+    ' Marker put in a loop's filter data: the loop then runs once, on a placeholder.
+    AllFiltered = 512
 End Enum

@@ -13,7 +13,7 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
 
     Public Property Parent As ISERepeatable Implements ISERepeatable.Parent
 
-    Public Property InsertPositon As Integer
+    Public Property InsertPositon As Integer Implements ISERepeatableContainer.InsertPositon
 
 #Region "Childs"
 
@@ -25,12 +25,12 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
 
 #Region "Condtionals"
     Public Property Rules As New System.ComponentModel.BindingList(Of SE_Rule)
-    Public Property Operations As New List(Of Operation)
+    Public Property Operations As New List(Of Operation) Implements ISEConditional.Operations
 
 #End Region
 
 #Region "Add new childs"
-    Public Sub AddNewItem(Item As ISERepeatable)
+    Public Sub AddNewItem(Item As ISERepeatable) Implements ISERepeatableContainer.AddNewItem
         ' Items go to whichever branch AddTo currently selects.
         If AddTo Then
             TrueNodes.Add(Item)
@@ -66,7 +66,7 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
         End Set
     End Property
 
-    Public Property AttachConditonal As SE_Conditional_Attach Implements ISEConditional.AttachConditonal
+    Public Property AttachConditonal As SE_Conditional_Attach Implements ISERepeatable.AttachConditonal
         Get
             Return Nothing
         End Get
@@ -74,10 +74,10 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
         End Set
     End Property
 
-    Public Property AttachSums As SE_Arithmatic_Attach Implements ISEConditional.AttachSums
+    Public Property AttachSums As SE_Arithmatic_Attach Implements ISERepeatable.AttachSums
 
 #Region "OPeration"
-    Public Sub AddOperation(Op As Operation, LeftOperand As Object, RightOperand As Object, Optional NextOp As String = "")
+    Public Sub AddOperation(Op As Operation, LeftOperand As Object, RightOperand As Object, Optional NextOp As String = "") Implements ISEConditional.AddOperation
         ' A Nothing left operand leaves Obj1 as it is, so Evaluate can fill it from the previous
         ' operation's result.
         If IsNothing(LeftOperand) = False Then
@@ -86,7 +86,7 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
         Op.Obj2 = RightOperand
         Operations.Add(Op)
     End Sub
-    Public Sub RemoveOperation(Op As Operation)
+    Public Sub RemoveOperation(Op As Operation) Implements ISEConditional.RemoveOperation
         Operations.Remove(Op)
     End Sub
 
@@ -148,7 +148,30 @@ Public Class SE_Conditional_Flow : Implements ISERepeatable, ISERepeatableContai
             Return MainNode
         End Get
     End Property
-    Public Sub Clone() Implements ISERepeatable.Clone
-
-    End Sub
+    ''' <summary>
+    ''' Deep copy: both branches, rules and operations are copied, and the copied children get
+    ''' the copy as their Parent. Parent is shared with this instance.
+    ''' </summary>
+    Public Function Clone() As ISERepeatable Implements ISERepeatable.Clone
+        Dim Copy As New SE_Conditional_Flow With {.Name = Name, .LoopType = LoopType, .Parent = Parent,
+            .InsertPositon = InsertPositon, .AddTo = AddTo}
+        For Each item In TrueNodes
+            Dim c As ISERepeatable = item.Clone
+            c.Parent = Copy
+            Copy.TrueNodes.Add(c)
+        Next
+        For Each item In FalseNodes
+            Dim c As ISERepeatable = item.Clone
+            c.Parent = Copy
+            Copy.FalseNodes.Add(c)
+        Next
+        For Each r In Rules
+            Copy.Rules.Add(r.Clone)
+        Next
+        For Each op In Operations
+            Copy.Operations.Add(op.Clone)
+        Next
+        If AttachSums IsNot Nothing Then Copy.AttachSums = AttachSums.Clone
+        Return Copy
+    End Function
 End Class

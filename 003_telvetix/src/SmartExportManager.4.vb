@@ -9,29 +9,18 @@ Partial Public Class SmartExportManager
 #Region "Variabili"
 
 #Region "Thread Management"
-    ''' <summary>
-    ''' Runtime state is kept out of the saved layout. Fields without JsonIgnore, such as
-    ''' ObjectExport_List and ExportFileSettings, are serialized.
-    ''' </summary>
-    <Newtonsoft.Json.JsonIgnore>
-    Public ThMain As Threading.Thread
-    <Newtonsoft.Json.JsonIgnore>
-    Public ThInterrupt As Boolean
+    ' ThMain and ThInterrupt are declared in SmartExportManager.vb.
 #End Region
 
 #Region "Informazioni Export"
 #End Region
 
 #Region "Export Settings Objects"
-    <Newtonsoft.Json.JsonIgnore>
-    Public Object_List As List(Of SE_Object)
-    <Newtonsoft.Json.JsonIgnore>
-    Public Rule_List As List(Of SE_Rule)
+    ' Object_List and Rule_List are declared in SmartExportManager.vb.
 #End Region
 
 #Region "Registri Temporanei e Variabili"
-    <Newtonsoft.Json.JsonIgnore>
-    Public LinkGetter As Dictionary(Of LoopType, List(Of LoopType))
+    ' LinkGetter is declared in SmartExportManager.vb.
 #End Region
 
 #Region "Properties"
