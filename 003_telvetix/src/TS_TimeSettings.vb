@@ -197,9 +197,9 @@ Public Class TS_TimeSettings
         End Using
     End Sub
     Public Sub Load(ByVal Cn As Devart.Data.MySql.MySqlConnection)
-        ' The rounding rule is read for subject 1 of type User, whatever subject_id this instance
-        ' holds.
-        Dim rounder As New TS_Rule(TS_Rules_Codes.Rounding, 1, UserDeptType.User, Cn)
+        ' The rounding rule is read for this instance's subject, the keys Save_Rounding writes it
+        ' under.
+        Dim rounder As New TS_Rule(TS_Rules_Codes.Rounding, subject_id, subject_type, Cn)
         Dim Rd As Devart.Data.MySql.MySqlDataReader = mysql.Reader("SELECT * FROM ts_settings WHERE Cod = 2 LIMIT 1", Cn)
 
 
