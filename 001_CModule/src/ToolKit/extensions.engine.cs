@@ -33,8 +33,8 @@ namespace ToolKit
         /// <summary>
         /// A copy of the whole object graph under <paramref name="obj"/>: every object reached through
         /// its fields (public or not) is copied once, so objects shared inside the graph stay shared in
-        /// the copy and cycles (parent links) are kept. Strings and types are kept as they are; delegates
-        /// (event handlers) are not carried over.
+        /// the copy and cycles (parent links) are kept. Strings, types and delegates (event handlers,
+        /// work-code functions) are shared with the original, as a memberwise copy shares them.
         /// </summary>
         public static T DeepClone<T>(this T obj)
         {
@@ -60,7 +60,7 @@ namespace ToolKit
             if (IsKeptAsIs(type))
                 return original;
             if (original is Delegate)
-                return null;
+                return original;
             if (copies.TryGetValue(original, out object done))
                 return done;
 
