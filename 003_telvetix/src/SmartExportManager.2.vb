@@ -16,7 +16,7 @@ Partial Public Class SmartExportManager
         ' initial selection 0), a fixed length typed Integer with default 0, and a fill value
         ' typed Char with default "0". It reaches every object flagged LengthRules, which covers
         ' most fields built below.
-        Dim rule As New SE_Rule(GLS(languageSection, "Lunghezza"), AddressOf RuleApplyLength)
+        Dim rule As New SE_Rule(GLS(languageSection, "Lunghezza"), AddressOf ApplyPadRule)
         rule.AddValue(New BindingList(Of mdlComune.ComboElement) From {
             New mdlComune.ComboElement(GLS(languageSection, "Sinistra"), 0),
             New mdlComune.ComboElement(GLS(languageSection, "Destra"), 1)
@@ -33,14 +33,14 @@ Partial Public Class SmartExportManager
         ' Rule 2 has one string value, the date pattern, defaulting to "yyyyMMdd". It reaches the
         ' objects flagged DateRules: today, export period start and end, the printed day and the
         ' absence period start and end.
-        rule = New SE_Rule(GLS(languageSection, "FormatGiorno"), AddressOf RuleApplyDateFormat)
+        rule = New SE_Rule(GLS(languageSection, "FormatGiorno"), AddressOf ApplyDateFormatRule)
         rule.AddValue("yyyyMMdd", GetType(String), GLS(languageSection, "Formato"), New Size(150, 30))
         rule.Filter = RuleFilterFlag.DateRules
         rule.RuleID = 2
         Rule_List.Add(rule)
         ' Rule 3 reaches the objects flagged DateTimeRules, which here are the two DataOra fields
         ' (calculated and source records).
-        rule = New SE_Rule(GLS(languageSection, "FormatoDataOra"), AddressOf RuleApplyDateFormatEx)
+        rule = New SE_Rule(GLS(languageSection, "FormatoDataOra"), AddressOf ApplyDateCentsFormatRule)
         ' The default pattern is fixed once, from the culture's short date at the time this runs.
         ' For a short date of "dd/MM/yyyy" it becomes "dd/MM/yyyy HH:mm". A later culture change
         ' does not alter rules already built.
@@ -50,7 +50,7 @@ Partial Public Class SmartExportManager
         Rule_List.Add(rule)
         ' Rule 4 reaches the objects flagged TimeRules: the daily schedule, ordinary, overtime,
         ' service and absence amounts, the hour totals and the absence hours.
-        rule = New SE_Rule(GLS(languageSection, "FormatoTempo"), AddressOf RuleApplyTimeFormatEx)
+        rule = New SE_Rule(GLS(languageSection, "FormatoTempo"), AddressOf ApplyMinutesFormatRule)
         rule.AddValue("HH:MM", GetType(String), GLS(languageSection, "Formato"), New Size(150, 30))
         rule.Filter = RuleFilterFlag.TimeRules
         rule.RuleID = 4
@@ -58,7 +58,7 @@ Partial Public Class SmartExportManager
         ' Rule 5 reaches the objects flagged TSRecordRules, which here are only the two Direzione
         ' fields. It has three string values, defaulting to "0", "1" and "2", labelled with the
         ' GFG texts Entrata, Uscita and Apriporta.
-        rule = New SE_Rule(GLS(languageSection, "Conversione"), AddressOf RuleApplyTransEx)
+        rule = New SE_Rule(GLS(languageSection, "Conversione"), AddressOf ApplyValueMapRule)
         rule.AddValue("0", GetType(String), GFG("Entrata"))
         rule.AddValue("1", GetType(String), GFG("Uscita"))
         rule.AddValue("2", GetType(String), GFG("Apriporta"))
@@ -67,21 +67,21 @@ Partial Public Class SmartExportManager
         Rule_List.Add(rule)
         ' Rules 6 and 7 carry no editable values and have RuleExecutionBefore set. The With
         ' initializer sets the same properties as the step-by-step form used for the other rules.
-        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecInv"), AddressOf RuleApplyAddRecInv) With {
+        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecInv"), AddressOf GetRuleValidA) With {
                       .Filter = RuleFilterFlag.CalcLoopRules, .RuleExecutionBefore = True, .RuleID = 6
                       })
-        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecGen"), AddressOf RuleApplyAddRecGen) With {
+        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecGen"), AddressOf GetRuleValidB) With {
                       .Filter = RuleFilterFlag.CalcLoopRules, .RuleExecutionBefore = True, .RuleID = 7
                       })
         ' Rules 8 and 9 each take one quantity typed Integer, whose default is given as the string
         ' "0". Like rules 6, 7 and 10 they have RuleExecutionBefore set.
-        rule = New SE_Rule(GLS(languageSection, "ImpGirMin"), AddressOf RuleApplyLimGiroMin)
+        rule = New SE_Rule(GLS(languageSection, "ImpGirMin"), AddressOf GetRuleFirstValueA)
         rule.AddValue("0", GetType(Integer), GLS(languageSection, "Quantita"))
         rule.Filter = RuleFilterFlag.LoopLength
         rule.RuleExecutionBefore = True
         rule.RuleID = 8
         Rule_List.Add(rule)
-        rule = New SE_Rule(GLS(languageSection, "ImpGirMax"), AddressOf RuleApplyLimGiroMax)
+        rule = New SE_Rule(GLS(languageSection, "ImpGirMax"), AddressOf GetRuleFirstValueB)
         rule.AddValue("0", GetType(Integer), GLS(languageSection, "Quantita"))
         rule.Filter = RuleFilterFlag.LoopLength
         rule.RuleExecutionBefore = True
@@ -89,7 +89,7 @@ Partial Public Class SmartExportManager
         Rule_List.Add(rule)
         ' Rule 10 offers a choice list whose entries carry the values 1 (Split) and 2 (Ignora),
         ' with 0 passed as the initial selection. Its Filter is AbsenceLoopRules.
-        rule = New SE_Rule(GLS(languageSection, "ExclAssStartEndOutPer"), AddressOf RulePeriodAct)
+        rule = New SE_Rule(GLS(languageSection, "ExclAssStartEndOutPer"), AddressOf GetRuleValidC)
         rule.AddValue(New BindingList(Of mdlComune.ComboElement) From {
             New mdlComune.ComboElement(GLS(languageSection, "Split"), 1),
             New mdlComune.ComboElement(GLS(languageSection, "Ignora"), 2)
@@ -106,7 +106,7 @@ Partial Public Class SmartExportManager
         ' further down write the same test as "<> 0", and both forms select the same rules. The
         ' order of the Add calls is the order of InternalObject_List.
         Dim user_id As New SE_Object With {
-            .Execute = AddressOf ObjectUserID,
+            .Execute = AddressOf ExportUserId,
             .Name = GLS(languageSection, "N_Utente"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -116,7 +116,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_id)
         Dim user_card As New SE_Object With {
-            .Execute = AddressOf ObjectUserCard,
+            .Execute = AddressOf ExportUserCard,
             .Name = GLS(languageSection, "Card"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -126,7 +126,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_card)
         Dim user_prename As New SE_Object With {
-            .Execute = AddressOf ObjectUserPrename,
+            .Execute = AddressOf ExportUserName,
             .Name = GLS(languageSection, "Nome"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -136,7 +136,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_prename)
         Dim user_lastname As New SE_Object With {
-            .Execute = AddressOf ObjectUserLastname,
+            .Execute = AddressOf ExportUserSurname,
             .Name = GLS(languageSection, "Cognome"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -146,7 +146,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_lastname)
         Dim user_cf As New SE_Object With {
-            .Execute = AddressOf ObjectUserCF,
+            .Execute = AddressOf ExportUserFiscalCode,
             .Name = GLS(languageSection, "CF"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -156,7 +156,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_cf)
         Dim user_qualifica As New SE_Object With {
-            .Execute = AddressOf ObjectUserQualifica,
+            .Execute = AddressOf ExportUserSpecialty,
             .Name = GLS(languageSection, "Qualifica"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -166,7 +166,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_qualifica)
         Dim user_cod_matricola As New SE_Object With {
-            .Execute = AddressOf ObjectUserCodMatricola,
+            .Execute = AddressOf ExportUserCode,
             .Name = GLS(languageSection, "CodiceMatricola"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -176,7 +176,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_cod_matricola)
         Dim user_cod_ditta As New SE_Object With {
-            .Execute = AddressOf ObjectUserCodDitta,
+            .Execute = AddressOf ExportUserCompanyCode,
             .Name = GLS(languageSection, "CodiceDitta"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -186,7 +186,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_cod_ditta)
         Dim user_sigla_previdenziale As New SE_Object With {
-            .Execute = AddressOf ObjectUserSiglaPrev,
+            .Execute = AddressOf ExportUserTaxCode,
             .Name = GLS(languageSection, "sigla_previdenziale"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -196,7 +196,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(user_sigla_previdenziale)
         Dim user_deptname As New SE_Object With {
-            .Execute = AddressOf ObjectUserDeptName,
+            .Execute = AddressOf ExportUserDepartment,
             .Name = GLS(languageSection, "NomeReparto"),
             .DataType = ExportDataTypes.User,
             .LoopType = LoopType.User,
@@ -210,7 +210,7 @@ Partial Public Class SmartExportManager
         ' display names (Ndispositivo, Direzione, DataOra, CodLavDesc, CodLavNum, Nota), so
         ' DataType, LoopType and DelegateId are the only things that tell each pair apart.
         Dim record_dev_num As New SE_Object With {
-            .Execute = AddressOf ObjectRecordDNum,
+            .Execute = AddressOf ExportRecordDevice,
             .Name = GLS(languageSection, "Ndispositivo"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -222,7 +222,7 @@ Partial Public Class SmartExportManager
         ' Direzione is flagged TSRecordRules rather than LengthRules, so it takes rule 5 in place
         ' of the length rule.
         Dim record_mng_direzione As New SE_Object With {
-            .Execute = AddressOf ObjectRecordDirection,
+            .Execute = AddressOf ExportCorrectionAction,
             .Name = GLS(languageSection, "Direzione"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -234,7 +234,7 @@ Partial Public Class SmartExportManager
         ' This field is flagged DateTimeRules, so it takes rule 3, whose default pattern follows
         ' the culture read at init.
         Dim record_mng_dataora As New SE_Object With {
-            .Execute = AddressOf ObjectRecordDate,
+            .Execute = AddressOf ExportCorrectionTime,
             .Name = GLS(languageSection, "DataOra"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -244,7 +244,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_mng_dataora)
         Dim record_mng_wc_desc As New SE_Object With {
-            .Execute = AddressOf ObjectRecordWCDesc,
+            .Execute = AddressOf ExportWorkCodeDesc,
             .Name = GLS(languageSection, "CodLavDesc"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -254,7 +254,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_mng_wc_desc)
         Dim record_mng_wc_num As New SE_Object With {
-            .Execute = AddressOf ObjectRecordWCNum,
+            .Execute = AddressOf ExportWorkCodeNumber,
             .Name = GLS(languageSection, "CodLavNum"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -264,7 +264,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_mng_wc_num)
         Dim record_mng_cal_note As New SE_Object With {
-            .Execute = AddressOf ObjectRecordWCNote,
+            .Execute = AddressOf ExportRecordNote,
             .Name = GLS(languageSection, "Nota"),
             .DataType = ExportDataTypes.CalcRecords,
             .LoopType = LoopType.CalcRecords,
@@ -277,7 +277,7 @@ Partial Public Class SmartExportManager
         ' Source-record fields mirror the calculated block above, with DataType and LoopType set
         ' to Record. Each keeps its own DelegateId and Execute method.
         Dim record_src_device_num As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcDNum,
+            .Execute = AddressOf RecordDeviceNumber,
             .Name = GLS(languageSection, "Ndispositivo"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -287,7 +287,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_src_device_num)
         Dim record_src_direzione As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcDirection,
+            .Execute = AddressOf RecordLogAction,
             .Name = GLS(languageSection, "Direzione"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -297,7 +297,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_src_direzione)
         Dim record_src_dataora As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcDate,
+            .Execute = AddressOf RecordLogTime,
             .Name = GLS(languageSection, "DataOra"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -307,7 +307,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_src_dataora)
         Dim record_src_wc_desc As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcWCDesc,
+            .Execute = AddressOf RecordWorkCodeTitle,
             .Name = GLS(languageSection, "CodLavDesc"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -317,7 +317,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_src_wc_desc)
         Dim record_src_wc_num As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcWCNum,
+            .Execute = AddressOf RecordWorkCodeNumber,
             .Name = GLS(languageSection, "CodLavNum"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -327,7 +327,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(record_src_wc_num)
         Dim record_src_cal_note As New SE_Object With {
-            .Execute = AddressOf ObjectRecordSrcWCNote,
+            .Execute = AddressOf RecordLogNote,
             .Name = GLS(languageSection, "Nota"),
             .DataType = ExportDataTypes.Record,
             .LoopType = LoopType.Record,
@@ -342,7 +342,7 @@ Partial Public Class SmartExportManager
         ' Empty flag. They receive only rules whose Filter shares a bit with Empty, and none at
         ' all if Empty has no bits set.
         Dim common_LF As New SE_Object With {
-            .Execute = AddressOf ObjectCommonLineFeed,
+            .Execute = AddressOf LineFeed,
             .Name = GLS(languageSection, "LF"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -352,7 +352,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_LF)
         Dim common_CR As New SE_Object With {
-            .Execute = AddressOf ObjectCommonCR,
+            .Execute = AddressOf CarriageReturn,
             .Name = GLS(languageSection, "CR"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -362,7 +362,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_CR)
         Dim common_CRLF As New SE_Object With {
-            .Execute = AddressOf ObjectCommonCRLF,
+            .Execute = AddressOf NewLine,
             .Name = GLS(languageSection, "NuovaRiga"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -372,7 +372,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_CRLF)
         Dim common_today As New SE_Object With {
-            .Execute = AddressOf ObjectCommonToday,
+            .Execute = AddressOf CurrentDateTime,
             .Name = GLS(languageSection, "TodayDate"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -384,7 +384,7 @@ Partial Public Class SmartExportManager
         ' Period start and end are the only objects in this method given SemPerant = Me, a
         ' reference back to this manager. Other objects built here carry no such link.
         Dim common_export_date_start As New SE_Object With {
-            .Execute = AddressOf ObjectCommonExportPeriodStart,
+            .Execute = AddressOf ParentDateStart,
             .Name = GLS(languageSection, "InizioPeriodo"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -395,7 +395,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_export_date_start)
         Dim common_export_date_end As New SE_Object With {
-            .Execute = AddressOf ObjectCommonExportPeriodEnd,
+            .Execute = AddressOf ParentDateEnd,
             .Name = GLS(languageSection, "FinePeriodo"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -408,7 +408,7 @@ Partial Public Class SmartExportManager
         ' Repeated text holds its own values on the object instead of on a rule: a text defaulting
         ' to "" and a repeat count typed Integer defaulting to 0.
         Dim common_text_repeated As New SE_Object With {
-            .Execute = AddressOf ObjectCommonStringRepated,
+            .Execute = AddressOf RepeatText,
             .Name = GLS(languageSection, "TestoRipetuto"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -421,7 +421,7 @@ Partial Public Class SmartExportManager
         InternalObject_List.Add(common_text_repeated)
         ' Inserted text has the same text value as repeated text but no repeat count.
         Dim common_text_insert As New SE_Object With {
-            .Execute = AddressOf ObjectCommonStringInsert,
+            .Execute = AddressOf FixedText,
             .Name = GLS(languageSection, "InserisciTesto"),
             .DataType = ExportDataTypes.Custom,
             .LoopType = LoopType.Custom,
@@ -434,7 +434,7 @@ Partial Public Class SmartExportManager
         ' The counter and memo objects use DataType Static with LoopType Custom. They stay outside
         ' the data loops yet still take the length rules.
         Dim common_cnt_static_inc As New SE_Object With {
-            .Execute = AddressOf ObjectCommonCounterStaticIncrement,
+            .Execute = AddressOf IncrementCounter,
             .Name = GLS(languageSection, "IncConStatico"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -444,7 +444,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_cnt_static_inc)
         Dim common_cnt_static_res As New SE_Object With {
-            .Execute = AddressOf ObjectCommonCounterStaticReset,
+            .Execute = AddressOf ResetCounter,
             .Name = GLS(languageSection, "ResetContStatico"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -454,7 +454,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_cnt_static_res)
         Dim common_cnt_static_prnt As New SE_Object With {
-            .Execute = AddressOf ObjectCommonCounterStaticPrint,
+            .Execute = AddressOf CounterValue,
             .Name = GLS(languageSection, "ScriviConStatico"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -466,7 +466,7 @@ Partial Public Class SmartExportManager
         ' Memo1 to Memo9 are built the same way and differ only in Name, Execute and DelegateId.
         ' Each slot is tied to its own delegate id.
         Dim common_memo1 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoOne,
+            .Execute = AddressOf ExecuteSumObject1,
             .Name = GLS(languageSection, "Memo1"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -476,7 +476,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo1)
         Dim common_memo2 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoTwo,
+            .Execute = AddressOf ExecuteSumObject2,
             .Name = GLS(languageSection, "Memo2"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -486,7 +486,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo2)
         Dim common_memo3 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoThree,
+            .Execute = AddressOf ExecuteSumObject3,
             .Name = GLS(languageSection, "Memo3"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -496,7 +496,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo3)
         Dim common_memo4 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoFour,
+            .Execute = AddressOf ExecuteSumObject4,
             .Name = GLS(languageSection, "Memo4"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -506,7 +506,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo4)
         Dim common_memo5 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoFive,
+            .Execute = AddressOf ExecuteSumObject5,
             .Name = GLS(languageSection, "Memo5"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -516,7 +516,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo5)
         Dim common_memo6 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoSix,
+            .Execute = AddressOf ExecuteSumObject6,
             .Name = GLS(languageSection, "Memo6"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -526,7 +526,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo6)
         Dim common_memo7 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoSeven,
+            .Execute = AddressOf ExecuteSumObject7,
             .Name = GLS(languageSection, "Memo7"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -536,7 +536,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo7)
         Dim common_memo8 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoEight,
+            .Execute = AddressOf ExecuteSumObject8,
             .Name = GLS(languageSection, "Memo8"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -546,7 +546,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(common_memo8)
         Dim common_memo9 As New SE_Object With {
-            .Execute = AddressOf ObjectCommonMemoNine,
+            .Execute = AddressOf ExecuteSumObject9,
             .Name = GLS(languageSection, "Memo9"),
             .DataType = ExportDataTypes.Static,
             .LoopType = LoopType.Custom,
@@ -560,7 +560,7 @@ Partial Public Class SmartExportManager
         ' so it fits inside any data loop. DataType AllLoops marks it as the one object shared
         ' across loops.
         Dim loop_contatore As New SE_Object With {
-           .Execute = AddressOf ObjectLoop,
+           .Execute = AddressOf LoopPosition,
            .Name = GLS(languageSection, "ConCiclo"),
            .DataType = ExportDataTypes.AllLoops,
            .LoopType = LoopType.Day Or LoopType.Record Or LoopType.User Or LoopType.Calander Or LoopType.AbsenceDay Or
@@ -572,7 +572,7 @@ Partial Public Class SmartExportManager
         InternalObject_List.Add(loop_contatore)
         ' Day loop fields: the printed day takes date rules, while the weekday takes length rules.
         Dim loop_day_printday As New SE_Object With {
-            .Execute = AddressOf ObjectLoopDayPeriodForEach,
+            .Execute = AddressOf DayDate,
             .Name = GLS(languageSection, "StampaGiorno"),
             .DataType = ExportDataTypes.Period,
             .LoopType = LoopType.Day,
@@ -582,7 +582,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_day_printday)
         Dim loop_day_dayofweek As New SE_Object With {
-           .Execute = AddressOf ObjectLoopDayOfWeek,
+           .Execute = AddressOf DayOfWeekNumber,
             .Name = GLS(languageSection, "WeekDay"),
             .DataType = ExportDataTypes.Period,
             .LoopType = LoopType.Day,
@@ -595,7 +595,7 @@ Partial Public Class SmartExportManager
         ' CalcCalendar fields hold one value per scheduled day. Time amounts take TimeRules, and
         ' the schedule code (SiglaOrario) takes length rules.
         Dim loop_calcal_dayplan_time As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayPlanTime,
+            .Execute = AddressOf DayCalendarTime,
             .Name = GLS(languageSection, "OrdPrevisto"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -605,7 +605,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_dayplan_time)
         Dim loop_calcal_daycal_name As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayCalName,
+            .Execute = AddressOf DayTimeTableName,
             .Name = GLS(languageSection, "SiglaOrario"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -615,7 +615,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_daycal_name)
         Dim loop_calcal_day_mng_period_ord As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodOrd,
+            .Execute = AddressOf DayOrdinaryTotal,
             .Name = GLS(languageSection, "Ordinario"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -625,7 +625,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_ord)
         Dim loop_calcal_day_mng_period_ord_day As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodOrdDay,
+            .Execute = AddressOf DayOrdinaryDay,
             .Name = GLS(languageSection, "OrdGiorno"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -635,7 +635,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_ord_day)
         Dim loop_calcal_day_mng_period_ord_night As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodOrdNight,
+            .Execute = AddressOf DayOrdinaryNight,
             .Name = GLS(languageSection, "OrdNotte"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -645,7 +645,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_ord_night)
         Dim loop_calcal_day_mng_period_str As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodStr,
+            .Execute = AddressOf DayOvertimeTotal,
             .Name = GLS(languageSection, "Stra"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -655,7 +655,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_str)
         Dim loop_calcal_day_mng_period_str_day As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodStrDay,
+            .Execute = AddressOf DayOvertimeDay,
             .Name = GLS(languageSection, "StraGiorno"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -665,7 +665,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_str_day)
         Dim loop_calcal_day_mng_period_str_night As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngPeriodStrNight,
+            .Execute = AddressOf DayOvertimeNight,
             .Name = GLS(languageSection, "StraNotte"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -675,7 +675,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_calcal_day_mng_period_str_night)
         Dim loop_calcal_day_mng_period_servizio As New SE_Object With {
-             .Execute = AddressOf ObjectCalcalDayMngPeriodServizio,
+             .Execute = AddressOf DayServiceTotal,
             .Name = GLS(languageSection, "Servizio"),
              .DataType = ExportDataTypes.CalcCalendar,
              .LoopType = LoopType.CalcCalendar,
@@ -685,7 +685,7 @@ Partial Public Class SmartExportManager
          }
         InternalObject_List.Add(loop_calcal_day_mng_period_servizio)
         Dim loop_calcal_absences_giust As New SE_Object With {
-              .Execute = AddressOf ObjectCalcalAbsencesGiust,
+              .Execute = AddressOf DayAbsenceG,
             .Name = GLS(languageSection, "AssenzeG"),
               .DataType = ExportDataTypes.CalcCalendar,
               .LoopType = LoopType.CalcCalendar,
@@ -695,7 +695,7 @@ Partial Public Class SmartExportManager
           }
         InternalObject_List.Add(loop_calcal_absences_giust)
         Dim loop_calcal_absences_ingiust As New SE_Object With {
-               .Execute = AddressOf ObjectCalcalAbsencesIngiust,
+               .Execute = AddressOf DayAbsenceNG,
                 .Name = GLS(languageSection, "AssenzeNG"),
                .DataType = ExportDataTypes.CalcCalendar,
                .LoopType = LoopType.CalcCalendar,
@@ -707,7 +707,7 @@ Partial Public Class SmartExportManager
         ' The Flags line comes before DataType here. Initializer order does not matter, since each
         ' property is set independently.
         Dim loop_calcal_extra_day_soglia As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalExtraDaySoglia,
+           .Execute = AddressOf DayDiscardedOvertimeDay,
             .Name = GLS(languageSection, "StraExtraGiorno"),
            .Flags = RuleFilterFlag.TimeRules,
            .DataType = ExportDataTypes.CalcCalendar,
@@ -717,7 +717,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_extra_day_soglia)
         Dim loop_calcal_extra_night_soglia As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalExtraNightSoglia,
+           .Execute = AddressOf DayDiscardedOvertimeNight,
             .Name = GLS(languageSection, "StraExtraNotte"),
            .DataType = ExportDataTypes.CalcCalendar,
            .LoopType = LoopType.CalcCalendar,
@@ -731,7 +731,7 @@ Partial Public Class SmartExportManager
         ' Hour totals take time rules. Day counts (TotGiorOrd, TotGiorStra, TotGiorSer) take
         ' length rules.
         Dim loop_calcal_day_mng_tot_ord As New SE_Object With {
-             .Execute = AddressOf ObjectCalcalDayMngTotOrd,
+             .Execute = AddressOf PeriodOrdinaryTotal,
              .Name = GLS(languageSection, "TotOrd"),
              .DataType = ExportDataTypes.CalcCalendar,
              .LoopType = LoopType.CalcCalendar,
@@ -742,7 +742,7 @@ Partial Public Class SmartExportManager
          }
         InternalObject_List.Add(loop_calcal_day_mng_tot_ord)
         Dim loop_calcal_day_mng_tot_ord_settimana As New SE_Object With {
-            .Execute = AddressOf ObjectCalcalDayMngTotOrdSett,
+            .Execute = AddressOf WeekOrdinaryTotal,
             .Name = GLS(languageSection, "TotOrdSett"),
             .DataType = ExportDataTypes.CalcCalendar,
             .LoopType = LoopType.CalcCalendar,
@@ -753,7 +753,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_day_mng_tot_ord_settimana)
         Dim loop_calcal_day_mng_tot_ord_giorni As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalDayMngTotOrdDays,
+           .Execute = AddressOf PeriodOrdinaryDays,
             .Name = GLS(languageSection, "TotGiorOrd"),
            .DataType = ExportDataTypes.CalcCalendar,
            .LoopType = LoopType.CalcCalendar,
@@ -764,7 +764,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_day_mng_tot_ord_giorni)
         Dim loop_calcal_day_mng_tot_str As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalDayMngTotStr,
+           .Execute = AddressOf PeriodOvertimeTotal,
             .Name = GLS(languageSection, "TotStra"),
            .DataType = ExportDataTypes.CalcCalendar,
            .LoopType = LoopType.CalcCalendar,
@@ -775,7 +775,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_day_mng_tot_str)
         Dim loop_calcal_day_mng_tot_str_settimana As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalDayMngTotStrSett,
+           .Execute = AddressOf WeekOvertimeTotal,
             .Name = GLS(languageSection, "TotStraSett"),
            .DataType = ExportDataTypes.CalcCalendar,
            .LoopType = LoopType.CalcCalendar,
@@ -786,7 +786,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_day_mng_tot_str_settimana)
         Dim loop_calcal_day_mng_tot_str_giorni As New SE_Object With {
-           .Execute = AddressOf ObjectCalcalDayMngTotStrDays,
+           .Execute = AddressOf PeriodOvertimeDays,
             .Name = GLS(languageSection, "TotGiorStra"),
            .DataType = ExportDataTypes.CalcCalendar,
            .LoopType = LoopType.CalcCalendar,
@@ -797,7 +797,7 @@ Partial Public Class SmartExportManager
        }
         InternalObject_List.Add(loop_calcal_day_mng_tot_str_giorni)
         Dim loop_calcal_day_mng_tot_servizio_giorni As New SE_Object With {
-             .Execute = AddressOf ObjectCalcalDayMngTotSerDays,
+             .Execute = AddressOf PeriodServiceDays,
                 .Name = GLS(languageSection, "TotGiorSer"),
              .DataType = ExportDataTypes.CalcCalendar,
              .LoopType = LoopType.CalcCalendar,
@@ -811,7 +811,7 @@ Partial Public Class SmartExportManager
         ' AbsenceDay fields: the absence code, title and whole-day marker take length rules, and
         ' the hours take time rules.
         Dim loop_absday_siglaAssenza As New SE_Object With {
-              .Execute = AddressOf ObjectAbsenceDaySigla,
+              .Execute = AddressOf ExceptionCode,
                 .Name = GLS(languageSection, "SiglaAssenza"),
               .DataType = ExportDataTypes.AbsenceDay,
               .LoopType = LoopType.AbsenceDay,
@@ -821,7 +821,7 @@ Partial Public Class SmartExportManager
           }
         InternalObject_List.Add(loop_absday_siglaAssenza)
         Dim loop_absday_OreAssenza As New SE_Object With {
-            .Execute = AddressOf ObjectAbsenceDayOre,
+            .Execute = AddressOf ExceptionLength,
                 .Name = GLS(languageSection, "OreAssenza"),
             .DataType = ExportDataTypes.AbsenceDay,
             .LoopType = LoopType.AbsenceDay,
@@ -831,7 +831,7 @@ Partial Public Class SmartExportManager
         }
         InternalObject_List.Add(loop_absday_OreAssenza)
         Dim loop_absday_titoloAssenza As New SE_Object With {
-             .Execute = AddressOf ObjectAbsenceDayTitolo,
+             .Execute = AddressOf ExceptionReason,
                 .Name = GLS(languageSection, "TitoloAssenza"),
              .DataType = ExportDataTypes.AbsenceDay,
              .LoopType = LoopType.AbsenceDay,
@@ -841,7 +841,7 @@ Partial Public Class SmartExportManager
          }
         InternalObject_List.Add(loop_absday_titoloAssenza)
         Dim loop_absday_IsAutogiustificato As New SE_Object With {
-          .Execute = AddressOf ObjectAbsenceDayIsAutogiustificato,
+          .Execute = AddressOf ExceptionType,
                 .Name = GLS(languageSection, "AssenzaGiorIntero"),
           .DataType = ExportDataTypes.AbsenceDay,
           .LoopType = LoopType.AbsenceDay,
@@ -854,7 +854,7 @@ Partial Public Class SmartExportManager
         ' AbsencePeriod fields: start and end take date rules, the hour total takes time rules,
         ' and the day count, code, title and whole-day marker take length rules.
         Dim loop_absper_inizioAssenza As New SE_Object With {
-                .Execute = AddressOf ObjectAbsencePeriodInizio,
+                .Execute = AddressOf ExceptionDayStart,
                 .Name = GLS(languageSection, "InizioPerAssenza"),
                 .DataType = ExportDataTypes.AbsencePeriod,
                 .LoopType = LoopType.AbsencePeriod,
@@ -864,7 +864,7 @@ Partial Public Class SmartExportManager
             }
         InternalObject_List.Add(loop_absper_inizioAssenza)
         Dim loop_absper_fineAssenza As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodFine,
+                  .Execute = AddressOf ExceptionDayEnd,
                   .Name = GLS(languageSection, "FinePerAssenza"),
                   .DataType = ExportDataTypes.AbsencePeriod,
                   .LoopType = LoopType.AbsencePeriod,
@@ -874,7 +874,7 @@ Partial Public Class SmartExportManager
               }
         InternalObject_List.Add(loop_absper_fineAssenza)
         Dim loop_absper_nGiorniAssenza As New SE_Object With {
-                   .Execute = AddressOf ObjectAbsencePeriodNGiorni,
+                   .Execute = AddressOf GetAbsenceDays,
                    .Name = GLS(languageSection, "NumDiGiorni"),
                    .DataType = ExportDataTypes.AbsencePeriod,
                    .LoopType = LoopType.AbsencePeriod,
@@ -884,7 +884,7 @@ Partial Public Class SmartExportManager
                }
         InternalObject_List.Add(loop_absper_nGiorniAssenza)
         Dim loop_absper_SiglaAssenza As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodSigla,
+                  .Execute = AddressOf GetAbsenceCode,
                   .Name = GLS(languageSection, "SiglaAssenza"),
                   .DataType = ExportDataTypes.AbsencePeriod,
                   .LoopType = LoopType.AbsencePeriod,
@@ -894,7 +894,7 @@ Partial Public Class SmartExportManager
               }
         InternalObject_List.Add(loop_absper_SiglaAssenza)
         Dim loop_absper_titoloAssenza As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodTitolo,
+                  .Execute = AddressOf GetAbsenceReason,
                   .Name = GLS(languageSection, "TitoloAssenza"),
                   .DataType = ExportDataTypes.AbsencePeriod,
                   .LoopType = LoopType.AbsencePeriod,
@@ -904,7 +904,7 @@ Partial Public Class SmartExportManager
               }
         InternalObject_List.Add(loop_absper_titoloAssenza)
         Dim loop_absper_ore As New SE_Object With {
-                .Execute = AddressOf ObjectAbsencePeriodOre,
+                .Execute = AddressOf GetAbsenceMinutes,
                 .Name = GLS(languageSection, "AssenzaTotOre"),
                 .DataType = ExportDataTypes.AbsencePeriod,
                 .LoopType = LoopType.AbsencePeriod,
@@ -914,7 +914,7 @@ Partial Public Class SmartExportManager
             }
         InternalObject_List.Add(loop_absper_ore)
         Dim loop_absper_AssGiorni As New SE_Object With {
-                .Execute = AddressOf ObjectAbsencePeriodIntero,
+                .Execute = AddressOf GetAbsenceHasTime,
                 .Name = GLS(languageSection, "AssenzaGiorIntero"),
             .DataType = ExportDataTypes.AbsencePeriod,
             .LoopType = LoopType.AbsencePeriod,
@@ -928,7 +928,7 @@ Partial Public Class SmartExportManager
         ' AssenzaTotOre. They differ from the period fields only by DataType, LoopType and
         ' DelegateId.
         Dim loop_absper_group_ngiorni As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodGroupDayCount,
+                  .Execute = AddressOf GetGroupDays,
                   .Name = GLS(languageSection, "NumDiGiorni"),
                   .DataType = ExportDataTypes.AbsencePeriodGroup,
                   .LoopType = LoopType.AbsencePeriodGroup,
@@ -938,7 +938,7 @@ Partial Public Class SmartExportManager
               }
         InternalObject_List.Add(loop_absper_group_ngiorni)
         Dim loop_absper_gruop_sigla As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodGroupSigla,
+                  .Execute = AddressOf GetGroupCode,
                   .Name = GLS(languageSection, "SiglaAssenza"),
                   .DataType = ExportDataTypes.AbsencePeriodGroup,
                   .LoopType = LoopType.AbsencePeriodGroup,
@@ -950,7 +950,7 @@ Partial Public Class SmartExportManager
         ' This is the only object in this method created with Enabled = False. It is still added
         ' to InternalObject_List.
         Dim loop_absper_gruop_TitoloAss As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodGroupTitolo,
+                  .Execute = AddressOf GetGroupReason,
                   .Name = GLS(languageSection, "TitoloAssenza"),
                   .DataType = ExportDataTypes.AbsencePeriodGroup,
                   .LoopType = LoopType.AbsencePeriodGroup,
@@ -961,7 +961,7 @@ Partial Public Class SmartExportManager
               }
         InternalObject_List.Add(loop_absper_gruop_TitoloAss)
         Dim loop_absper_group_ore As New SE_Object With {
-                  .Execute = AddressOf ObjectAbsencePeriodGroupOre,
+                  .Execute = AddressOf GetGroupMinutes,
                   .Name = GLS(languageSection, "AssenzaTotOre"),
                   .DataType = ExportDataTypes.AbsencePeriodGroup,
                   .LoopType = LoopType.AbsencePeriodGroup,
@@ -1007,7 +1007,7 @@ Partial Public Class SmartExportManager
         ' LinkGetter holds this same Dictionary instance, not a copy.
         LinkGetter = LinkDico
 
-        Dim DevNew As CMSql.ConnectionHandler = ToolKit.mysql.NewCN(False)
+        Dim DevNew As Devart.Data.MySql.MySqlConnection = ToolKit.mysql.NewCN(False)
 
         ' Query keys are strings made by joining LoopType member names in loop order. For example,
         ' LoopType.User.ToString & LoopType.AbsencePeriod.ToString gives "UserAbsencePeriod".

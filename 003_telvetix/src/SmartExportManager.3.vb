@@ -47,11 +47,13 @@ Partial Public Class SmartExportManager
         Dim Key As String = ""
         ExpCounter += 1
         Key = ""
-        ' The key joins each loop type's delegate Key with a trailing "|", in list order, so keys
-        ' A and B give "A|B|" and B then A gives a different key. A combination not registered in
-        ' FilterDelegates throws from Dictionary.Item.
-        FilterType.ForEach(Sub(o) Key &= FilterDelegates.Item(o).Key & "|")
-        Return FilterDelegates.Item(Key).Invoke(Users, FilterBy, SeLoop)
+        ' The key joins the loop type names in list order, as Init registers them, so User then
+        ' Day gives "UserDay" and Day then User "DayUser". A chain with no entry in
+        ' FilterDelegates takes the source of the loop's own kind.
+        FilterType.ForEach(Sub(o) Key &= o.ToString)
+        If SeLoop.SemPerant Is Nothing Then SeLoop.SemPerant = Me
+        If FilterDelegates.ContainsKey(Key) Then Return FilterDelegates.Item(Key).Invoke(Users, FilterBy, SeLoop)
+        Return FilterByLoopType(Users, FilterBy, SeLoop)
     End Function
 
     ''' <summary>

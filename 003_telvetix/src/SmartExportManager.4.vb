@@ -276,28 +276,34 @@ Partial Public Class SmartExportManager
                 End If
                 ' Each pass rebuilds the name from the current FN, so suffixes stack. If out.csv
                 ' and out(1).csv exist, the result is out(1)(2).csv, not out(2).csv. The loop runs
-                ' on the UI thread through MainForm.Invoke.
+                ' on the UI thread through MainForm.Invoke; a run without a form (a schedule) runs
+                ' it here.
                 If ExportFileSettings.RenameFileAtWrite = True Then
                     'Nessuno deve toccare il file mentre lo rinomino
-                    MainForm.Invoke(Sub()
-                                        Dim Conta As Integer = 0
-                                        Do While System.IO.File.Exists(FN)
-                                            Conta += 1
-                                            FN = IO.Path.Combine(IO.Path.GetDirectoryName(FN), IO.Path.GetFileNameWithoutExtension(FN) & "(" & Conta.ToString & ")" & System.IO.Path.GetExtension(FN))
-                                        Loop
-                                    End Sub)
+                    Dim Rename As Action = Sub()
+                                               Dim Conta As Integer = 0
+                                               Do While System.IO.File.Exists(FN)
+                                                   Conta += 1
+                                                   FN = IO.Path.Combine(IO.Path.GetDirectoryName(FN), IO.Path.GetFileNameWithoutExtension(FN) & "(" & Conta.ToString & ")" & System.IO.Path.GetExtension(FN))
+                                               Loop
+                                           End Sub
+                    If MainForm IsNot Nothing AndAlso MainForm.IsHandleCreated Then
+                        MainForm.Invoke(Rename)
+                    Else
+                        Rename()
+                    End If
                 End If
-                ' For an existing file, Increment appends and Replace overwrites. Any other
+                ' For an existing file, Increment appends and Overwrite overwrites. Any other
                 ' FileAction writes nothing. After a rename the name is always new, so the file is
-                ' written fresh.
+                ' written fresh. The text is written in the chosen encoding.
                 If System.IO.File.Exists(FN) Then
                     If ExportFileSettings.FileAction = FileActions.Increment Then
-                        System.IO.File.AppendAllText(FN, Enc.GetString(System.Text.Encoding.Convert(System.Text.Encoding.Default, Enc, System.Text.Encoding.Default.GetBytes(ExportSb.ToString))))
-                    ElseIf ExportFileSettings.FileAction = FileActions.Replace Then
-                        System.IO.File.WriteAllText(FN, Enc.GetString(System.Text.Encoding.Convert(System.Text.Encoding.Default, Enc, System.Text.Encoding.Default.GetBytes(ExportSb.ToString))))
+                        System.IO.File.AppendAllText(FN, ExportSb.ToString, Enc)
+                    ElseIf ExportFileSettings.FileAction = FileActions.Overwrite Then
+                        System.IO.File.WriteAllText(FN, ExportSb.ToString, Enc)
                     End If
                 Else
-                    System.IO.File.WriteAllText(FN, Enc.GetString(System.Text.Encoding.Convert(System.Text.Encoding.Default, Enc, System.Text.Encoding.Default.GetBytes(ExportSb.ToString))))
+                    System.IO.File.WriteAllText(FN, ExportSb.ToString, Enc)
                 End If
             Catch ex As Exception
                 ' A write failure reports Failed and returns, so the success event is not raised
@@ -381,12 +387,12 @@ Partial Public Class SmartExportManager
         End If
     End Function
     ''' <summary>
-    ''' Parent is the selected container, but LoopParent is the nearest loop above it, not the
-    ''' selected container itself.
+    ''' Parent is the selected container, and LoopParent the nearest loop enclosing the new one:
+    ''' the selected container when it is a loop, otherwise the nearest loop above it.
     ''' </summary>
     Private Function createNewLoop(Type As LoopType) As SE_Loop
         Dim NewSeoLoop As New SE_Loop With {
-            .LoopParent = FindLastLoop(SelectedLoop),
+            .LoopParent = If(TypeOf SelectedLoop Is SE_Loop, CType(SelectedLoop, SE_Loop), FindLastLoop(SelectedLoop)),
             .Parent = SelectedLoop,
             .DataType = Type,
             .SemPerant = Me
@@ -501,9 +507,10 @@ Partial Public Class SmartExportManager
         Using MV_CN As MySqlConnection = mysql.NewCN(True)
             Dim DTree = New DepartmentTree(MV_CN)
             ' FillTree works on the DeepClone result, not on the caller's Selection. A department
-            ' fills toward the top, a single user toward the bottom.
-            Selection = DeepClone(Selection)
-            DTree.FillTree(Selection, If(Selection.type = UserDeptType.Department, FillDirection.Top, FillDirection.Bottom))
+            ' fills downwards with the departments below it, a single user upwards to its
+            ' department.
+            Selection = ToolKit.DeepClone(Selection)
+            DTree.FillTree(Selection, If(Selection.type = UserDeptType.Department, FillDirection.Downwards, FillDirection.Upwards))
             DTree.FillRules()
             ' The same calculated bounds are used for records, calendars, absences and every user
             ' object.
@@ -520,7 +527,7 @@ Partial Public Class SmartExportManager
             For Each U As telvetix.TS_User In USL
                 ' One task per user runs in parallel, and all tasks share DTree, GU and CE.
                 TaskList.Add(Task.Run(Function()
-                                          Dim SU As SmartExportUser = SmartExportUser.BuildSmartObjectFromUser(U, DTree, GU(U), DateStart, DateEnd, CE)
+                                          Dim SU As SmartExportUser = SmartExportUser.BuildSmartObjectFromUser(U, DTree, If(GU.ContainsKey(U.idUser), GU(U.idUser), New List(Of TS_Record)), DateStart, DateEnd, CE)
                                           Return SU
                                       End Function))
             Next

@@ -28,7 +28,7 @@ Partial Public Class SmartExportManager
             Dim TreeDept = New DepartmentTree(cn)
             ' FillTree works on a copy, so the caller's selection object is left as it was.
             Selection = ToolKit.DeepClone(Selection)
-            TreeDept.FillTree(Selection, If(Selection.type = UserDeptType.DeptAll, FillDirection.Descendent, FillDirection.none))
+            TreeDept.FillTree(Selection, If(Selection.type = UserDeptType.DeptAll, FillDirection.Downwards, FillDirection.Upwards))
             TreeDept.FillRules()
 
             ' The calculation period may reach beyond the requested dates. Records are fetched for
@@ -196,7 +196,9 @@ Partial Public Class SmartExportManager
             LinkLevel.AddRange(GenarateFilter(Sel))
 
             For Each lt In LinkLevel
-                LinkObjects.AddRange(InternalObject_List.Where(Function(x) x.LoopType = lt))
+                ' An object fits a level when its loop kinds include it (the loop counter fits
+                ' every loop); Custom objects fit only the Custom level.
+                LinkObjects.AddRange(InternalObject_List.Where(Function(x) FitsLevel(x, lt) AndAlso Not LinkObjects.Contains(x)))
             Next
 
         End If
@@ -207,7 +209,7 @@ Partial Public Class SmartExportManager
         For Each lt In LinkLevel
             Dim CurrentTab As New TabControlDataItem With {.TabName = mdlComune.LoopTypeToString(CType(lt, LoopType))}
 
-            Dim AllObjectPerLevel = InternalObject_List.Where(Function(x) x.LoopType = lt)
+            Dim AllObjectPerLevel = InternalObject_List.Where(Function(x) FitsLevel(x, lt))
 
             ' Custom objects keep their list order, while the other levels are sorted by name.
             If lt <> LoopType.Custom Then
@@ -231,6 +233,11 @@ Partial Public Class SmartExportManager
 
         Return LinkObjects
 
+    End Function
+
+    Private Shared Function FitsLevel(Obj As SE_Object, Level As LoopType) As Boolean
+        If Level = LoopType.Custom Then Return Obj.LoopType = LoopType.Custom
+        Return (Obj.LoopType And Level) <> 0
     End Function
 
     ''' <summary>
@@ -349,7 +356,7 @@ Partial Public Class SmartExportManager
     End Function
 
     Private Shared Sub CheckTemplateTypes(JsonString As String)
-        For Each tp In JToken.Parse(JsonString).Descendants().OfType(Of JProperty)().Where(Function(p) p.Name = "$type").ToList()
+        For Each tp In JObject.Parse(JsonString).Descendants().OfType(Of JProperty)().Where(Function(p) p.Name = "$type").ToList()
             Dim typeName As String = tp.Value.ToString()
             ' Assemblies are matched only among those already loaded in the AppDomain, and
             ' throwOnError is False. A name that matches nothing gives Nothing, which

@@ -21,7 +21,7 @@ Partial Public Class SmartExportManager
             Return ApplyRules("", v.Rules, SkipSum)
         Else
             Dim r As TS_Record = o
-            Return ApplyRules(r.logAction.toInt, v.Rules, SkipSum)
+            Return ApplyRules(ToolKit.extensions.ToInt(r.logAction), v.Rules, SkipSum)
         End If
     End Function
     Private Function RecordLogTime(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
@@ -160,7 +160,7 @@ Partial Public Class SmartExportManager
         Else
             Dim r As Date = o
             ' DayOfWeek counts Sunday as 0 through Saturday as 6.
-            Return ApplyRules(r.DayOfWeek.toInt, v.Rules, SkipSum)
+            Return ApplyRules(ToolKit.extensions.ToInt(r.DayOfWeek), v.Rules, SkipSum)
         End If
     End Function
     Private Function DayCalendarTime(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
@@ -389,6 +389,33 @@ Partial Public Class SmartExportManager
         End If
 
     End Function
+    Private Function PeriodOrdinaryDays(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
+        Me.ExpCounter += 1 + v.Rules.Count
+        If o.ToString = New Object.ToString Then
+            Return ApplyRules("", v.Rules, SkipSum)
+        Else
+            ' The number of days of the period with some ordinary time, day or night.
+            Return ApplyRules(u.CalculatedDaysInPeriod.Where(Function(r) r.Ordinary_Day + r.Ordinary_Night > 0).Count, v.Rules, SkipSum)
+        End If
+    End Function
+    Private Function PeriodOvertimeDays(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
+        Me.ExpCounter += 1 + v.Rules.Count
+        If o.ToString = New Object.ToString Then
+            Return ApplyRules("", v.Rules, SkipSum)
+        Else
+            ' The number of days of the period with some overtime, day or night.
+            Return ApplyRules(u.CalculatedDaysInPeriod.Where(Function(r) r.OverTime_Day + r.Overtime_Night > 0).Count, v.Rules, SkipSum)
+        End If
+    End Function
+    Private Function PeriodServiceDays(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
+        Me.ExpCounter += 1 + v.Rules.Count
+        If o.ToString = New Object.ToString Then
+            Return ApplyRules("", v.Rules, SkipSum)
+        Else
+            ' The number of days of the period with punched service.
+            Return ApplyRules(u.CalculatedDaysInPeriod.Where(Function(r) r.ServiceTotal > 0).Count, v.Rules, SkipSum)
+        End If
+    End Function
     Private Function ExceptionCode(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
         Me.ExpCounter += 1 + v.Rules.Count
         If o.ToString = New Object.ToString Then
@@ -422,7 +449,7 @@ Partial Public Class SmartExportManager
             Return ApplyRules("", v.Rules, SkipSum)
         Else
             Dim es As mdlData.UserSchedulesExDay = o
-            Return ApplyRules(es.type.toInt, v.Rules, SkipSum)
+            Return ApplyRules(ToolKit.extensions.ToInt(es.type), v.Rules, SkipSum)
         End If
     End Function
     Private Function ExceptionDayStart(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String

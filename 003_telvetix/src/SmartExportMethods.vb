@@ -175,4 +175,58 @@ Public Module SmartExportMethods
     End Function
 #End Region
 
+#Region "Data read for the export"
+    ''' <summary>
+    ''' True when the record carries the result of a calculation (its corrections).
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function hasCorrections(Rec As TS_Record) As Boolean
+        Return Rec.Corrections IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' True when the calculation took the record out (no service, or a work code the user may not
+    ''' use), so it is left out of the export.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function hasRemove(Rec As TS_Record) As Boolean
+        Return Rec.Corrections IsNot Nothing AndAlso Rec.Corrections.CalculationState = RecordCalculationState.CalculationLocked
+    End Function
+
+    ''' <summary>
+    ''' Where the schedule was read from: every UserSchedulesEx is read from the schedule
+    ''' exceptions table.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function file_type(Schedule As mdlData.UserSchedulesEx) As String
+        Return Storage.Schedule_file_type
+    End Function
+
+    ''' <summary>
+    ''' The kind of schedule: the rows of the schedule exceptions table are absences (a code and a
+    ''' reason over whole days or a number of minutes a day).
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function schedule_type(Schedule As mdlData.UserSchedulesEx) As ScheduleType
+        Return ScheduleType.absence
+    End Function
+#End Region
+
 End Module
+
+''' <summary>
+''' Where schedules are stored.
+''' </summary>
+Public Module Storage
+    ''' <summary>
+    ''' The table of the schedule exceptions (absences of users and departments).
+    ''' </summary>
+    Public Const Schedule_file_type As String = "ts_schedules_ex"
+End Module
+
+''' <summary>
+''' Kinds of schedule.
+''' </summary>
+Public Enum ScheduleType
+    absence = 0
+End Enum

@@ -33,6 +33,7 @@ Module mdlExtensions
         Array.Reverse(chars)
         Return New String(chars)
     End Function
+    <Extension()>
     Public Function TruncLeft(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -41,6 +42,7 @@ Module mdlExtensions
         ' Substring.
         Return If(Str.Length <= Length, Str, Str.Substring(0, Length))
     End Function
+    <Extension()>
     Public Function TruncRight(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -76,6 +78,7 @@ Module mdlExtensions
     ''' it. Bounds are inclusive and compare time of day too. Ties go to the higher Priority, then
     ''' the higher Order, then the higher IdSched. Returns Nothing when none applies.
     ''' </summary>
+    <Extension()>
     Public Function GetValid(ByVal SchedulesToCheck As List(Of TS_Calendar), ByRef Giorno As DateTime) As TS_Calendar
         Dim main As TS_Calendar = Nothing
         For Each item In SchedulesToCheck
@@ -362,6 +365,7 @@ Module mdlExtensions
         ' An existing key keeps its value, and the new value is dropped.
         If Not Dic.ContainsKey(key) Then Dic.Add(key, value)
     End Sub
+    <Extension()>
     Public Function StartOfWeek(ByVal dt As DateTime, Optional ByVal WeekFirstDay As DayOfWeek = DayOfWeek.Monday) As DateTime
         ' Days back to WeekFirstDay; the added 7 keeps the operand non-negative. For a Wednesday
         ' with a Monday start, (7 + 3 - 1) Mod 7 = 2, and a Sunday gives 6. The time of day is
@@ -375,6 +379,7 @@ Module mdlExtensions
         Dim diff As Integer = 7 - dt.DayOfWeek
         Return dt.AddDays(diff).Date
     End Function
+    <Extension()>
     Public Function StartOfMonth(ByVal dt As DateTime) As DateTime
         ' The time of day is dropped.
         Return New DateTime(dt.Year, dt.Month, 1)
