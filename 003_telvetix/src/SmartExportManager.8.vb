@@ -18,6 +18,12 @@ Partial Public Class SmartExportManager
             ObjectExport_List.Add(Item)
         Next
         If FileSettings IsNot Nothing Then ExportFileSettings = FileSettings
+        ' The period is not saved with the template: until one is assigned, the loaded template
+        ' gets the current month, as a new one does.
+        If DateStart = Date.MinValue AndAlso DateEnd = Date.MinValue Then
+            DateStart = New DateTime(DateTime.Now.Year, DateTime.Now.Month, 1)
+            DateEnd = DateStart.AddMonths(1).AddDays(-1)
+        End If
     End Sub
 
 End Class

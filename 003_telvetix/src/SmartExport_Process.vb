@@ -16,6 +16,7 @@ Public Class SmartExport_Process
     Public mode As SE_mode
     Public result As FinishState = FinishState.undefined
     Private languageSection As Object
+    Private FinishedHandler As SmartExportManager.ExportFinishedEventHandler
 
     Public Sub New(_SE As SmartExportManager, _mode As SE_mode, Optional ByRef dlg As frmSmartExport_Dialog = Nothing)
         languageSection = "SmartExport"
@@ -36,10 +37,14 @@ Public Class SmartExport_Process
     Private Sub Init_Events()
         ' Records the exit state, then writes the final log fields. SaveLog opens its own
         ' connection, because with async the caller's connection is disposed once start returns.
-        AddHandler SE.ExportFinished, Sub(se, e)
-                                          result = e.ExitState
-                                          SaveLog()
-                                      End Sub
+        ' The handler takes itself off when the run ends, so a later process on the same manager
+        ' does not write this process's log row; start attaches it again for each run.
+        FinishedHandler = Sub(sender, e)
+                              RemoveHandler SE.ExportFinished, FinishedHandler
+                              result = e.ExitState
+                              SaveLog()
+                          End Sub
+        AddHandler SE.ExportFinished, FinishedHandler
         If binded_dlg IsNot Nothing Then
 
             ''per evitare troppi eventi
@@ -129,6 +134,8 @@ Public Class SmartExport_Process
         ' If the log row cannot be created, the export is not started.
         If id = 0 Then Throw New Exception(GLS(languageSection, "StartEx2"))
 
+        RemoveHandler SE.ExportFinished, FinishedHandler
+        AddHandler SE.ExportFinished, FinishedHandler
         ' With async the call returns at once, and result stays undefined until ExportFinished
         ' fires.
         If async Then
