@@ -12,9 +12,9 @@ namespace ToolKit
         /// <summary>
         /// A deep copy of obj: every object reachable through its fields is copied, once each, so
         /// shared and circular references keep their shape in the copy. Strings, primitives, enums,
-        /// delegates, types and reflection objects are immutable or behaviour and are shared, and so
-        /// are live resources (MarshalByRefObject: connections, streams, controls), which a copy
-        /// could not duplicate.
+        /// delegates, types, reflection objects, cultures and encodings are immutable or behaviour
+        /// and are shared, and so are live resources (MarshalByRefObject: connections, streams,
+        /// controls; handles and threads), which a copy could not duplicate.
         /// </summary>
         public static T DeepClone<T>(this T obj)
         {
@@ -59,7 +59,9 @@ namespace ToolKit
             {
                 foreach (FieldInfo f in t.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly))
                 {
-                    f.SetValue(copy, CloneObject(f.GetValue(source), copies));
+                    // A pointer field is an address, copied as it is.
+                    object value = f.GetValue(source);
+                    f.SetValue(copy, f.FieldType.IsPointer ? value : CloneObject(value, copies));
                 }
             }
             return copy;
@@ -85,7 +87,11 @@ namespace ToolKit
                 || type == typeof(TimeSpan) || type == typeof(DateTimeOffset) || type == typeof(Guid)
                 || typeof(Delegate).IsAssignableFrom(type) || typeof(MemberInfo).IsAssignableFrom(type)
                 || typeof(MarshalByRefObject).IsAssignableFrom(type)
-                || typeof(System.Threading.Thread).IsAssignableFrom(type);
+                || typeof(System.Runtime.ConstrainedExecution.CriticalFinalizerObject).IsAssignableFrom(type)
+                || typeof(Assembly).IsAssignableFrom(type) || typeof(Module).IsAssignableFrom(type)
+                || type == typeof(Pointer)
+                || typeof(System.Globalization.CultureInfo).IsAssignableFrom(type)
+                || typeof(System.Text.Encoding).IsAssignableFrom(type);
         }
 
         private sealed class ReferenceComparer : IEqualityComparer<object>
