@@ -33,6 +33,7 @@ Module mdlExtensions
         Array.Reverse(chars)
         Return New String(chars)
     End Function
+    <Extension()>
     Public Function TruncLeft(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -41,6 +42,7 @@ Module mdlExtensions
         ' Substring.
         Return If(Str.Length <= Length, Str, Str.Substring(0, Length))
     End Function
+    <Extension()>
     Public Function TruncRight(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -380,6 +382,7 @@ Module mdlExtensions
         Dim diff As Integer = 7 - dt.DayOfWeek
         Return dt.AddDays(diff).Date
     End Function
+    <Extension()>
     Public Function StartOfMonth(ByVal dt As DateTime) As DateTime
         ' The time of day is dropped.
         Return New DateTime(dt.Year, dt.Month, 1)
