@@ -532,7 +532,7 @@ Public Class TS_Application
 
     Public Sub SetProxy()
         Try
-            ProxyConf.ini = ""
+            ProxyConf.set_ini("")
             WriteLog("SetProxy: new valid proxy configuration saved!", False)
         Catch ex As Exception
             WriteLog(String.Format("Ex[setProxy]:{0}", ex.Message), True)

@@ -42,7 +42,7 @@ Public Class TS_Account
     ''' </summary>
     Public Sub LoadOffline()
         If System.IO.File.Exists(tsglobal.Folder.App + "acu.tsd") Then
-            Dim j = fromAES(ToolKit.common.FileRead(tsglobal.Folder.App + "acu.tsd"))
+            Dim j = APP.fromAES(ToolKit.common.FileRead(tsglobal.Folder.App + "acu.tsd"))
 
             email = mdlComune.checkXMLval("eml", j, 0, "")
             If Not EmailAddressCheck(email, False) Then
@@ -68,7 +68,7 @@ Public Class TS_Account
         Try
 
             ' No request is sent in Demo or without a valid email.
-            If Not ToolKit.common.EmailAddressCheck(email, False) Or Demo Then Exit Sub
+            If Not ToolKit.common.EmailAddressCheck(email, False) Or APP.Demo Then Exit Sub
             Dim r As New sa_request("check_account_state", Nothing)
             Dim txt As String = r.go(APP.Services.SmartAccess.http_command, APP.ProxyConf.Proxy, System.Text.Encoding.UTF8)
             Console.WriteLine("Risposta dal server: " & txt)

@@ -505,7 +505,7 @@ Public Class UpdateLog
             CType(
                 Sub()
                     Try
-                        Dim Req = New CMITech.Client.SecureReq(url, CModule.tsglobal.Iapp.ProxyConf.Proxy, Nothing, Nothing)
+                        Dim Req = New telvetix.SecureReq(url, CModule.tsglobal.Iapp.ProxyConf.Proxy, Nothing, Nothing)
                         Req.Crypt_iv = "YOUR_CRYPT_IV"
                         Req.Crypt_key = "YOUR_CRYPT_KEY"
                         Req.Receive(common.ToJson(Me, Nothing), False)

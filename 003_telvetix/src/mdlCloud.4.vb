@@ -55,7 +55,7 @@ Partial Public Module mdlCloud
                     .logMode = 6
                 }
 
-                If Not LogMe.DoesDuplicateRecordExist(cn) Then
+                If Not LogMe.DoesDuplicateRecordExist(cn, LogMe.idLog, False) Then
 
                     If Not LogMe.SQLInsert(cn, False) Then Return False
 

@@ -28,24 +28,64 @@ Module mdlDeviceConnections
     Public BgConnConnected As Boolean = False
     Public ReturnVal As Integer
     Public ClockSync As Boolean = True
+    ''' <summary>
+    ''' The background connection to myDevice: Conn_Avvia starts it, bgConnect_DoWork keeps the
+    ''' device connected and reports progress, bgConnect_RunWorkerCompleted disconnects it.
+    ''' </summary>
+    Public bgConnect As BackgroundWorker = NewBgConnect()
+    ''' <summary>
+    ''' Set by ScaricaRegistrazioni for the views: the users list is to be reloaded from this
+    ''' position when it is 0 or more (-1: nothing to reload)...
+    ''' </summary>
+    Public refreshUtenti As Integer = -1
+    ''' <summary>
+    ''' ...and the presence state is to be reloaded when new records were written.
+    ''' </summary>
+    Public refreshStato As Boolean = False
+
+    Private Function NewBgConnect() As BackgroundWorker
+        Dim bg As New BackgroundWorker
+        AddHandler bg.DoWork, AddressOf bgConnect_DoWork
+        AddHandler bg.RunWorkerCompleted, AddressOf bgConnect_RunWorkerCompleted
+        Return bg
+    End Function
+
+    ''' <summary>
+    ''' The devices of ts_devices that have a driver, in idDevice order; disabled ones only with
+    ''' IncludeDisabled. A device whose type has no driver is left out.
+    ''' </summary>
+    Public Function GetDevices(cn As MySqlConnection, IncludeDisabled As Boolean) As List(Of IA_Device)
+        Dim lista As New List(Of IA_Device)
+        Dim dt As DataTable = FillDT("SELECT * FROM ts_devices WHERE Enabled = 1 OR @all = 1 ORDER BY idDevice", cn, IncludeDisabled)
+        For Each dr As DataRow In dt.Rows
+            Try
+                Dim d As IA_Device = TS_Device.FromDR(dr)
+                If d IsNot Nothing Then lista.Add(d)
+            Catch ex As NotImplementedException
+                WriteLog(String.Format("GetDevices: device {0} of type {1} has no driver", dr("idDevice"), dr("devType")), False)
+            End Try
+        Next
+        dt.Dispose()
+        Return lista
+    End Function
     Public Sub bgw_WriteConnect(ByVal device As IA_Device)
-        device.EReportStatus(DeviceStatusReport.Connecting, Nothing)
+        device.EReportStatus(DeviceStatusReport.Connecting, CStr(Nothing))
     End Sub
     Public Sub bgw_WriteDisconnecting(ByVal device As IA_Device)
-        device.EReportStatus(DeviceStatusReport.Disconnecting, Nothing)
+        device.EReportStatus(DeviceStatusReport.Disconnecting, CStr(Nothing))
     End Sub
     Public Sub bgw_WriteResult(ByVal device As IA_Device, ByVal _state As bgw_result)
         Select Case _state
             Case bgw_result.work_completed
-                device.EReportStatus(DeviceStatusReport.BgThreadEnded, Nothing)
+                device.EReportStatus(DeviceStatusReport.BgThreadEnded, CStr(Nothing))
             Case bgw_result.quit_loop
-                device.EReportStatus(DeviceStatusReport.ManualDisconnect, Nothing)
+                device.EReportStatus(DeviceStatusReport.ManualDisconnect, CStr(Nothing))
             Case bgw_result.error_
-                device.EReportStatus(DeviceStatusReport.Errore, Nothing)
+                device.EReportStatus(DeviceStatusReport.Errore, CStr(Nothing))
             Case bgw_result.resetting
-                device.EReportStatus(DeviceStatusReport.Resetting, Nothing)
+                device.EReportStatus(DeviceStatusReport.Resetting, CStr(Nothing))
             Case Else
-                device.EReportStatus(DeviceStatusReport.Errore, Nothing)
+                device.EReportStatus(DeviceStatusReport.Errore, CStr(Nothing))
         End Select
     End Sub
 #Region "Background Connect"

@@ -6,6 +6,9 @@ Public Enum TimeFlexibility
     [partial]
     full_daily
     full_weekly
+    ' The names the schema upgrade uses for the old timetables: weekly flexibility, or none.
+    Weekly = full_weekly
+    Fixed = disabled
 End Enum
 Public Enum SegmentType
     Time

@@ -33,6 +33,7 @@ Module mdlExtensions
         Array.Reverse(chars)
         Return New String(chars)
     End Function
+    <Extension()>
     Public Function TruncLeft(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -41,6 +42,7 @@ Module mdlExtensions
         ' Substring.
         Return If(Str.Length <= Length, Str, Str.Substring(0, Length))
     End Function
+    <Extension()>
     Public Function TruncRight(ByVal Str As String, ByVal Length As Integer) As String
         If String.IsNullOrEmpty(Str) Then
             Return Str
@@ -76,6 +78,7 @@ Module mdlExtensions
     ''' it. Bounds are inclusive and compare time of day too. Ties go to the higher Priority, then
     ''' the higher Order, then the higher IdSched. Returns Nothing when none applies.
     ''' </summary>
+    <Extension()>
     Public Function GetValid(ByVal SchedulesToCheck As List(Of TS_Calendar), ByRef Giorno As DateTime) As TS_Calendar
         Dim main As TS_Calendar = Nothing
         For Each item In SchedulesToCheck
@@ -317,6 +320,7 @@ Module mdlExtensions
             method__1.Invoke(Control, New Object() {ControlStyles.OptimizedDoubleBuffer, enable})
         End If
     End Sub
+    <Extension()>
     Public Sub IfExistsAdd(ByRef Dic As Dictionary(Of Integer, List(Of TS_Record)), ByVal key As Integer)
         ' An existing key keeps its list untouched.
         If Not Dic.ContainsKey(key) Then Dic.Add(key, New List(Of TS_Record))
@@ -358,10 +362,12 @@ Module mdlExtensions
             Cont.Items.Item(scrollPosition).EnsureVisible()
         End If
     End Sub
+    <Extension()>
     Public Sub IfExistsAdd(Of T1, T2)(ByRef Dic As Dictionary(Of T1, T2), ByVal key As T1, ByVal value As T2)
         ' An existing key keeps its value, and the new value is dropped.
         If Not Dic.ContainsKey(key) Then Dic.Add(key, value)
     End Sub
+    <Extension()>
     Public Function StartOfWeek(ByVal dt As DateTime, Optional ByVal WeekFirstDay As DayOfWeek = DayOfWeek.Monday) As DateTime
         ' Days back to WeekFirstDay; the added 7 keeps the operand non-negative. For a Wednesday
         ' with a Monday start, (7 + 3 - 1) Mod 7 = 2, and a Sunday gives 6. The time of day is
@@ -369,20 +375,30 @@ Module mdlExtensions
         Dim diff As Integer = (7 + (dt.DayOfWeek - WeekFirstDay)) Mod 7
         Return dt.AddDays(-1 * diff).Date
     End Function
+    <Extension()>
     Public Function EndOfWeek(ByVal dt As DateTime) As DateTime
         ' Always lands on a Sunday, whatever the week start: a Monday (1) adds 6 days, and a
         ' Sunday (0) moves 7 days to the next Sunday.
         Dim diff As Integer = 7 - dt.DayOfWeek
         Return dt.AddDays(diff).Date
     End Function
+    <Extension()>
     Public Function StartOfMonth(ByVal dt As DateTime) As DateTime
         ' The time of day is dropped.
         Return New DateTime(dt.Year, dt.Month, 1)
     End Function
+    <Extension()>
     Public Function EndOfMonth(ByVal dt As DateTime) As DateTime
         Dim DaysInMonth As Integer = DateTime.DaysInMonth(dt.Year, dt.Month)
         ' The result is midnight on the last day, so times later that day compare greater than it.
         Return New DateTime(dt.Year, dt.Month, DaysInMonth)
+    End Function
+    ''' <summary>
+    ''' True when the date lies from StartDate to EndDate, both included.
+    ''' </summary>
+    <Extension()>
+    Public Function Between(ByVal dt As DateTime, ByVal StartDate As DateTime, ByVal EndDate As DateTime) As Boolean
+        Return dt >= StartDate AndAlso dt <= EndDate
     End Function
     ''' <summary>
     ''' Control itself is visited first, then each child subtree depth-first.

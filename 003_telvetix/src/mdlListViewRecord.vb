@@ -306,4 +306,25 @@ Public Module mdlListViewRecord
 
     End Function
 
+    ''' <summary>
+    ''' Fits each column to the wider of its header and its content, then widens the last column
+    ''' to fill what is left of the list's width.
+    ''' </summary>
+    Private Sub ResizeColumns(ByVal Lv As ListView)
+        If Lv.Columns.Count = 0 Then Return
+        Dim used As Integer = 0
+        For Each col As ColumnHeader In Lv.Columns
+            col.AutoResize(ColumnHeaderAutoResizeStyle.HeaderSize)
+            Dim header_width As Integer = col.Width
+            If Lv.Items.Count > 0 Then
+                col.AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
+                If col.Width < header_width Then col.Width = header_width
+            End If
+            used += col.Width
+        Next
+        Dim last As ColumnHeader = Lv.Columns(Lv.Columns.Count - 1)
+        Dim free As Integer = Lv.ClientSize.Width - used
+        If free > 0 Then last.Width += free
+    End Sub
+
 End Module

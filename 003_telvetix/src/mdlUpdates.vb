@@ -1039,4 +1039,18 @@ Public Module mdlUpdates
 
     End Function
 
+    ''' <summary>
+    ''' Rebuilds every table of the database (OPTIMIZE TABLE), which compacts its data and index
+    ''' files and gives the space of deleted rows back. Opens a connection of its own.
+    ''' </summary>
+    Public Sub CompressMySql()
+        Using cn = mysql.NewCN
+            Dim dt = mysql.FillDT("SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_TYPE = 'BASE TABLE'", cn)
+            For Each dr As DataRow In dt.Rows
+                ' OPTIMIZE reports its outcome as a result set, which is read and dropped.
+                mysql.FillDT($"OPTIMIZE TABLE `{dr(0).ToString.Replace("`", "``")}`", cn)
+            Next
+        End Using
+    End Sub
+
 End Module

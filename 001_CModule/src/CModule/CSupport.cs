@@ -24,7 +24,7 @@ namespace CModule
         /// The values from English onward match indexes in _supportedLanguages, which
         /// GetLanguagesId returns.
         /// </summary>
-        public enum MultilanguageLangs { @default = -2, undefined = -1, English = 0, Italiano, Americano }
+        public enum MultilanguageLangs { @default = -2, undefined = -1, English = 0, Italiano, Americano, it = Italiano }
 
         /// <summary>
         /// When true, every successful lookup is counted in UsedTags so that UnusedTag can report

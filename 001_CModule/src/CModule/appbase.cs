@@ -29,6 +29,10 @@ namespace CModule
         public Icon Icon { get; set; }
         public TS_DayNight DayNight { get; set; }
         public EApplicationStatus Status { get; set; }
+        /// <summary>
+        /// The culture of the program's dates, numbers and day names.
+        /// </summary>
+        public System.Globalization.CultureInfo Culture { get; set; }
 
         /// <summary>
         /// The program's arguments after the executable.

@@ -5,7 +5,7 @@ namespace ToolKit
     /// <summary>
     /// Zip helpers on SharpZipLib.
     /// </summary>
-    public static class SharpZip
+    public static partial class SharpZip
     {
         /// <summary>
         /// Extracts every entry of the archive into <paramref name="outFolder"/>, keeping the folders.

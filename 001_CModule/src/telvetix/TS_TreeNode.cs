@@ -90,6 +90,18 @@ namespace telvetix
                 top.RecurseDown(action);
         }
 
+        /// <summary>
+        /// Walks the tree depth first and stops at the first node the test is true for: true when
+        /// there is one.
+        /// </summary>
+        public bool ForEach(Func<T, bool> test)
+        {
+            foreach (T node in ListAllNodes)
+                if (test(node))
+                    return true;
+            return false;
+        }
+
         public abstract void FillTree();
 
         /// <summary>

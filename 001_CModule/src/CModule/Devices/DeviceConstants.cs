@@ -53,6 +53,12 @@ namespace CModule.Devices
         SendUsersCount,
         DeviceOccupied,
         Waiting,
+        BgThreadEnded, // --> the background connection loop ended its work
+        ManualDisconnect, // --> the background connection loop was quit on request
+        Resetting, // --> the device is being reset
+        BgConnRuncompleted, // --> disconnection after the background connection worker completed
+
+        Errore = Error,
 
         // no event
         none = Undefinded,

@@ -11,7 +11,7 @@ using zkemkeeper;
 
 namespace CModule.Devices {
     public static class devices_shared {
-        public enum bgw_result { undefined, success, cancel, ping_fail, conn_fail, exception}
+        public enum bgw_result { undefined, success, cancel, ping_fail, conn_fail, exception, resetting, work_completed = success, quit_loop = cancel, error_ = exception }
         public static bool occupato_ZK = false;
         public static bool occupato_AV = false;
         public static bool occupato_AVCom = false;
