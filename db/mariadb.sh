@@ -2,6 +2,8 @@
 # Starts a private MariaDB (Debian's mariadb-server) as a plain process on 127.0.0.1:3344 with
 # lower_case_table_names=1, database iaccess_ts and user iaccess with the code's default password
 # (TS_Database defaults in 003_telvetix/src/mdlComune.vb). A new database gets db/schema.sql.
+# sql_mode is MySQL 5.6's server default (not strict): the schema upgrade (mdlUpdates 10101) turns a
+# nullable column NOT NULL before it fills the NULLs, which a strict server refuses.
 # Usage: db/mariadb.sh [start|stop] [DATADIR]   (DATADIR defaults to .build/mariadb in the repo)
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -28,7 +30,7 @@ if ! up; then
   fi
   # mariadbd refuses to run as root unless told to with --user=root.
   setsid mariadbd --no-defaults --datadir="$DATA/db" --socket="$SOCK" --pid-file="$DATA/mysqld.pid" \
-    --bind-address=127.0.0.1 --port=3344 --lower-case-table-names=1 --skip-name-resolve \
+    --bind-address=127.0.0.1 --port=3344 --lower-case-table-names=1 --skip-name-resolve --sql-mode=NO_ENGINE_SUBSTITUTION \
     --user="$ME" --log-error="$DATA/mariadb.err" </dev/null >/dev/null 2>&1 &
   for _ in $(seq 60); do up && break; sleep 0.5; done
   up || { tail -n 20 "$DATA/mariadb.err" >&2; exit 1; }

@@ -953,6 +953,7 @@ Public Module mdlUpdates
 
             Return True
         Catch ex As Exception
+            tsglobal.WriteException("runUpdate", ex)
             Return False
         End Try
     End Function
