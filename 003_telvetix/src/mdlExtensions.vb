@@ -387,10 +387,18 @@ Module mdlExtensions
         ' The time of day is dropped.
         Return New DateTime(dt.Year, dt.Month, 1)
     End Function
+    <Extension()>
     Public Function EndOfMonth(ByVal dt As DateTime) As DateTime
         Dim DaysInMonth As Integer = DateTime.DaysInMonth(dt.Year, dt.Month)
         ' The result is midnight on the last day, so times later that day compare greater than it.
         Return New DateTime(dt.Year, dt.Month, DaysInMonth)
+    End Function
+    ''' <summary>
+    ''' True when the date lies from StartDate to EndDate, both included.
+    ''' </summary>
+    <Extension()>
+    Public Function Between(ByVal dt As DateTime, ByVal StartDate As DateTime, ByVal EndDate As DateTime) As Boolean
+        Return dt >= StartDate AndAlso dt <= EndDate
     End Function
     ''' <summary>
     ''' Control itself is visited first, then each child subtree depth-first.
