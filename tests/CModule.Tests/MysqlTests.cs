@@ -17,7 +17,7 @@ namespace CModule.Tests
         [Fact]
         public void Values_BindByFirstAppearance_RepeatedNamesOnce_EnumsAsNumbers_ListExpanded()
         {
-            using (new TestDatabase(false))
+            using (new TestDatabase(null))
             {
                 Assert.True(mysql.Execute("CREATE TABLE t (id INT AUTO_INCREMENT PRIMARY KEY, a INT, b VARCHAR(20), c BLOB, d TINYINT(1))"));
                 int id = mysql.Execute_ReturnInsert("INSERT INTO t (a, b, c, d) VALUES (@a, @b, @c, @d)", Kind.two, "x", new byte[] { 1, 2 }, true);
@@ -38,7 +38,7 @@ namespace CModule.Tests
         [Fact]
         public void Execute_ReturnsFalseOnAnError_WhileTheReadersThrow()
         {
-            using (new TestDatabase(false))
+            using (new TestDatabase(null))
             {
                 Assert.False(mysql.Execute("INSERT INTO missing (a) VALUES (@a)", 1));
                 Assert.Equal(0, mysql.Execute_ReturnInsert("INSERT INTO missing (a) VALUES (@a)", 1));
@@ -49,7 +49,7 @@ namespace CModule.Tests
         [Fact]
         public void Commands_OnAConnection_JoinItsOpenTransaction()
         {
-            using (new TestDatabase(false))
+            using (new TestDatabase(null))
             {
                 mysql.Execute("CREATE TABLE t (a INT)");
                 using (MySqlConnection cn = mysql.NewCN())
@@ -67,7 +67,7 @@ namespace CModule.Tests
         [Fact]
         public void AlterTable_SkipsAnAddedColumnThatExists_AndADropOfOneThatDoesNot()
         {
-            using (new TestDatabase(false))
+            using (new TestDatabase(null))
             {
                 mysql.Execute("CREATE TABLE t (a INT)");
                 using (MySqlConnection cn = mysql.NewCN())
