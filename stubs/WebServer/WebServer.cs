@@ -1,5 +1,5 @@
 // Stand-in for the product's web side: the update server (hash list, installation and utility files),
-// the proxy test URL, and also an HTTP proxy for the clients' proxy settings. One small HTTP server on
+// the proxy test URL, the mail service, and also an HTTP proxy for the clients' proxy settings. One small HTTP server on
 // 127.0.0.1 that speaks the encrypted POST of the project's SecureReq (ToolKit.WebCommBase) with the
 // code's placeholder keys. Its state lives in the folder given by --root; every request is logged there.
 //
@@ -51,6 +51,7 @@ namespace WebServer
             {
                 ["/services/testproxy.php"] = c => "1",
                 ["/TimeStudio/files/hashlist.php"] = HashList,
+                ["/services/send_email.php"] = SendEmail,
             };
 
         // GET endpoints by path prefix.
@@ -303,6 +304,21 @@ namespace WebServer
                 ["launcher"] = File.Exists(launcher) ? Md5File(launcher) : "",
                 ["files"] = files,
             }.ToString(Formatting.None);
+        }
+
+        static readonly object MailLock = new object();
+
+        // The mail service: each message (WebMail's JSON) is kept as mail/<n>.json, n counting from 1;
+        // the answer "1" says it was stored.
+        static string SendEmail(Call call)
+        {
+            var dir = Path.Combine(Root, "mail");
+            lock (MailLock)
+            {
+                Directory.CreateDirectory(dir);
+                File.WriteAllText(Path.Combine(dir, (Directory.GetFiles(dir, "*.json").Length + 1) + ".json"), call.Text);
+            }
+            return "1";
         }
 
         static void ServeFile(Call call)

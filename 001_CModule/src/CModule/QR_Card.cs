@@ -186,7 +186,8 @@ namespace CModule
             bool _ret = false;
             try
             {
-                FileStream fs = new FileStream(this.qr_pdf_location, FileMode.Create, FileAccess.Write, FileShare.None);
+                // The PDF library leaves the stream open when the document closes.
+                using FileStream fs = new FileStream(this.qr_pdf_location, FileMode.Create, FileAccess.Write, FileShare.None);
                 // The page is 10 x 13.75 cm, with margins in points.
                 Document doc = new Document(new iTextSharp.text.Rectangle(common.CMtoP(10), common.CMtoP(13.75)), 18, 18, 13, 5);
                 PdfWriter pdfwriter = PdfWriter.GetInstance(doc, fs);

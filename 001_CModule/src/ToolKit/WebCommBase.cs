@@ -56,7 +56,7 @@ namespace ToolKit
                 {
                     client.Headers[HttpRequestHeader.ContentType] = "application/x-www-form-urlencoded";
                     reply = client.UploadString(url, "enc=" + Uri.EscapeDataString(EncryptionType ?? "0")
-                        + "&data=" + Uri.EscapeDataString(payload));
+                        + "&data=" + WebUtility.UrlEncode(payload));
                 }
                 else
                 {
