@@ -1,5 +1,5 @@
 // Stand-in for the product's web side: the update server (hash list, installation and utility files),
-// the proxy test URL, the mail service, and also an HTTP proxy for the clients' proxy settings. One small HTTP server on
+// the proxy test URL, and also an HTTP proxy for the clients' proxy settings. One small HTTP server on
 // 127.0.0.1 that speaks the encrypted POST of the project's SecureReq (ToolKit.WebCommBase) with the
 // code's placeholder keys. Its state lives in the folder given by --root; every request is logged there.
 //
