@@ -20,6 +20,11 @@ if [ "$MODE" = stop ]; then
   exit 0
 fi
 
+# a server already answering on the port (another checkout's) serves as it is
+if ! up && mariadb-admin --no-defaults -h 127.0.0.1 -P 3344 -u iaccess -p'<db-password>' ping >/dev/null 2>&1; then
+  echo "MariaDB already on 127.0.0.1:3344"; exit 0
+fi
+
 if ! up; then
   mkdir -p "$DATA"
   if [ ! -d "$DATA/db/mysql" ]; then
