@@ -7,7 +7,7 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports CModule.tsglobal
 
-Module mdlExtensions
+Public Module mdlExtensions
     ''' <param name="container">The control whom owns the control to be found</param>
     ''' <param name="ctlName">The name of the control to find</param>
     ''' <returns>The control if found, Nothing otherwise</returns>

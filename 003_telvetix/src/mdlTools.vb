@@ -93,7 +93,7 @@ Public Module mdlTools
                 Try
                     ' The version is the last path segment up to its first underscore, in the
                     ' folder layout name\version__token.
-                    Dim V As String = folder.Split("\")(folder.Split("\").Length - 1).Split("_")(0)
+                    Dim V As String = Path.GetFileName(folder).Split("_")(0)
                     If Version = V Then
                         Return True
                     ElseIf IsNumeric(V.Replace(".", "")) AndAlso IsNumeric(Version.Replace(".", "")) AndAlso CInt(V.Replace(".", "")) >= CInt(Version.Replace(".", "")) Then
@@ -118,11 +118,11 @@ Public Module mdlTools
                         ' The culture is the segment after the first underscore. A name without
                         ' one throws IndexOutOfRange, and the catch skips that folder. `And`
                         ' evaluates both sides.
-                        If (Version = folder.Split("\")(folder.Split("\").Length - 1).Split("_")(0)) And (Culture = folder.Split("\")(folder.Split("\").Length - 1).Split("_")(1)) Then
+                        If (Version = Path.GetFileName(folder).Split("_")(0)) And (Culture = Path.GetFileName(folder).Split("_")(1)) Then
                             Return folder
                         End If
                     Else
-                        If Version = folder.Split("\")(folder.Split("\").Length - 1).Split("_")(0) Then
+                        If Version = Path.GetFileName(folder).Split("_")(0) Then
                             Return folder
                         End If
                     End If

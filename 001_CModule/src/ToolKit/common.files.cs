@@ -27,7 +27,8 @@ namespace ToolKit
         /// <summary>
         /// Writes <paramref name="text"/> to a file, creating its folder when missing: appended with
         /// <paramref name="append"/>, replacing the file otherwise. Without <paramref name="raw"/> the
-        /// text is written as a line (a line break follows it); with it, exactly as given. UTF-8 without
+        /// text is written as a line (a line break follows it unless it ends with one already; an empty
+        /// text only creates the file, as the application log does); with it, exactly as given. UTF-8 without
         /// a byte order mark, so option and batch files stay readable by the tools that run them.
         /// False when the file cannot be written.
         /// </summary>
@@ -38,7 +39,9 @@ namespace ToolKit
                 string folder = Path.GetDirectoryName(Path.GetFullPath(path));
                 if (!string.IsNullOrEmpty(folder))
                     Directory.CreateDirectory(folder);
-                string content = (text ?? "") + (raw ? "" : NL);
+                string content = text ?? "";
+                if (!raw && content.Length > 0 && !content.EndsWith(NL))
+                    content += NL;
                 var utf8 = new UTF8Encoding(false);
                 if (append)
                     File.AppendAllText(path, content, utf8);

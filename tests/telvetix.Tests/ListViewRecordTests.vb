@@ -1,0 +1,66 @@
+Imports System.Windows.Forms
+
+Public Class ListViewRecordTests
+
+    ''' <summary>
+    ''' Fills the list as the screen does, re-sorts it with its sorter and gives the time column.
+    ''' </summary>
+    Private Shared Function Fill(code As String, dept As TS_Department, lv As ListView) As String()
+        Assert.True(Populate_ListViewRecords(code, dept, #3/4/2024#, #3/4/2024#, lv))
+        SortByColumn(lv)
+        Return lv.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(5).Text).ToArray
+    End Function
+
+    <Fact>
+    Public Sub Populate_ListsTheDepartmentsCorrectedRecords_AsTheIniOptionsSay_SortedByTheScreensColumn()
+        Dim ini As String = Path.GetTempFileName()
+        Dim oldIni As String = IniCommands.iniPath
+        IniCommands.iniPath = ini
+        Try
+            Using db As New TestDatabase(), screen As New Form, lv As New ListView With {.View = View.Details}
+                StartedApp.Ensure()
+                ToolKit.mysql.Execute("INSERT INTO ts_depts (IdDept, DeptName, IdUpDept) VALUES (2, 'Office', 1)")
+                ToolKit.mysql.Execute("INSERT INTO ts_users (idUser, Name_Last, Name_First, idDept) VALUES (101, 'Rossi', 'Anna', 2), (102, 'Bianchi', 'Luca', 2)")
+                ToolKit.mysql.Execute("INSERT INTO ts_devices (devNum, devName) VALUES (1, 'Door')")
+                ' 101: in, out, a door opening; 102: a manual check-in and an invalid check-out.
+                ToolKit.mysql.Execute("INSERT INTO ts_records (idLog, idUser, logTime, logAction, logMode, deviceNum, valid) VALUES " &
+                    "(1, 101, '2024-03-04 08:00:00', 0, 1, 1, 1), (2, 101, '2024-03-04 12:00:00', 1, 1, 1, 1), " &
+                    "(3, 101, '2024-03-04 09:00:00', 4, 1, 1, 1), (4, 102, '2024-03-04 08:30:00', 0, 9, 1, 1), " &
+                    "(5, 102, '2024-03-04 17:00:00', 1, 1, 1, 0)")
+                ToolKit.mysql.Execute("INSERT INTO ts_records_history (idLog, idUser, logTime, logAction, editBy) VALUES (2, 101, '2024-03-04 12:30:00', 1, 1)")
+                ' The screen passes a node of its department tree, which holds the department's users,
+                ' and sorts its list on the time column.
+                Dim tree As New DepartmentTree()
+                tree.FillTree()
+                Dim dept As TS_Department = tree.Find(Function(d) d.IdDept = 2)
+                screen.Controls.Add(lv)
+                screen.Show()
+                For Each title In {"", "User", "Dept", "Day", "Date", "Time", "Action", "Device", "Mode", "Work code", "Notes"}
+                    lv.Columns.Add(title)
+                Next
+                InitSort(lv, 5)
+
+                IniCommands.Write("UserDept", "ApriPorta", "False", "")
+                Assert.Equal({"08:00:00", "08:30:00", "12:00:00"}, Fill("r1", dept, lv))
+                Assert.Equal({"Rossi Anna", "Office", "Door"}, {lv.Items(0).SubItems(1).Text, lv.Items(0).SubItems(2).Text, lv.Items(0).SubItems(7).Text})
+
+                IniCommands.Write("UserDept", "ApriPorta", "True", "")
+                IniCommands.Write("UserDept", "Valid", "True", "")
+                Assert.Equal({"08:00:00", "08:30:00", "09:00:00", "12:00:00", "17:00:00"}, Fill("r2", dept, lv))
+                Assert.Equal(Drawing.Color.Gray, lv.Items(4).ForeColor)
+
+                IniCommands.Write("UserDept", "ShowOnlyManual", "True", "")
+                Assert.Equal({"08:30:00"}, Fill("r3", dept, lv))
+
+                IniCommands.Write("UserDept", "ShowOnlyManual", "False", "")
+                IniCommands.Write("UserDept", "ShowOnlyEdited", "True", "")
+                Assert.Equal({"12:00:00"}, Fill("r4", dept, lv))
+                Assert.Equal(GFG("Modificata"), lv.Items(0).SubItems(10).Text)
+            End Using
+        Finally
+            IniCommands.iniPath = oldIni
+            File.Delete(ini)
+        End Try
+    End Sub
+
+End Class
