@@ -336,11 +336,12 @@ Partial Public Class SmartExportManager
 
 
         ' Templates naming the lanneVex_TimeStudio namespace have their type names, assembly name
-        ' and the DelagateInteger property rewritten. This must run before CheckTemplateTypes,
-        ' because the old names don't resolve and would be rejected.
+        ' (to this library's, where the template types live) and the DelagateInteger property
+        ' rewritten. This must run before CheckTemplateTypes, because the old names don't resolve
+        ' and would be rejected.
         If JsonString.IndexOf("lanneVex_TimeStudio.") > -1 Then
             JsonString = JsonString.Replace("""lanneVex_TimeStudio.", """telvetix.")
-            JsonString = JsonString.Replace(", TimeStudio""", ", TimeStudioCore""")
+            JsonString = JsonString.Replace(", TimeStudio""", ", " & GetType(SmartExportManager).Assembly.GetName().Name & """")
             JsonString = JsonString.Replace(",""DelagateInteger""", ",""DelegateId""")
         End If
 
