@@ -32,7 +32,8 @@ Partial Public Class SmartExportManager
             TreeDept.FillRules()
 
             ' The calculation period may reach beyond the requested dates. Records are fetched for
-            ' that wider range, while calendars and absences use StartDate..EndDate.
+            ' that wider range, while calendars and absences use StartDate..EndDate. Records come
+            ' with their notes, which the Note fields write.
             Dim ReportDateStart As Date = TS_CalcPeriod.GetCalcDateStart(StartDate)
             Dim ReportDateEnd As Date = TS_CalcPeriod.GetCalcDateEnd(EndDate)
 
@@ -40,7 +41,7 @@ Partial Public Class SmartExportManager
                                                                                                                ReportDateStart,
                                                                                                                ReportDateEnd,
                                                                                                                RecordDirections.Both,
-                                                                                                               RecordExtraInformation.none)
+                                                                                                               RecordExtraInformation.GetExtra)
             Dim User_list As List(Of TS_User) = TreeDept.GetUsers(False)
 
             TreeDept.FillCalendars(StartDate, EndDate)
