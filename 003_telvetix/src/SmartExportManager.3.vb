@@ -58,10 +58,12 @@ Partial Public Class SmartExportManager
 
     ''' <summary>
     ''' Climbs LoopParent to the nearest loop (itself included) whose DataType is Lt and returns its
-    ''' container index, or -1 when the root is passed without a match.
+    ''' container index, or -1 when the root is passed without a match or there is no loop (an
+    ''' item outside every loop).
     ''' </summary>
     Public Function Rec_MatchLoopType(ByVal Lt As LoopType, ByVal SeLoop As SE_Loop) As Integer
         ExpCounter += 1
+        If SeLoop Is Nothing Then Return -1
         If SeLoop.DataType <> Lt Then
             If IsNothing(SeLoop.LoopParent) Then Return -1
             Return Rec_MatchLoopType(Lt, SeLoop.LoopParent)

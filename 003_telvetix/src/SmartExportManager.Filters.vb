@@ -300,8 +300,9 @@ Partial Public Class SmartExportManager
     End Function
 
     ''' <summary>
-    ''' Rule 6 (IncRecInv) lets in the records the calculation left unpaired or rejected, rule 7
-    ''' (IncRecGen) the records the calculation generated; both are left out otherwise.
+    ''' Rule 6 (IncRecInv) lets in the records the calculation left unpaired or rejected (the day's
+    ''' rejected records, though taken out of the calculation), rule 7 (IncRecGen) the records the
+    ''' calculation generated; both are left out otherwise.
     ''' </summary>
     Private Shared Function CalcRecords(Users As List(Of SmartExportUser), FilterData As List(Of Object), SeLoop As SE_Loop) As List(Of Object)
         Dim WithInvalid As Boolean = LoopRuleValid(SeLoop, 6)
@@ -325,7 +326,7 @@ Partial Public Class SmartExportManager
         End If
         Dim Result As New List(Of Object)
         For Each R In Candidates.Distinct.OrderBy(Function(x) x.logTime).ThenBy(Function(x) x.logAction)
-            If Not R.hasCorrections OrElse R.hasRemove Then Continue For
+            If Not R.hasCorrections OrElse (R.hasRemove AndAlso Not Rejected.Contains(R)) Then Continue For
             Dim IsInvalid As Boolean = Rejected.Contains(R) OrElse R.Corrections.CalculationState = RecordCalculationState.Pending
             Dim IsGenerated As Boolean = R.RecordState = RecordSource.VirtualCalendar OrElse R.RecordState = RecordSource.VirtualWorkcode OrElse
                 R.Corrections.Action = RecordCorrectionAction.Generated
