@@ -32,7 +32,8 @@ Partial Public Class SmartExportManager
             TreeDept.FillRules()
 
             ' The calculation period may reach beyond the requested dates. Records are fetched for
-            ' that wider range, while calendars and absences use StartDate..EndDate.
+            ' that wider range, while calendars and absences use StartDate..EndDate. Records come
+            ' with their notes, which the Note fields write.
             Dim ReportDateStart As Date = TS_CalcPeriod.GetCalcDateStart(StartDate)
             Dim ReportDateEnd As Date = TS_CalcPeriod.GetCalcDateEnd(EndDate)
 
@@ -40,7 +41,7 @@ Partial Public Class SmartExportManager
                                                                                                                ReportDateStart,
                                                                                                                ReportDateEnd,
                                                                                                                RecordDirections.Both,
-                                                                                                               RecordExtraInformation.none)
+                                                                                                               RecordExtraInformation.GetExtra)
             Dim User_list As List(Of TS_User) = TreeDept.GetUsers(False)
 
             TreeDept.FillCalendars(StartDate, EndDate)
@@ -336,11 +337,12 @@ Partial Public Class SmartExportManager
 
 
         ' Templates naming the lanneVex_TimeStudio namespace have their type names, assembly name
-        ' and the DelagateInteger property rewritten. This must run before CheckTemplateTypes,
-        ' because the old names don't resolve and would be rejected.
+        ' (to this library's, where the template types live) and the DelagateInteger property
+        ' rewritten. This must run before CheckTemplateTypes, because the old names don't resolve
+        ' and would be rejected.
         If JsonString.IndexOf("lanneVex_TimeStudio.") > -1 Then
             JsonString = JsonString.Replace("""lanneVex_TimeStudio.", """telvetix.")
-            JsonString = JsonString.Replace(", TimeStudio""", ", TimeStudioCore""")
+            JsonString = JsonString.Replace(", TimeStudio""", ", " & GetType(SmartExportManager).Assembly.GetName().Name & """")
             JsonString = JsonString.Replace(",""DelagateInteger""", ",""DelegateId""")
         End If
 
