@@ -7,7 +7,7 @@ Imports Devart.Data.MySql
 Imports System.Runtime.CompilerServices
 Imports CModule.Devices.devices_shared
 
-Module mdlDeviceConnections
+Public Module mdlDeviceConnections
     '''<summary>
     ''' States of the Communication with known devices.
     '''<list type = "bullet">

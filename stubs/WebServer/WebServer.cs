@@ -1,5 +1,6 @@
 // Stand-in for the product's web side: the update server (hash list, installation and utility files),
-// the proxy test URL, and also an HTTP proxy for the clients' proxy settings. One small HTTP server on
+// the proxy test URL, the licence service (always refuses), and also an HTTP proxy for the clients'
+// proxy settings. One small HTTP server on
 // 127.0.0.1 that speaks the encrypted POST of the project's SecureReq (ToolKit.WebCommBase) with the
 // code's placeholder keys. Its state lives in the folder given by --root; every request is logged there.
 //
@@ -51,6 +52,19 @@ namespace WebServer
             {
                 ["/services/testproxy.php"] = c => "1",
                 ["/TimeStudio/files/hashlist.php"] = HashList,
+                ["/services/sa_sync.php"] = SaSync,
+            };
+
+        // Commands of services/sa_sync.php by the "cmd" of the request (sr_generic_request: {cmd, params}).
+        static readonly Dictionary<string, Func<Call, JObject, string>> SaSyncCommands =
+            new Dictionary<string, Func<Call, JObject, string>>(StringComparer.OrdinalIgnoreCase)
+            {
+                // The licence service always refuses: no list of licences (ModuleValidationController),
+                ["check_modules"] = (c, req) => "0",
+                // no activation ("1" accepts a key),
+                ["activate_key"] = (c, req) => "0",
+                // and no database is the account's main one (OnlineCheckResponseCode.DbInvalid).
+                ["check_db_sign"] = (c, req) => "2",
             };
 
         // GET endpoints by path prefix.
@@ -303,6 +317,15 @@ namespace WebServer
                 ["launcher"] = File.Exists(launcher) ? Md5File(launcher) : "",
                 ["files"] = files,
             }.ToString(Formatting.None);
+        }
+
+        static string SaSync(Call call)
+        {
+            var req = JObject.Parse(call.Text);
+            string cmd = (string)req["cmd"] ?? "";
+            if (!SaSyncCommands.TryGetValue(cmd, out var command))
+                throw new InvalidOperationException("unknown command " + cmd);
+            return command(call, req);
         }
 
         static void ServeFile(Call call)

@@ -1,0 +1,144 @@
+Imports CModule
+Imports CModule.Devices
+Imports Devart.Data.MySql
+Imports telvetix
+Imports ToolKit
+
+''' <summary>
+''' TimeStudio_main.exe, the program the Launcher starts (with -launch, with -online when the Launcher
+''' found the network, and with its -debug). It makes the application object and sets it going: the
+''' database brought to the current schema, the settings and licences loaded, then, each only while its
+''' licence allows it, the due scheduled Smart Exports, the SmartSync downloads from the terminals and
+''' the SmartAccess cloud session, until the Launcher writes [launcher] shutdown=1 in the settings INI
+''' or the process is asked to close (Ctrl+C).
+''' </summary>
+Module Program
+    Private ReadOnly ExportsEvery As TimeSpan = TimeSpan.FromMinutes(1)
+    Private ReadOnly SyncEvery As TimeSpan = TimeSpan.FromMinutes(2)
+    Private ReadOnly Closing As New ManualResetEvent(False)
+
+    Sub Main()
+        APP = New TS_Application(Classes.Moduli.Comune.COD_PROD)
+        tsglobal.Iapp = APP
+        Classes.Moduli.Comune.APP = APP
+        ' The key of the files the application encrypts: this PC and its user, as the Launcher's.
+        APP.PCTOKEN = Environment.MachineName & "." & Environment.UserName
+        APP.Debug = APP.GetArg("debug", True)
+        APP.Debug_Verbose = APP.GetArg("verbose", True)
+        tsglobal.system_online = APP.GetArg("online", True)
+        AddHandler Console.CancelKeyPress, Sub(sender, e)
+                                               e.Cancel = True
+                                               Closing.Set()
+                                           End Sub
+
+        APP.Inizializza()
+        tsglobal.WriteLog(String.Format("TimeStudio {0} started{1}{2}", APP.GetVersionWithBuild,
+                               If(APP.GetArg("launch", True), " by the launcher", ""), If(tsglobal.system_online, ", online", "")), True)
+        If Not PrepareDatabase() Then Quit(1)
+        APP.Load()
+        ' The licensed modules run only on the account's main database, which the cloud service tells.
+        APP.Database.SetEventsForDbCheckChange()
+        If tsglobal.system_online Then DatabaseMonitor.Check(APP.Database.Parameters)
+        APP.Status = EApplicationStatus.running
+
+        Dim nextExports, nextSync, nextCloud As Date
+        Do Until ShutdownAsked()
+            If Now >= nextExports Then Run(AddressOf RunDueExports) : nextExports = Now + ExportsEvery
+            If Now >= nextSync Then Run(AddressOf RunSmartSync) : nextSync = Now + SyncEvery
+            If Now >= nextCloud Then Run(AddressOf RunSmartAccess) : nextCloud = Now.AddMinutes(APP.Services.SmartAccess.Delay)
+            Closing.WaitOne(1000)
+        Loop
+
+        APP.Status = EApplicationStatus.closing
+        tsglobal.STOP_ALL = True
+        Run(AddressOf APP.Services.SmartAccess.StopSession)
+        Quit(0)
+    End Sub
+
+    ''' <summary>
+    ''' Connects to the database of the settings ([database]) and brings its schema to the current
+    ''' version when it has none yet (the base schema of an installation) or an older one.
+    ''' </summary>
+    Private Function PrepareDatabase() As Boolean
+        APP.Database.Load()
+        APP.Database.GetConnectionString()
+        Select Case APP.Database.checkDB()
+            Case TS_Database.dbConnTry.failed
+                tsglobal.WriteLog(String.Format("The database {0} on {1}:{2} cannot be reached", APP.Database.Name, APP.Database.Addr, APP.Database.Port), True)
+                Return False
+            Case TS_Database.dbConnTry.success
+                If extensions.ToInt(mysql.Scalar("SELECT MAX(Ver) FROM ts_updates WHERE Extra = 0")) >= CInt(APP.GetVersion(True)) Then Return True
+        End Select
+        tsglobal.WriteLog("Database schema upgrade to " & APP.GetVersion(True), True)
+        If APP.Database.dbUpdate() Then Return True
+        tsglobal.WriteLog("The database schema upgrade failed", True)
+        Return False
+    End Function
+
+    Private Function ShutdownAsked() As Boolean
+        Return Closing.WaitOne(0) OrElse IniCommands.Read("launcher", "shutdown", "0", IniCommands.iniPath).ToString = "1"
+    End Function
+
+    ''' <summary>
+    ''' The scheduled Smart Exports that are due (Smart Export Pro with scheduling).
+    ''' </summary>
+    Private Sub RunDueExports()
+        If Not APP.Mods.SmartExport_Pro.Scheduling Then Exit Sub
+        Using cn As MySqlConnection = mysql.NewCN()
+            For Each row As DataRow In mysql.FillDT("SELECT * FROM ts_export_schedules WHERE exs_state = 1", cn).Rows
+                Dim schedule As New SmartExport_Schedule
+                schedule.Load(row)
+                If schedule.must_execute Then schedule.Start(cn)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' SmartSync: the new records of every enabled terminal, one terminal after the other.
+    ''' </summary>
+    Private Sub RunSmartSync()
+        If Not APP.Mods.SmartSync.Active Then Exit Sub
+        Dim devices As List(Of IA_Device)
+        Using cn As MySqlConnection = mysql.NewCN(False)
+            devices = GetDevices(cn, False)
+        End Using
+        For Each device As IA_Device In devices
+            If ShutdownAsked() Then Exit For
+            myDevice = device
+            If device.Connect(ClockSync, MustPingDevice, 750) AndAlso device.GetInfo() Then
+                ScaricaRegistrazioni(True, True)
+            End If
+            device.Disconnect(DeviceStatusReport.BgConnRuncompleted)
+            device.FreeResource()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' SmartAccess: the cloud session is opened, then kept alive.
+    ''' </summary>
+    Private Sub RunSmartAccess()
+        Dim sa As TS_SmartAccess = APP.Services.SmartAccess
+        If Not sa.Active Then Exit Sub
+        If sa.Session.session_valid Then sa.PingSession() Else sa.StartSession()
+    End Sub
+
+    Private Sub Run(job As Action)
+        Try
+            job()
+        Catch ex As Exception
+            tsglobal.WriteException(job.Method.Name, ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Ends the process: the log writer's thread is a foreground thread, so it would keep it alive.
+    ''' </summary>
+    Private Sub Quit(code As Integer)
+        tsglobal.WriteLog(String.Format("TimeStudio ends ({0})", code), True)
+        If tsglobal.logger IsNot Nothing Then
+            SpinWait.SpinUntil(Function() tsglobal.logger.MessagePump.IsEmpty, 2000)
+            tsglobal.logger.Close()
+        End If
+        Environment.Exit(code)
+    End Sub
+End Module
