@@ -343,23 +343,22 @@ Public Class TS_Database
 
             Dim cfgTemp As String = CreateConfigFile("mysql", DumpFile)
 
-
-            ' A batch file is used because the "<" input redirection needs cmd; ProcessStartInfo
-            ' cannot feed a file to stdin by itself. %1 is the config file and %2 is the dump
-            ' file.
-            Dim batch As String = String.Format("{0}.bat", IO.Path.GetTempFileName)
-            FileWrite(batch, $"""{MysqlExe}"" --defaults-file=%1 < %2", True, True)
-
-            Dim dParams As New ProcessStartInfo(String.Format("{0}", batch))
-            dParams.Arguments = $"""{cfgTemp}"" ""{DumpFile}"""
+            ' The dump file goes to mysql's standard input, as "<" gives it on a command line.
+            Dim dParams As New ProcessStartInfo(MysqlExe)
+            dParams.Arguments = $"--defaults-file=""{cfgTemp}"""
             dParams.WindowStyle = ProcessWindowStyle.Hidden
             dParams.CreateNoWindow = True
+            dParams.RedirectStandardInput = True
             dParams.RedirectStandardOutput = True
             dParams.UseShellExecute = False
 
             Dim processDump As New Process
             processDump.StartInfo = dParams
             processDump.Start()
+            Using dump As IO.Stream = IO.File.OpenRead(DumpFile)
+                dump.CopyTo(processDump.StandardInput.BaseStream)
+            End Using
+            processDump.StandardInput.Close()
 
             ' The timeout is 10 min = 600000 ms. The dump file is deleted only when the restore
             ' ends in time and delete_dump_after_restore is True.
@@ -381,7 +380,6 @@ Public Class TS_Database
             processDump.Dispose()
 
             IO.File.Delete(cfgTemp)
-            IO.File.Delete(batch)
         End If
 
         ' This runs even if no restore took place. If ts_settings has no value for cod 8, it is
