@@ -1,8 +1,8 @@
 // Stand-in for the product's web side: the update server (hash list, installation and utility files),
-// the proxy test URL, the licence service (always refuses), and also an HTTP proxy for the clients'
-// proxy settings. One small HTTP server on
-// 127.0.0.1 that speaks the encrypted POST of the project's SecureReq (ToolKit.WebCommBase) with the
-// code's placeholder keys. Its state lives in the folder given by --root; every request is logged there.
+// the proxy test URL, the licence service (it always refuses), the mail service, and also an HTTP proxy
+// for the clients' proxy settings. One small HTTP server on 127.0.0.1 that speaks the encrypted POST of
+// the project's SecureReq (ToolKit.WebCommBase) with the code's placeholder keys. Its state lives in the
+// folder given by --root; every request is logged there.
 //
 //   mono WebServer.exe --root DIR --port N [--stdin-exit]
 using System;
@@ -53,6 +53,7 @@ namespace WebServer
                 ["/services/testproxy.php"] = c => "1",
                 ["/TimeStudio/files/hashlist.php"] = HashList,
                 ["/services/sa_sync.php"] = SaSync,
+                ["/services/send_email.php"] = SendEmail,
             };
 
         // Commands of services/sa_sync.php by the "cmd" of the request (sr_generic_request: {cmd, params}).
@@ -326,6 +327,21 @@ namespace WebServer
             if (!SaSyncCommands.TryGetValue(cmd, out var command))
                 throw new InvalidOperationException("unknown command " + cmd);
             return command(call, req);
+        }
+
+        static readonly object MailLock = new object();
+
+        // The mail service: each message (WebMail's JSON) is kept as mail/<n>.json, n counting from 1;
+        // the answer "1" says it was stored.
+        static string SendEmail(Call call)
+        {
+            var dir = Path.Combine(Root, "mail");
+            lock (MailLock)
+            {
+                Directory.CreateDirectory(dir);
+                File.WriteAllText(Path.Combine(dir, (Directory.GetFiles(dir, "*.json").Length + 1) + ".json"), call.Text);
+            }
+            return "1";
         }
 
         static void ServeFile(Call call)
