@@ -13,7 +13,7 @@ web=$PWD/.build/web
 files=$web/TimeStudio/files
 rm -rf "$files" && mkdir -p "$files/installation" "$files/launcher" "$files/utility"
 main=$(ls -d 003_telvetix/TimeStudio_main/bin/Release/net48 2>/dev/null || echo "$out")
-cp "$main"/*.dll "$main"/*.exe "$main"/*.config "$files/installation/"
+cp "$main"/*.dll "$main"/*.exe "$main"/*.config "$main"/*.so "$files/installation/"
 rm -f "$files/installation/Launcher.exe" "$files/installation/Launcher.exe.config"
 cp "$out/Launcher.exe" "$files/launcher/"
 # placeholders for the utility downloads
@@ -36,6 +36,7 @@ if os.path.exists(ini): c.read(ini, encoding='utf-8-sig')
 if not c.has_section('launcher'): c.add_section('launcher')
 c['launcher']['WebHost'] = host
 c['launcher']['URL_Test'] = host + '/services/testproxy.php'
+c['launcher']['shutdown'] = '0'  # TimeStudio_main ends when it reads 1
 os.makedirs(os.path.dirname(ini), exist_ok=True)
 with open(ini, 'w', encoding='utf-8') as f: c.write(f, space_around_delimiters=False)
 PY
