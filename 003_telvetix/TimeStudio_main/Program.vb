@@ -13,6 +13,8 @@ Imports ToolKit
 ''' or the process is asked to close (Ctrl+C).
 ''' </summary>
 Module Program
+    ' How often the due exports are looked for and the terminals downloaded; the cloud session is kept
+    ' alive every SmartAccess.Delay minutes, and the shutdown request is read every second.
     Private ReadOnly ExportsEvery As TimeSpan = TimeSpan.FromMinutes(1)
     Private ReadOnly SyncEvery As TimeSpan = TimeSpan.FromMinutes(2)
     Private ReadOnly Closing As New ManualResetEvent(False)

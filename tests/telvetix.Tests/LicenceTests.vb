@@ -47,20 +47,21 @@ Public Class LicenceTests
         Using folders As New AppFolders, web As New WebStandIn, db As New TestDatabase()
             Dim app As TS_Application = TestDatabase.App
             app.Context = AppContext.Reset_NoDemo
+            Dim mode As AppExecutingMode = app.ExecutingMode
             ToolKit.mysql.Execute("INSERT INTO ts_settings (Cod, `Desc`, Val1) VALUES (8, 'tokenbase', @token)", "db-token")
             app.Database.SetEventsForDbCheckChange()
-
-            Assert.Equal(DbSignatureChecker.OnlineCheckResponseCode.DbInvalid, DatabaseMonitor.Check(app.Database.Parameters))
-            Assert.Equal(ToolKit.common.SimpleMD5("db-token"), app.Database.BindingToken)
-            Assert.True(web.Received("check_db_sign", app.Database.BindingToken))
-            Assert.False(app.Database.IsMainDB)
-            Assert.True(app.ExecutingMode.HasFlag(AppExecutingMode.DbInvalid))
-            app.Services.SmartAccess.Enabled = True
             Try
+                Assert.Equal(DbSignatureChecker.OnlineCheckResponseCode.DbInvalid, DatabaseMonitor.Check(app.Database.Parameters))
+                Assert.Equal(ToolKit.common.SimpleMD5("db-token"), app.Database.BindingToken)
+                Assert.True(web.Received("check_db_sign", app.Database.BindingToken))
+                Assert.False(app.Database.IsMainDB)
+                Assert.True(app.ExecutingMode.HasFlag(AppExecutingMode.DbInvalid))
+                app.Services.SmartAccess.Enabled = True
                 Assert.False(app.Mods.SmartAccess_Basic.Active)
             Finally
                 app.Services.SmartAccess.Enabled = False
                 app.Database.BindingToken = ""
+                app.ExecutingMode = mode
             End Try
         End Using
     End Sub
