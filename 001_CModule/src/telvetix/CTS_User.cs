@@ -642,9 +642,8 @@ namespace telvetix
                     pars = new List<object> { this.idUser, this.Username, this.Card, this.Pwd, this.isAdmin, this.tzGroup, this.idDept, this.bDay, this.dAssunzione, this.Cognome, this.Nome, this.sex, this.CF, this.code, this.company_code, this.tax_code, this.bank_code, this.specialty, this.nation, this.tel1, this.tel2, this.email, this.enabled, this.Pict };
                     
                     int lastInsert = mysql.Execute_ReturnInsert(sql, cn, pars);
-                    // Rules are not saved on insert, so a new user gets its rules row only on a
-                    // later save.
-                    if (lastInsert > 0) { this.idUser_db = lastInsert; }
+                    // The rules row follows the new user.
+                    if (lastInsert > 0) { this.idUser_db = lastInsert; this.Rules.db_user_index = lastInsert; this.Rules.Save(cn); }
 
                     ok = (this.idUser_db > 0);
                     if (ok) { result = UserSaveResult.success_created; }
@@ -751,7 +750,7 @@ namespace telvetix
     public class TS_User_Rules
     {
         private int rls_id;                 //id univoco della regola per l'utente
-        private int db_user_index;
+        internal int db_user_index;
         public bool use_dept_plan = true;
         public bool use_dept_abs = true;
 
