@@ -302,7 +302,7 @@ namespace telvetix
 
                 if (dr is not null)
                 {
-                    FillFromDR(dr);
+                    FillFromDR(dr, RecordExtraInformation.GetExtra | RecordExtraInformation.GetGeo | RecordExtraInformation.GetHistory);
                     return true;
                 }
                 else
