@@ -53,7 +53,7 @@ namespace CModule.Classes.Moduli
         public static List<Stopwatch> DebugSw = new List<Stopwatch>();
 
         #region Local variables
-        internal static List<CTTColor> used_TTcolors_pool;
+        internal static List<CTTColor> used_TTcolors_pool = new List<CTTColor>();
         #endregion
         public static string WEBTOKEN = "";
         public static string Logger_Prefix = "TS";

@@ -55,10 +55,8 @@ namespace CModule.Classes.Presence
             {
                 return false;
             }
-            // Also true when only the other span's end falls inside this one, so a span starting
-            // before StartTime still counts. A span that starts inside but ends after EndTime does
-            // not count.
-            return (OtherPeriod.StartTime >= StartTime && OtherPeriod.EndTime <= EndTime) || (OtherPeriod.EndTime >= StartTime && OtherPeriod.EndTime <= EndTime);
+            // True when either end of the other span falls inside this one.
+            return (OtherPeriod.StartTime >= StartTime && OtherPeriod.StartTime <= EndTime) || (OtherPeriod.EndTime >= StartTime && OtherPeriod.EndTime <= EndTime);
         }
 
         public bool IsInside(TimeSpan TimeToCheckStart, TimeSpan TimeToChekEnd)

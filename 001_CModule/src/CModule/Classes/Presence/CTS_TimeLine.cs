@@ -115,10 +115,10 @@ namespace CModule.Classes.Presence
 				Item = Count <= TimePoints.Count - 1 ? TimePoints[Count] : null;
 			}
 
-			// Start and end of service come from the first matching points in the list, not the
-			// earliest times.
+			// Start of service is the first StartService point in the list, end of service the last
+			// EndService point.
 			var startItem = TimePoints.FirstOrDefault(x => x.Type == ETimePointType.StartService);
-			var endItem = TimePoints.FirstOrDefault(x => x.Type == ETimePointType.EndService);
+			var endItem = TimePoints.LastOrDefault(x => x.Type == ETimePointType.EndService);
 			// Day flexibility is added before the auto breaks, so it counts toward their
 			// MinimumTime threshold.
 			_TotalService += DayFlexibilityProperties.MaxFlexibility;

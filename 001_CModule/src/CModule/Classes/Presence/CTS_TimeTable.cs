@@ -116,6 +116,7 @@ namespace CModule.Classes.Presence
                 //Check sui limiti del nero e del bianco
                 CheckBlackLimit(ref RGB, soglia_pattern, soglia_nero);
                 CheckWhiteLimit(ref RGB, soglia_pattern, soglia_bianco);
+                c = Color.FromArgb(RGB[0], RGB[1], RGB[2]);
 
                 bool found = true;
 
@@ -866,13 +867,13 @@ namespace CModule.Classes.Presence
             TT.id = OldTT["idTime"].ToInt();
             TT.Name = OldTT["timeName"].ToString();
             TT.ShortName = OldTT["timeShortName"].IsDBNullOrNothing() ? "" : OldTT["timeShortName"].ToString();
-            // flexTime 1 becomes full_weekly and any other value becomes disabled; flexible old
-            // timetables get a TimeWithPause segment.
+            // flexTime 1 becomes full_weekly and any other value becomes disabled; fixed old
+            // timetables get a TimeWithPause segment, flexible ones a Time segment.
             TT.Flexibility = OldTT["flexTime"].ToInt() == 1 ? ETimeFlexibility.full_weekly : ETimeFlexibility.disabled;
 
             CTS_TimeSegment SoloTime;
 
-            if (TT.Flexibility == ETimeFlexibility.disabled)
+            if (TT.Flexibility != ETimeFlexibility.disabled)
                 SoloTime = new CTS_TimeSegment(ESegmentType.Time);
             else
                 SoloTime = new CTS_TimeSegment(ESegmentType.TimeWithPause);
