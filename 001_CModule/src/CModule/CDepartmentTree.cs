@@ -271,8 +271,8 @@ namespace CModule
                 CTS_Department NewSubNode = new CTS_Department(UserDeptRoot["idDept"].ToString(), UserDeptRoot["DeptName"].ToString(), UserDeptRoot["idUpDept"].ToString());
                 NewSubNode.IsVisible = HighestVisibileDepartment == NewSubNode.IdDept;
                 NewSubNode.Users.Add(SelectedUser);
-                // The user-fill options are always forced to true here, whatever was passed in.
-                this.FillTreeDepartments(AllDeptsTable, NewSubNode, Direction, new DTreeUserOptions(true));
+                // No other users are loaded, whatever was passed in: the tree holds this user only.
+                this.FillTreeDepartments(AllDeptsTable, NewSubNode, Direction, new DTreeUserOptions(false));
             }
             else
                 throw new Exception("No type UserDeptType set, please pass ID of user or department and the TYPE");
@@ -775,7 +775,7 @@ namespace CModule
             foreach (DataRow R in WorkingTable.Rows)
             {
                 TS_Record tRecord = new TS_Record();
-                tRecord.FillFromDR(R);
+                tRecord.FillFromDR(R, ExtraData);
                 RetList.Add(tRecord);
                 // Checked after each row is added, so a stop request returns the records gathered
                 // so far.

@@ -218,15 +218,15 @@ namespace CModule
             string sql = string.Format("Select IdPlan,IdDeptUser From ts_schedules where IdDeptUser = @idDept and TypeDeptUser = {0}", ((int)UserDeptType.Dept).ToInt());
             object[] parms;
 
-            // Parameter order must match the order in which @IdDept, @StartDate and @EndDate are
-            // expected by FillDT.
+            // Parameter order must match the order in which @IdDept, @EndDate and @StartDate first
+            // appear, which is how FillDT binds them.
             if (StartDate != null && EndDate != null)
             {
                 sql += " And NOT (StartDate > @EndDate Or EndDate < @StartDate)";
                 parms = new object[] {
                     IdDept, 
-                    StartDate,
-                    EndDate
+                    EndDate,
+                    StartDate
                 };
             }
             else
