@@ -1,0 +1,124 @@
+using System.Data;
+using System.Linq;
+using telvetix;
+using ToolKit;
+using Xunit;
+
+namespace CModule.Tests
+{
+    /// <summary>
+    /// Permissions of the areas (ts_areas, ts_areadev_associations) and the device-sync queue
+    /// (ts_devices_users).
+    /// </summary>
+    public class AreaAndQueueTests
+    {
+        /// <summary>
+        /// An area as a ts_areas row shows it; no parent is -1.
+        /// </summary>
+        class Area : IAreaTreeObject
+        {
+            public Area(DataRow dr)
+            {
+                id = dr["tsa_id"].ToInt();
+                name = dr["tsa_name"].ToString();
+                parent_id = dr["tsa_parent_id"] is System.DBNull ? -1 : dr["tsa_parent_id"].ToInt();
+            }
+
+            public AreaTreeObjectType object_type => AreaTreeObjectType.area;
+            public int id { get; }
+            public int parent_id { get; }
+            public string name { get; }
+            public string shortname => name;
+            public bool enabled => true;
+        }
+
+        /// <summary>
+        /// The areas of ts_areas, each hung under its parent through Find_Parent.
+        /// </summary>
+        class Areas : AreaTree
+        {
+            public override void FillTree()
+            {
+                TopNodes.AddRange(mysql.FillDT("SELECT * FROM ts_areas").Rows.Cast<DataRow>().Select(r => new AreaTreeObject(new Area(r))));
+                foreach (AreaTreeObject node in TopNodes.ToList())
+                    if (node.Find_Parent(this))
+                    {
+                        TopNodes.Remove(node);
+                        node.Parent.SubNodes.Add(node);
+                    }
+            }
+        }
+
+        [Fact]
+        public void AreaAssociations_Updated_ReadBackIntoTheirFourLists()
+        {
+            using (new TestDatabase())
+            {
+                mysql.Execute("INSERT INTO ts_areas (tsa_id, tsa_name, tsa_parent_id) VALUES (1, 'Building', NULL), (2, 'Floor', 1)");
+                var tree = new Areas();
+                tree.FillTree();
+                AreaTreeObject floor = tree.Find(a => a.id == 2);
+                Assert.Equal("Building", floor.Parent.name);
+
+                floor.GetAssociations();
+                Assert.Empty(floor.AuthItems);
+                floor.AuthUsers.Add(10);
+                floor.AuthDepartments.Add(3);
+                floor.ExclUsers.Add(11);
+                floor.ExclDepartments.Add(4);
+                Assert.True(floor.IsAssociationsChanged);
+                floor.UpdateAssociations();
+                Assert.False(floor.IsAssociationsChanged);
+
+                var again = new Areas();
+                again.FillTree();
+                AreaTreeObject back = again.Find(a => a.id == 2);
+                back.GetAssociations();
+                Assert.Equal(new[] { 10, 3, 11, 4 }, new[] { back.AuthUsers.Single(), back.AuthDepartments.Single(), back.ExclUsers.Single(), back.ExclDepartments.Single() });
+                Assert.Equal(new[] { AssociationType.User, AssociationType.Department, AssociationType.ExclUser, AssociationType.ExclDepartment }, back.AuthItems.Select(i => i.assoc).ToArray());
+                back.UpdateAssociations();
+                Assert.Equal(4, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_areadev_associations WHERE ada_areadev_id = 2"));
+                Assert.Empty(again.Find(a => a.id == 1).AuthItems);
+            }
+        }
+
+        [Fact]
+        public void Queue_SendsTheEnabledUsers_AndKeepsWhatEachDeviceWasSent()
+        {
+            using (new TestDatabase())
+            {
+                var anna = new CTS_User { idUser = 10, Username = "anna", Card = "123" };
+                anna.Save(out UserSaveResult _);
+                new CTS_User { idUser = 11, enabled = false }.Save(out UserSaveResult _);
+                var cn = mysql.NewCN();
+                new bioInfo { idUser = 10, bioType = bioType.ZK_FP, sData1 = "T" }.Save(cn);
+
+                CTS_User u = QueueAction.GetCTSUserListForQueue(cn).Values.Single();
+                Assert.Equal(new object[] { 10, "T", anna.UserHash }, new object[] { u.idUser, u.Bio.Single().sData1, u.UserHash });
+
+                TestDatabase.App.Advanced.PersonalInfo_use = true;
+                try
+                {
+                    new QueueAction(5, 10, QueueActionType.AddUser).Save(cn, u);
+                    u.Card = "456";
+                    new QueueAction(5, 10, QueueActionType.EditUser).Save(cn, u);
+                    QueueAction.Update(cn, u, 6, true);
+                }
+                finally
+                {
+                    TestDatabase.App.Advanced.PersonalInfo_use = false;
+                }
+                var sent = mysql.FillDT("SELECT * FROM ts_devices_users ORDER BY idDevice").Rows.Cast<DataRow>().Select(r => new UserForQueue(r)).ToArray();
+                Assert.Equal(new object[] { 5, 10, u.UserHash, u.BioHash }, new object[] { sent[0].idDevice, sent[0].nUser, sent[0].data_hash, sent[0].bio_hash });
+                Assert.NotEqual(anna.UserHash, u.UserHash);
+                Assert.Null(sent[1].bio_hash);
+
+                new QueueAction(5, 10, QueueActionType.DeleteUser).Save(cn, u);
+                Assert.Equal(1, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_users"));
+                Assert.False(QueueAction.Clear(cn));
+                Assert.True(QueueAction.Clear(cn, 10));
+                Assert.Equal(0, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_users"));
+            }
+        }
+    }
+}
