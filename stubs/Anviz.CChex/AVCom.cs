@@ -683,7 +683,7 @@ public class AVComRecord
 {
     public long EmployeeId;
     public DateTime Time;
-    /// <summary>0x00 entrance, 0x01 exit.</summary>
+    /// <summary>0x80 entrance, 0x81 exit (AVCom_Device takes 0x00 as an invalid record).</summary>
     public byte RecordType;
     public byte BackId;
     public int WorkType;

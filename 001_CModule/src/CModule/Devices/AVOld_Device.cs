@@ -297,8 +297,9 @@ namespace CModule.Devices
             int antiLoop = 0;
             int realRecords = 0;
             // The background worker is picked by the concrete interop type, matching the busy
-            // flags used for each family.
-            BGW_controller bgController = new BGW_controller(AV is CKT_AV_New ? tsglobal.bgDownload_AV : tsglobal.bgDownload_AV_old);
+            // flags used for each family. Only a background download reports to it: a worker
+            // that has completed refuses progress.
+            BGW_controller bgController = new BGW_controller(!isBackground ? null : AV is CKT_AV_New ? tsglobal.bgDownload_AV : tsglobal.bgDownload_AV_old);
             try
             {
                 if (!isBackground)

@@ -205,6 +205,9 @@ namespace CModule.Devices
             int ret = -1;
             Console.WriteLine("Scarico da " + devicename_for_log + " in corso...");
             CV.CVReadRecordIndexFor_V4XX(0, ref recordlen, out ret);
+            // The count DelRecords checks before it wipes the records read here.
+            if (info == null) info = new TS_Device_info(devType);
+            info.iRec = (int)recordlen;
             EReportStatus(DeviceStatusReport.GetRecordsStart, (int)recordlen);
 
             telvetix.ts_directions dir_for_log;

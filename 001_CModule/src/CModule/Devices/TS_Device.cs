@@ -562,6 +562,10 @@ namespace CModule.Devices
         {
             if (dev_dr != null)
             {
+                // The default ports, protocols and names come from ts_devices_list, read once.
+                if (devices_shared.devices_default_ports.Count == 0)
+                    using (MySqlConnection cn = mysql.NewCN(false))
+                        devices_shared.LoadDefaults(cn);
                 ts_devices type = dev_dr.Field<ts_devices>("devType");
                 if (devices_shared.devList_ZK.Contains(type))
                     return new ZK_Device(dev_dr);

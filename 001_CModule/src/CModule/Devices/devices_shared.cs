@@ -200,12 +200,35 @@ namespace CModule.Devices {
         public static Dictionary<ts_devices, ts_connection_protocol> devices_default_protocol = new Dictionary<ts_devices, ts_connection_protocol>();
         public static Dictionary<int, String> devices_names = new Dictionary<int, string>();
 
+        /// <summary>
+        /// Fills the four tables above from ts_devices_list, which the schema upgrade keeps: the
+        /// default port, connection mode, protocol (TCP/UDP) and name of each device type.
+        /// </summary>
+        public static void LoadDefaults(MySqlConnection cn) {
+            lock (devices_default_ports) {
+                foreach (System.Data.DataRow dr in mysql.FillDT(cn, "SELECT * FROM ts_devices_list").Rows) {
+                    ts_devices type = (ts_devices)dr["devType"].ToInt();
+                    devices_default_ports[type] = dr["devDefaultPort"].ToInt();
+                    devices_default_com_mode[type] = (ts_connection_mode)dr["devDefaultMode"].ToInt();
+                    devices_default_protocol[type] = Enum.TryParse(dr["devDefaultProtocol"].ToString(), true, out ts_connection_protocol protocol) ? protocol : ts_connection_protocol.undefined;
+                    devices_names[(int)type] = dr["devTypeName"].ToString();
+                }
+            }
+        }
 
-        public static Dictionary<int, TS_RecordMode> ZK_logMode = new Dictionary<int, TS_RecordMode>();
-        public static Dictionary<int, TS_RecordMode> AV_logMode = new Dictionary<int, TS_RecordMode>();
+        /// <summary>
+        /// Log modes as the terminals report them, mapped the way the 10074 schema upgrade mapped the
+        /// stored ones: 1 fingerprint, 2 and 8 card, 4 password, 15 face.
+        /// </summary>
+        static Dictionary<int, TS_RecordMode> TerminalLogModes() {
+            return new Dictionary<int, TS_RecordMode> { { 1, TS_RecordMode.Fingerprint }, { 2, TS_RecordMode.Card }, { 4, TS_RecordMode.Password }, { 8, TS_RecordMode.Card }, { 15, TS_RecordMode.Face } };
+        }
+
+        public static Dictionary<int, TS_RecordMode> ZK_logMode = TerminalLogModes();
+        public static Dictionary<int, TS_RecordMode> AV_logMode = TerminalLogModes();
         public static Dictionary<int, TS_RecordMode> CV_logMode = new Dictionary<int, TS_RecordMode>();
         public static Dictionary<int, TS_RecordMode> CMI_logMode = new Dictionary<int, TS_RecordMode>();
-        public static Dictionary<int, String> TS_RecordMode_name = new Dictionary<int, string>();
+        public static Dictionary<int, String> TS_RecordMode_name = Enum.GetValues(typeof(TS_RecordMode)).Cast<TS_RecordMode>().ToDictionary(m => (int)m, m => m.ToString());
         #endregion
     }
 }

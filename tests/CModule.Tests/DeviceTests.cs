@@ -1,0 +1,261 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using CMITech.Client;
+using CMITech.Client.Entities;
+using CModule.Devices;
+using CVIOACCESS_COM;
+using telvetix;
+using ToolKit;
+using Xunit;
+using zkemkeeper;
+
+namespace CModule.Tests
+{
+    /// <summary>
+    /// Every device driver through its SDK stand-in: each test seeds the simulated terminal of the
+    /// driver with two users and three punches and builds the device from its ts_devices row.
+    /// </summary>
+    public class DeviceTests
+    {
+        static readonly DateTime T0 = new DateTime(2024, 3, 4, 8, 0, 5);
+        // the three punches: user, time, in (0) or out (1), the terminal's log mode, work code
+        static readonly (int user, DateTime time, int inout, int mode, int code)[] Punches =
+            { (1, T0, 0, 1, 0), (2, T0.AddHours(1), 1, 2, 5), (1, T0.AddHours(9), 1, 15, 0) };
+
+        static DeviceTests()
+        {
+            devices_shared.init_devices_sockets();
+            devices_shared.thZK.Join();
+        }
+
+        /// <summary>
+        /// Resets the simulated terminal of the type's driver and seeds it, off when online is false.
+        /// </summary>
+        static dynamic Seed(ts_devices type, bool online = true)
+        {
+            if (devices_shared.devList_ZK.Contains(type))
+            {
+                var t = CZKEM.Simulator;
+                t.Reset();
+                t.Online = online;
+                t.Users.Add(new ZkUser { EnrollNumber = "1", Name = "Anna", Card = "1001" });
+                t.Users.Add(new ZkUser { EnrollNumber = "2", Name = "Bruno", Password = "1234" });
+                foreach (var p in Punches)
+                    t.Records.Add(new ZkRecord { EnrollNumber = p.user.ToString(), Time = p.time, InOut = p.inout, VerifyMode = p.mode, WorkCode = p.code });
+                return t;
+            }
+            else if (devices_shared.devList_AV.Contains(type))
+            {
+                var t = devices_shared.devList_AV_old.Contains(type) ? CKT_AV_Old_interop.Simulator : CKT_AV_New_interop.Simulator;
+                t.Reset();
+                t.Online = online;
+                t.DeviceNumber = 0;
+                t.Persons.Add(new CktPerson { PersonID = 1, Name = "Anna", CardNo = 1001 });
+                t.Persons.Add(new CktPerson { PersonID = 2, Name = "Bruno", Password = "1234" });
+                foreach (var p in Punches)
+                    t.Records.Add(new CktRecord { PersonID = p.user, Time = p.time, Stat = p.inout, BackupCode = p.mode, WorkType = p.code });
+                return t;
+            }
+            else if (devices_shared.devList_AVCom.Contains(type))
+            {
+                var t = AVCom.Simulator;
+                t.Reset();
+                t.Online = online;
+                t.Persons.Add(new AVComPerson { EmployeeId = 1, Name = "Anna", CardId = 1001 });
+                t.Persons.Add(new AVComPerson { EmployeeId = 2, Name = "Bruno", Password = 1234, PasswordLength = 4 });
+                foreach (var p in Punches)
+                    t.Records.Add(new AVComRecord { EmployeeId = p.user, Time = p.time, RecordType = (byte)(0x80 | p.inout), BackId = (byte)p.mode, WorkType = p.code });
+                return t;
+            }
+            else if (devices_shared.devList_CV.Contains(type))
+            {
+                var t = TCVIOACCESS_COM.Simulator;
+                t.Reset();
+                t.Online = online;
+                t.Users.Add(new CvUser { Slot = 1, CardID = "000003E9", WorkID = "000001", PersonalInfo = "Anna" });
+                t.Users.Add(new CvUser { Slot = 2, CardID = "000007D2", WorkID = "000002", PersonalInfo = "Bruno" });
+                foreach (var p in Punches)
+                    t.Records.Add(new CvRecord { CardID = p.user == 1 ? "000003E9" : "000007D2", Time = p.time, TypeID = p.inout == 0 ? 1 : 9 });
+                return t;
+            }
+            else if (devices_shared.devList_CMI.Contains(type))
+            {
+                var t = UMXClient.Simulator;
+                t.Reset();
+                t.Online = online;
+                t.Users.Add(new UserInfo { UUID = "1", Card = "E9 03" });
+                t.Users.Add(new UserInfo { UUID = "2", Pin = "1234" });
+                t.Subjects.Add(new Subject { SubjectUID = "1", LastName = "Anna" });
+                t.Subjects.Add(new Subject { SubjectUID = "2", LastName = "Bruno" });
+                foreach (var p in Punches)
+                    t.Logs.Add(new Log { SubjectUID = p.user.ToString(), Timestamp = p.time, EventType = "Recognition", Info = p.inout == 0 ? "In" : "Out", AdditionalData = "Success" });
+                return t;
+            }
+            return null;
+        }
+
+        /// <summary>
+        /// The punches left on the simulated terminal.
+        /// </summary>
+        static int Punches_left(dynamic sim)
+        {
+            return sim is CmiSimulatedTerminal ? sim.Logs.Count : sim.Records.Count;
+        }
+
+        /// <summary>
+        /// The worker that reports a background download of the type's driver.
+        /// </summary>
+        static BackgroundWorker Worker(IA_Device device)
+        {
+            switch (devices_shared.SDK_Name(device))
+            {
+                case "ZK": return tsglobal.bgDownload_ZK;
+                case "AV": return devices_shared.devList_AV_old.Contains(device.devType) ? tsglobal.bgDownload_AV_old : tsglobal.bgDownload_AV;
+                case "AVCOM": return tsglobal.bgDownload_AVCom;
+                case "CV": return tsglobal.bgDownload_CV;
+                default: return tsglobal.bgDownload_CMI;
+            }
+        }
+
+        /// <summary>
+        /// GetRecords in the background, run by the driver's worker, with the progress it reports.
+        /// </summary>
+        static List<TS_Record> Background(IA_Device device, List<int> progress, bool cancel = false)
+        {
+            BackgroundWorker worker = Worker(device);
+            List<TS_Record> result = null;
+            var done = new System.Threading.ManualResetEventSlim();
+            DoWorkEventHandler work = (s, e) => { if (cancel) worker.CancelAsync(); result = device.GetRecords("", true); };
+            ProgressChangedEventHandler report = (s, e) => progress.Add(e.ProgressPercentage);
+            RunWorkerCompletedEventHandler end = (s, e) => done.Set();
+            worker.DoWork += work;
+            worker.ProgressChanged += report;
+            worker.RunWorkerCompleted += end;
+            worker.RunWorkerAsync();
+            Assert.True(done.Wait(60000));
+            worker.DoWork -= work;
+            worker.ProgressChanged -= report;
+            worker.RunWorkerCompleted -= end;
+            return result;
+        }
+
+        /// <summary>
+        /// A device of the type on 127.0.0.1 (default port), saved to ts_devices and built back by the
+        /// factory.
+        /// </summary>
+        static IA_Device NewDevice(ts_devices type, device_direction direction = device_direction.manual)
+        {
+            var d = new TS_Device { devNum = 7, devName = type.ToString(), devType = type, addr = "127.0.0.1", Port = 1, direction = direction,
+                connType = devices_shared.devList_LLKM.Contains(type) ? ts_connection_mode.offline : ts_connection_mode.lan,
+                workcode_mode = EDeviceWorkcodeMode.force_if_unset, workcode_value = 9 };
+            Assert.True(d.save());
+            IA_Device device = TS_Device.FromID(d.idDevice);
+            device.Port = 0;
+            return device;
+        }
+
+        static List<DeviceStatusReport> Events(IA_Device device)
+        {
+            var events = new List<DeviceStatusReport>();
+            device.ReportStatus += (s, e) => events.Add((DeviceStatusReport)e.data[0]);
+            return events;
+        }
+
+        public static IEnumerable<object[]> Drivers = new[] { ts_devices.i980, ts_devices.M6, ts_devices.i910, ts_devices.M4XP, ts_devices.M3, ts_devices.iRIS170 }.Select(t => new object[] { t });
+
+        [Theory]
+        [MemberData(nameof(Drivers))]
+        public void Connect_SetsTheClock_ReadsInfoAndRecordCount_ThenDisconnect_WithStatusEvents(ts_devices type)
+        {
+            using (new TestDatabase())
+            {
+                dynamic sim = Seed(type);
+                sim.ClockOffset = TimeSpan.FromHours(-1);
+                IA_Device device = NewDevice(type);
+                List<DeviceStatusReport> events = Events(device);
+
+                Assert.True(device.Connect());
+                Assert.InRange(((TimeSpan)sim.ClockOffset).TotalSeconds, -5, 5);
+                Assert.True(device.GetInfo());
+                Assert.Equal("2", device.info.StrUtenti);
+                Assert.True(device.GetRecordsCount());
+                Assert.Equal(3, device.info.iRec);
+                device.Disconnect();
+                Assert.Equal("Connecting Connected Disconnected", string.Join(" ", events));
+
+                sim.Online = false;
+                events.Clear();
+                Assert.False(device.Connect());
+                Assert.Equal("Connecting ConnFailed", string.Join(" ", events));
+            }
+        }
+
+        [Theory]
+        [InlineData(ts_devices.i980, "0 1 1", "3 1 4", "9 5 9")]
+        [InlineData(ts_devices.M6, "4 4 4", "3 1 4", "9 5 9")]
+        [InlineData(ts_devices.i910, "0 1 1", "3 1 4", "9 5 9")]
+        [InlineData(ts_devices.M4XP, "0 1 1", "3 1 4", "9 5 9")]
+        [InlineData(ts_devices.M3, "4 1 1", "0 0 0", "9 9 9")]
+        [InlineData(ts_devices.iRIS170, "0 1 1", "0 0 0", "9 9 9")]
+        public void GetRecords_InTheBackgroundAndNot_GivesThePunches_TheClearAfterCountWipesTheDevice_DelRecordsClearsIt(ts_devices type, string directions, string modes, string codes)
+        {
+            using (new TestDatabase())
+            {
+                TestDatabase.App.Services.SmartSync.ClearAfter = 3;
+                dynamic sim = Seed(type);
+                IA_Device device = NewDevice(type);
+                if (type == ts_devices.M3) device.direction_slave = device_direction.exit;
+                Assert.True(device.Connect(false));
+                string Text(List<TS_Record> l, Func<TS_Record, int> f) => string.Join(" ", l.Select(f));
+                void Check(List<TS_Record> l)
+                {
+                    Assert.Equal(Punches.Select(p => (p.user, p.time, 7)), l.Select(r => (r.idUser, r.logTime, r.deviceNum)));
+                    Assert.Equal((directions, modes, codes), (Text(l, r => (int)r.logAction), Text(l, r => r.logMode), Text(l, r => r.logCode)));
+                }
+
+                var progress = new List<int>();
+                Check(Background(device, progress));
+                // the iris terminal reports every 5 seconds, so not on a download this short; AVCom not at all
+                Assert.True(type == ts_devices.iRIS170 || type == ts_devices.M4XP || System.Threading.SpinWait.SpinUntil(() => progress.Count > 0, 5000));
+                Assert.Equal(0, Punches_left(sim));
+
+                Seed(type);
+                Check(device.GetRecords());
+                Assert.Equal(3, Punches_left(sim));
+                Assert.True(device.DelRecords());
+                Assert.Equal(0, Punches_left(sim));
+
+                Seed(type, false);
+                Assert.False(device.Connect(false));
+                Assert.Empty(device.GetRecords() ?? new List<TS_Record>());
+            }
+        }
+
+        [Theory]
+        [InlineData(ts_devices.i980, typeof(ZK_Device), 4370)]
+        [InlineData(ts_devices.M6, typeof(AVOld_Device), 5010)]
+        [InlineData(ts_devices.i910, typeof(AVOld_Device), 5010)]
+        [InlineData(ts_devices.M4XP, typeof(AVCom_Device), 5010)]
+        [InlineData(ts_devices.M3, typeof(CV_Device), 2000)]
+        [InlineData(ts_devices.iRIS170, typeof(CMI_Device), 9980)]
+        [InlineData(ts_devices.QVisio, typeof(LLKM_Device), 0)]
+        public void Save_ThenBuildBack_GivesTheDriverOfTheType_WithItsSettings_AndTheDefaultPort(ts_devices type, Type driver, int port)
+        {
+            using (new TestDatabase())
+            {
+                IA_Device device = NewDevice(type, device_direction.exit);
+                Assert.IsType(driver, device);
+                device.devName = "Gate";
+                device.direction_APB = true;
+                Assert.True(((TS_Device)device).save());
+
+                IA_Device back = TS_Device.FromID(device.idDevice);
+                Assert.IsType(driver, back);
+                Assert.Equal(("Gate", 7, "127.0.0.1", port, device_direction.exit, true, (int?)9),
+                    (back.devName, back.devNum, back.addr, back.Port, back.direction, back.direction_APB, back.workcode_value));
+            }
+        }
+    }
+}
