@@ -163,7 +163,7 @@ namespace CModule.Tests
             return events;
         }
 
-        public static IEnumerable<object[]> Drivers = new[] { ts_devices.i980, ts_devices.M6, ts_devices.i910, ts_devices.M4XP, ts_devices.M3, ts_devices.iRIS170 }.Select(t => new object[] { t });
+        public static IEnumerable<object[]> Drivers = new[] { ts_devices.xFace103, ts_devices.M6, ts_devices.i910, ts_devices.M6XP, ts_devices.M3, ts_devices.iRIS170 }.Select(t => new object[] { t });
 
         [Theory]
         [MemberData(nameof(Drivers))]
@@ -256,6 +256,250 @@ namespace CModule.Tests
                 Assert.Equal(("Gate", 7, "127.0.0.1", port, device_direction.exit, true, (int?)9),
                     (back.devName, back.devNum, back.addr, back.Port, back.direction, back.direction_APB, back.workcode_value));
             }
+        }
+        [Theory]
+        [MemberData(nameof(Drivers))]
+        public void GetRecords_CancelledInTheBackground_GivesNull_AndDoesNotReportCompleted(ts_devices type)
+        {
+            using (new TestDatabase())
+            {
+                Seed(type);
+                IA_Device device = NewDevice(type);
+                Assert.True(device.Connect(false));
+                List<DeviceStatusReport> events = Events(device);
+                Assert.Null(Background(device, new List<int>(), cancel: true));
+                Assert.DoesNotContain(DeviceStatusReport.Completed, events);
+            }
+        }
+
+        [Fact]
+        public void CardController_SetUsers_WithoutCardOrPassword_OrWithTheCardOfAnother_UploadsNothing()
+        {
+            using (new TestDatabase())
+            {
+                Seed(ts_devices.M3);
+                IA_Device device = NewDevice(ts_devices.M3);
+                Assert.True(device.Connect(false));
+                bool cancel = false;
+                var result = device.SetUsers(new List<CTS_User> {
+                    new CTS_User { idUser = 4, Username = "Dario", Card = "", Pwd = "" },
+                    new CTS_User { idUser = 5, Username = "Elena", Card = "1001", Pwd = "" } }, ref cancel);
+                Assert.Equal("incomplete uncompatible", string.Join(" ", result.rows.Select(r => r.result)));
+                Assert.Equal(2, TCVIOACCESS_COM.Simulator.Users.Count);
+            }
+        }
+
+        [Fact]
+        public void Queue_ClaimsAFreeDevice_RefusesABusyOne_AStaleRowFreesIt_AndTheResourceLockIsPerSdk()
+        {
+            using (new TestDatabase())
+            {
+                IA_Device zk = NewDevice(ts_devices.i980), zk2 = NewDevice(ts_devices.xFace103), av = NewDevice(ts_devices.M6), av_old = NewDevice(ts_devices.i910);
+                void Age() => mysql.Execute("UPDATE ts_devices_queue SET time = @t", DateTime.Now.AddMinutes(-2));
+
+                Assert.True(zk.CheckQueue(true));
+                Assert.EndsWith(".ADMIN", mysql.Scalar<string>("SELECT source FROM ts_devices_queue WHERE idDevice = @id", zk.idDevice));
+                Assert.False(zk.CheckQueue(true));
+                Assert.True(zk2.CheckQueue());
+                Age();
+                zk.UpdateQueue("Download");
+                Assert.False(zk.CheckQueue());
+                Age();
+                Assert.True(zk.CheckQueue());
+                Assert.Equal(0, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_queue"));
+                Assert.True(zk.StartQueue());
+                zk.DeleteQueue();
+                Assert.True(zk.CheckQueue());
+
+                zk.OccupyResource();
+                av.OccupyResource();
+                Assert.Equal((false, false, true), (zk2.IsResourceFree(), av.IsResourceFree(), av_old.IsResourceFree()));
+                zk.FreeResource();
+                av.FreeResource();
+                Assert.True(zk2.IsResourceFree() && av.IsResourceFree());
+            }
+        }
+
+        /// <summary>
+        /// A template of the kind the type's driver uploads, stored for user 3, or null.
+        /// </summary>
+        static bioInfo Template(ts_devices type)
+        {
+            bioInfo bio = null;
+            if (devices_shared.devList_ZK.Contains(type))
+                bio = new bioInfo { bioType = bioType.ZK_FP, bioIndex = 2, sData1 = "TPL3", nData1 = 4, nData2 = 1 };
+            else if (devices_shared.devList_AVCom.Contains(type))
+                bio = new bioInfo { bioType = bioType.AVCOM_FP, bioIndex = 1, sData1 = "998997996", nData1 = 3 };
+            else if (devices_shared.devList_CMI.Contains(type))
+                bio = new bioInfo { bioType = bioType.CMI_Iris, bioIndex = (int)CMIEye.Left, sData1 = "0A0B0C", sData2 = "FF00" };
+            if (bio != null)
+            {
+                bio.idUser = 3;
+                using (var cn = mysql.NewCN())
+                    bio.Save(cn);
+            }
+            return bio;
+        }
+
+        /// <summary>
+        /// How many templates of user 3 the simulated terminal holds.
+        /// </summary>
+        static int Templates_of_3(dynamic sim)
+        {
+            if (sim is ZkSimulatedTerminal z) return z.Templates.Count(t => t.EnrollNumber == "3");
+            if (sim is AVComSimulatedTerminal a) return a.Templates.Count(t => t.EmployeeId == 3);
+            if (sim is CmiSimulatedTerminal c) return c.Subjects.Count(x => x.SubjectUID == "3" && x.EnrolTemplate.LeftEyeTemplate.Length == 3) + c.Files.Count;
+            return 0;
+        }
+
+        [Theory]
+        [MemberData(nameof(Drivers))]
+        public void Users_Read_UploadWithTheirBiometrics_Delete_AndTheDoorOpens(ts_devices type)
+        {
+            using (new TestDatabase())
+            {
+                TestDatabase.App.Advanced.PersonalInfo_use = true;
+                dynamic sim = Seed(type);
+                IA_Device device = NewDevice(type);
+                Assert.True(device.Connect(false));
+                Assert.True(device.GetInfo());
+                bool cancel = false;
+                List<CTS_User> users = null;
+                string Users()
+                {
+                    users = device.GetUsers(ref cancel).OrderBy(u => u.idUser).ToList();
+                    return string.Join(" ", users.Select(u => $"{u.idUser}:{u.Username}:{u.Card}"));
+                }
+                Assert.Equal("1:Anna:1001 2:Bruno:" + (type == ts_devices.M3 ? "2002" : ""), Users());
+
+                bioInfo bio = Template(type);
+                var carla = new CTS_User { idUser = 3, Username = "Carla", Card = "3003", Pwd = "", tzGroup = 1 };
+                carla.GetBio();
+                Assert.True(device.SetUsers(new List<CTS_User> { carla }, ref cancel).Success);
+                Assert.EndsWith(" 3:Carla:3003", Users());
+                Assert.Equal(bio == null ? 0 : type == ts_devices.iRIS170 ? 2 : 1, Templates_of_3(sim));
+
+                Assert.True(device.DelUsers(new List<CTS_User> { users[1] }, ref cancel).Success);
+                Assert.Equal("1 3", string.Join(" ", device.GetUsers(ref cancel).Select(u => u.idUser).OrderBy(i => i)));
+
+                if (type == ts_devices.M3)
+                    Assert.Throws<NotSupportedException>(() => device.OpenDoor());
+                else
+                {
+                    Assert.True(device.OpenDoor());
+                    Assert.Equal(1, type == ts_devices.iRIS170 ? sim.RelayActivations : sim.DoorOpenings);
+                }
+            }
+        }
+
+        [Theory]
+        [InlineData(ts_devices.xFace103)]
+        [InlineData(ts_devices.M6XP)]
+        public void Templates_SetOnTheDevice_AreReadBack(ts_devices type)
+        {
+            using (new TestDatabase())
+            {
+                dynamic sim = Seed(type);
+                IA_Device device = NewDevice(type);
+                Assert.True(device.Connect(false));
+                bioInfo bio = Template(type);
+                bio.idUser = 1;
+                device.SetBiometricData(bio);
+
+                bioInfo back = device.GetBiometricData(1).Single();
+                Assert.Equal((bio.bioType, bio.bioIndex, bio.sData1, bio.nData1), (back.bioType, back.bioIndex, back.sData1, back.nData1));
+                Assert.Single(device.GetBiometricData());
+            }
+        }
+
+        [Fact]
+        public void Alignment_QueuesInsertUpdateDelete_FromTsDevicesUsers_AndTheActionsAppliedThroughADriverLeaveNothingToDo()
+        {
+            using (new TestDatabase())
+            using (var cn = mysql.NewCN())
+            {
+                Seed(ts_devices.i980);
+                IA_Device device = NewDevice(ts_devices.i980);
+                var devices = new List<IA_Device> { device };
+                foreach (var u in new[] { (1, "Anna", "1001"), (2, "Bruno", ""), (3, "Carla", "3003") })
+                    mysql.Execute(cn, "INSERT INTO ts_users (idUser, Username, Card, Pwd) VALUES (@n, @name, @card, '')", u.Item1, u.Item2, u.Item3);
+                Dictionary<int, CTS_User> expected = QueueAction.GetCTSUserListForQueue(cn);
+                QueueAction.Update(cn, expected[1], device.idDevice);
+                expected[2].Username = "Bruna";
+                QueueAction.Update(cn, expected[2], device.idDevice);
+                expected[2].Username = "Bruno";
+                QueueAction.Update(cn, new CTS_User { idUser = 4, Username = "Dario", Card = "", Pwd = "" }, device.idDevice);
+
+                var plan = devices_shared.CreateQueueActions(ref devices, devices_shared.GetCurrentUsers(cn, ref devices), new Dictionary<int, Dictionary<int, CTS_User>> { { device.idDevice, expected } });
+                Assert.Equal($"2:{QueueActionType.UpdateUser} 4:{QueueActionType.DeleteUser} 3:{QueueActionType.InsertUser}", string.Join(" ", plan[device.idDevice].Select(a => $"{a.nUser}:{a.Action}")));
+
+                Assert.True(device.Connect(false));
+                bool cancel = false;
+                foreach (QueueAction action in plan[device.idDevice])
+                {
+                    CTS_User u = expected.ContainsKey(action.nUser) ? expected[action.nUser] : new CTS_User { idUser = action.nUser, Card = "", Pwd = "" };
+                    var one = new List<CTS_User> { u };
+                    Assert.True((action.Action == QueueActionType.DeleteUser ? device.DelUsers(one, ref cancel) : device.SetUsers(one, ref cancel)).Success);
+                    action.Save(cn, u);
+                }
+                Assert.Equal("1 2 3", string.Join(" ", CZKEM.Simulator.Users.Select(u => u.EnrollNumber).OrderBy(n => n)));
+                Assert.Empty(devices_shared.CreateQueueActions(ref devices, devices_shared.GetCurrentUsers(cn, ref devices), new Dictionary<int, Dictionary<int, CTS_User>> { { device.idDevice, expected } }));
+            }
+        }
+
+        [Fact]
+        public void JobPool_RunsAtMostItsMaximumAtOnce_AndTheRestWhenASlotFrees()
+        {
+            var pool = new Classes.Moduli.Data.ThreadPoolForDevices();
+            var gate = new System.Threading.SemaphoreSlim(0);
+            int running = 0, most = 0, done = 0;
+            for (int i = 0; i < 7; i++)
+                pool.NewJob((d, node) =>
+                {
+                    int now = System.Threading.Interlocked.Increment(ref running);
+                    lock (gate) most = Math.Max(most, now);
+                    gate.Wait();
+                    System.Threading.Interlocked.Decrement(ref running);
+                    System.Threading.Interlocked.Increment(ref done);
+                }, null, null);
+            Assert.True(System.Threading.SpinWait.SpinUntil(() => running == 5, 5000));
+            Assert.Equal(2, pool.Queue.Count);
+            gate.Release(7);
+            Assert.True(System.Threading.SpinWait.SpinUntil(() => done == 7, 5000));
+            Assert.Equal(5, most);
+            pool.Close();
+        }
+
+        [System.Runtime.InteropServices.DllImport("AvzScanner.dll")]
+        static extern void AvzSimSetDevices(int count);
+
+        [System.Runtime.InteropServices.DllImport("AvzScanner.dll")]
+        static extern void AvzSimSetFinger(int id);
+
+        [Fact]
+        public void UsbReader_TwoCapturesOfAFinger_MakeTheEnrolmentTemplate_AndWithoutAReaderNothingStarts()
+        {
+            AvzSimSetDevices(1);
+            AvzSimSetFinger(3);
+            Assert.True(CKT_AV_Bio.find_ubio());
+            Assert.True(CKT_AV_Bio.start_ubio());
+            var bio = new CKT_AV_Bio.AV_scanner_bio();
+            for (int i = 0; i < 2; i++)
+            {
+                byte[] feature = new byte[256];
+                System.Drawing.Image preview = null, keymap = null;
+                Assert.True(CKT_AV_Bio.get_bio_feature(ref feature, ref preview, ref keymap));
+                Assert.Equal((256, 296), (preview.Width, preview.Height));
+                bio.SetFeature(feature);
+            }
+            Assert.Equal(2, bio.FeatureAmount);
+            Assert.True(bio.CreateFP());
+            Assert.Equal(bio.gpFeature1.Concat(bio.gpFeature2), bio.gpFeatureBuf);
+
+            AvzSimSetDevices(0);
+            Assert.False(CKT_AV_Bio.find_ubio());
+            Assert.False(CKT_AV_Bio.start_ubio());
+            AvzSimSetDevices(1);
         }
     }
 }

@@ -292,7 +292,7 @@ namespace CModule.Devices
                     // exception it stops itself through ProcessFinished.
                     pt_dl.Dispose();
                 }
-                if (!tsglobal.bgDownload_ZK.CancellationPending)
+                if (!bgwc.CancellationPending)
                     EReportStatus(DeviceStatusReport.Completed);
             }
             catch (Exception ex)

@@ -782,6 +782,7 @@ namespace CModule.Devices
                                 CV.CVMulti_UserRegistry(0, (sbyte)1, ref pEditValue, ref objUser, out rrr); // Register user informations in a time 
                                 if (rrr == 0)
                                 {
+                                    res.SetSuccess(usr);
                                     EReportStatus(DeviceStatusReport.SetUsersUpdate, usr.idUser);
                                     if (pos == -1) // nuovo utente
                                     {
@@ -823,8 +824,6 @@ namespace CModule.Devices
                         secincomplete++;
                         res.SetValue(usr, e_device_cmd_result.incomplete);
                     }
-
-                    res.SetSuccess(usr);
                 }
 
                 if (!StopCommand)

@@ -20,12 +20,12 @@ namespace CModule.Classes.Moduli
             /// <summary>
             /// Job queue; contaion Queueitem with Device to control, and task for CloudTS if work in Async mode
             /// </summary>
-            public ConcurrentQueue<Queueitem> Queue;
+            public ConcurrentQueue<Queueitem> Queue = new ConcurrentQueue<Queueitem>();
 
             /// <summary>
             /// Current job List
             /// </summary>
-            public List<Task> Jobs;
+            public List<Task> Jobs = new List<Task>();
 
             /// <summary>
             /// Jobs keeps every task it has started and never drops finished ones. Once it reaches
@@ -82,8 +82,6 @@ namespace CModule.Classes.Moduli
             /// </summary>
             public ThreadPoolForDevices()
             {
-                // Queue and Jobs are not created here, so both must be assigned before work
-                // arrives. The loop checks Jobs for null but not Queue.
                 WatchDog = new Thread(() =>
                 {
                     while (!WatchDogStop)
