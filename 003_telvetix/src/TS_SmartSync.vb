@@ -74,10 +74,11 @@ Public Class TS_SmartSync
     End Sub
 
     ''' <summary>
-    ''' Writes the records downloaded from a terminal to ts_records, leaving out those already there
-    ''' (same user and time). A record of a user number not in ts_users creates that user in
-    ''' department 1 when AutoCreateUsers is set. With no connection one is opened; a worker, when
-    ''' given, receives the progress in percent.
+    ''' Writes the records downloaded from a terminal to ts_records and ts_records_shadow, leaving
+    ''' out those downloaded before (same user and time in ts_records_shadow, even when deleted from
+    ''' ts_records since) and those already in ts_records. A record of a user number not in ts_users
+    ''' creates that user in department 1 when AutoCreateUsers is set. With no connection one is
+    ''' opened; a worker, when given, receives the progress in percent.
     ''' </summary>
     Public Function ScriviRecord(Records As List(Of TS_Record), cn As MySqlConnection, AutoCreateUsers As Boolean, bgw As BackgroundWorker) As RecordResult
         If cn Is Nothing Then
@@ -89,10 +90,15 @@ Public Class TS_SmartSync
         Dim r As New RecordResult
         If Records Is Nothing OrElse Records.Count = 0 Then Return r
 
+        Dim shadow As Dictionary(Of String, TS_Record) = Nothing
+        GetShadowRecords(shadow, cn)
         Dim known_users As New HashSet(Of Integer)
         Dim done As Integer = 0
         For Each rec As TS_Record In Records
             If tsglobal.STOP_ALL Then Exit For
+            done += 1
+            Dim key As String = New ShadowKey(rec.idUser, rec.logTime).ToString
+            If shadow.ContainsKey(key) Then Continue For
 
             If AutoCreateUsers AndAlso rec.idUser > 0 AndAlso Not known_users.Contains(rec.idUser) Then
                 If Not CTS_User.CheckUserExists(rec.idUser, cn) Then
@@ -106,9 +112,11 @@ Public Class TS_SmartSync
                 known_users.Add(rec.idUser)
             End If
 
-            If rec.SQLInsert(cn, False, True, True) Then r.newRecords += 1
+            If rec.SQLInsert(cn, True, True, True) Then
+                r.newRecords += 1
+                shadow(key) = rec
+            End If
 
-            done += 1
             If bgw IsNot Nothing AndAlso bgw.WorkerReportsProgress Then bgw.ReportProgress(CInt(done * 100 / Records.Count))
         Next
 

@@ -71,7 +71,7 @@ Public Module mdlData
                             ClearQueue = False
                         End If
 
-                        For Each j As Task In Jobs
+                        For i As Integer = 0 To Jobs.Count - 1
 
                             ' If Clear is called during a scan, the scan stops so no further
                             ' queued item is started before the queue is drained on the next pass.
@@ -79,13 +79,16 @@ Public Module mdlData
                                 Exit For
 
                             End If
+                            Dim j As Task = Jobs(i)
                             If Not j.IsBusy Then
                                 Dim task As Queueitem = Nothing
                                 If Queue.Count > 0 Then
                                     Queue.TryDequeue(task)
                                 End If
                                 If Not task Is Nothing Then
+                                    ' The new task takes the finished one's slot in Jobs.
                                     UpdateJob(task.DeviceTask, j, task.Device, task.Oggetto)
+                                    Jobs(i) = j
                                 End If
 
                             End If

@@ -7,7 +7,7 @@ Imports Devart.Data.MySql
 Imports System.Runtime.CompilerServices
 Imports CModule.Devices.devices_shared
 
-Module mdlDeviceConnections
+Public Module mdlDeviceConnections
     '''<summary>
     ''' States of the Communication with known devices.
     '''<list type = "bullet">
@@ -24,7 +24,7 @@ Module mdlDeviceConnections
         connection_idle = 3
     End Enum
     Public myDevice As IA_Device
-    Public bgConnect_RetryConnection As Boolean = True
+    Public bgConnect_RetryConnection As Boolean = False
     Public BgConnConnected As Boolean = False
     Public ReturnVal As Integer
     Public ClockSync As Boolean = True

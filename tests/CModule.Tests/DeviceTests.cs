@@ -448,25 +448,27 @@ namespace CModule.Tests
         }
 
         [Fact]
-        public void JobPool_RunsAtMostItsMaximumAtOnce_AndTheRestWhenASlotFrees()
+        public void JobPool_RunsAtMostItsMaximumAtOnce_AndStartsOneQueuedJobForEachThatEnds()
         {
             var pool = new Classes.Moduli.Data.ThreadPoolForDevices();
             var gate = new System.Threading.SemaphoreSlim(0);
-            int running = 0, most = 0, done = 0;
+            int running = 0, done = 0;
             for (int i = 0; i < 7; i++)
                 pool.NewJob((d, node) =>
                 {
-                    int now = System.Threading.Interlocked.Increment(ref running);
-                    lock (gate) most = Math.Max(most, now);
+                    System.Threading.Interlocked.Increment(ref running);
                     gate.Wait();
                     System.Threading.Interlocked.Decrement(ref running);
                     System.Threading.Interlocked.Increment(ref done);
                 }, null, null);
             Assert.True(System.Threading.SpinWait.SpinUntil(() => running == 5, 5000));
             Assert.Equal(2, pool.Queue.Count);
-            gate.Release(7);
+            gate.Release();
+            Assert.True(System.Threading.SpinWait.SpinUntil(() => done == 1 && running == 5, 5000));
+            System.Threading.Thread.Sleep(100);
+            Assert.Equal((5, 1), (running, pool.Queue.Count));
+            gate.Release(6);
             Assert.True(System.Threading.SpinWait.SpinUntil(() => done == 7, 5000));
-            Assert.Equal(5, most);
             pool.Close();
         }
 
