@@ -167,14 +167,22 @@ namespace CModule.Tests
 
         [Theory]
         [MemberData(nameof(Drivers))]
+        [InlineData(ts_devices.QVisioPro)]
         public void Connect_SetsTheClock_ReadsInfoAndRecordCount_ThenDisconnect_WithStatusEvents(ts_devices type)
         {
             using (new TestDatabase())
             {
                 dynamic sim = Seed(type);
-                sim.ClockOffset = TimeSpan.FromHours(-1);
                 IA_Device device = NewDevice(type);
                 List<DeviceStatusReport> events = Events(device);
+                if (sim == null)
+                {
+                    // the offline QR controller has nothing to connect to
+                    Assert.False(device.Connect());
+                    Assert.Equal("ConnFailed", string.Join(" ", events));
+                    return;
+                }
+                sim.ClockOffset = TimeSpan.FromHours(-1);
 
                 Assert.True(device.Connect());
                 Assert.InRange(((TimeSpan)sim.ClockOffset).TotalSeconds, -5, 5);
@@ -257,6 +265,19 @@ namespace CModule.Tests
                     (back.devName, back.devNum, back.addr, back.Port, back.direction, back.direction_APB, back.workcode_value));
             }
         }
+        [Fact]
+        public void Download_OnADeviceWithAFixedDirection_AndAForcedWorkCode_TakesThem()
+        {
+            using (new TestDatabase())
+            {
+                Seed(ts_devices.i980);
+                IA_Device device = NewDevice(ts_devices.i980, device_direction.open);
+                device.workcode_mode = EDeviceWorkcodeMode.force_always;
+                Assert.True(device.Connect(false));
+                Assert.Equal("4:9 4:9 4:9", string.Join(" ", device.GetRecords().Select(r => $"{(int)r.logAction}:{r.logCode}")));
+            }
+        }
+
         [Theory]
         [MemberData(nameof(Drivers))]
         public void GetRecords_CancelledInTheBackground_GivesNull_AndDoesNotReportCompleted(ts_devices type)
@@ -378,6 +399,16 @@ namespace CModule.Tests
                 Assert.True(device.SetUsers(new List<CTS_User> { carla }, ref cancel).Success);
                 Assert.EndsWith(" 3:Carla:3003", Users());
                 Assert.Equal(bio == null ? 0 : type == ts_devices.iRIS170 ? 2 : 1, Templates_of_3(sim));
+                if (bio != null)
+                {
+                    // without the personal-info setting the user goes up without them (the iris
+                    // terminal still takes the template with the user, not the image)
+                    TestDatabase.App.Advanced.PersonalInfo_use = false;
+                    Assert.True(device.DelUsers(new List<CTS_User> { carla }, ref cancel).Success);
+                    if (sim is CmiSimulatedTerminal cmi) cmi.Files.Clear(); else sim.Templates.Clear();
+                    Assert.True(device.SetUsers(new List<CTS_User> { carla }, ref cancel).Success);
+                    Assert.Equal(type == ts_devices.iRIS170 ? 1 : 0, Templates_of_3(sim));
+                }
 
                 Assert.True(device.DelUsers(new List<CTS_User> { users[1] }, ref cancel).Success);
                 Assert.Equal("1 3", string.Join(" ", device.GetUsers(ref cancel).Select(u => u.idUser).OrderBy(i => i)));
