@@ -51,7 +51,6 @@ namespace CModule.Tests
                 var t = devices_shared.devList_AV_old.Contains(type) ? CKT_AV_Old_interop.Simulator : CKT_AV_New_interop.Simulator;
                 t.Reset();
                 t.Online = online;
-                t.DeviceNumber = 0;
                 t.Persons.Add(new CktPerson { PersonID = 1, Name = "Anna", CardNo = 1001 });
                 t.Persons.Add(new CktPerson { PersonID = 2, Name = "Bruno", Password = "1234" });
                 foreach (var p in Punches)
@@ -142,8 +141,8 @@ namespace CModule.Tests
         }
 
         /// <summary>
-        /// A device of the type on 127.0.0.1 (default port), saved to ts_devices and built back by the
-        /// factory.
+        /// A device of the type on 127.0.0.1, saved to ts_devices (port 1) and built back by the
+        /// factory, then set to the type's default port.
         /// </summary>
         static IA_Device NewDevice(ts_devices type, device_direction direction = device_direction.manual)
         {
@@ -164,6 +163,62 @@ namespace CModule.Tests
         }
 
         public static IEnumerable<object[]> Drivers = new[] { ts_devices.xFace103, ts_devices.M6, ts_devices.i910, ts_devices.M6XP, ts_devices.M3, ts_devices.iRIS170 }.Select(t => new object[] { t });
+
+        [Theory]
+        [InlineData(ts_devices.i980, typeof(ZK_Device), 4370)]
+        [InlineData(ts_devices.M6, typeof(AVOld_Device), 5010)]
+        [InlineData(ts_devices.i910, typeof(AVOld_Device), 5010)]
+        [InlineData(ts_devices.M4XP, typeof(AVCom_Device), 5010)]
+        [InlineData(ts_devices.M3, typeof(CV_Device), 2000)]
+        [InlineData(ts_devices.iRIS170, typeof(CMI_Device), 9980)]
+        [InlineData(ts_devices.QVisio, typeof(LLKM_Device), 0)]
+        public void Save_ThenBuildBack_GivesTheDriverOfTheType_WithItsSettings_AndTheDefaultPort(ts_devices type, Type driver, int port)
+        {
+            using (new TestDatabase())
+            {
+                IA_Device device = NewDevice(type, device_direction.exit);
+                Assert.IsType(driver, device);
+                device.devName = "Gate";
+                device.direction_APB = true;
+                Assert.True(((TS_Device)device).save());
+
+                IA_Device back = TS_Device.FromID(device.idDevice);
+                Assert.IsType(driver, back);
+                Assert.Equal(("Gate", 7, "127.0.0.1", port, device_direction.exit, true, (int?)9),
+                    (back.devName, back.devNum, back.addr, back.Port, back.direction, back.direction_APB, back.workcode_value));
+            }
+        }
+
+        [Fact]
+        public void Queue_ClaimsAFreeDevice_RefusesABusyOne_AStaleRowFreesIt_AndTheResourceLockIsPerSdk()
+        {
+            using (new TestDatabase())
+            {
+                IA_Device zk = NewDevice(ts_devices.i980), zk2 = NewDevice(ts_devices.xFace103), av = NewDevice(ts_devices.M6), av_old = NewDevice(ts_devices.i910);
+                void Age() => mysql.Execute("UPDATE ts_devices_queue SET time = @t", DateTime.Now.AddMinutes(-2));
+
+                Assert.True(zk.CheckQueue(true));
+                Assert.EndsWith(".ADMIN", mysql.Scalar<string>("SELECT source FROM ts_devices_queue WHERE idDevice = @id", zk.idDevice));
+                Assert.False(zk.CheckQueue(true));
+                Assert.True(zk2.CheckQueue());
+                Age();
+                zk.UpdateQueue("Download");
+                Assert.False(zk.CheckQueue());
+                Age();
+                Assert.True(zk.CheckQueue());
+                Assert.Equal(0, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_queue"));
+                Assert.True(zk.StartQueue());
+                zk.DeleteQueue();
+                Assert.True(zk.CheckQueue());
+
+                zk.OccupyResource();
+                av.OccupyResource();
+                Assert.Equal((false, false, true), (zk2.IsResourceFree(), av.IsResourceFree(), av_old.IsResourceFree()));
+                zk.FreeResource();
+                av.FreeResource();
+                Assert.True(zk2.IsResourceFree() && av.IsResourceFree());
+            }
+        }
 
         [Theory]
         [MemberData(nameof(Drivers))]
@@ -241,30 +296,6 @@ namespace CModule.Tests
             }
         }
 
-        [Theory]
-        [InlineData(ts_devices.i980, typeof(ZK_Device), 4370)]
-        [InlineData(ts_devices.M6, typeof(AVOld_Device), 5010)]
-        [InlineData(ts_devices.i910, typeof(AVOld_Device), 5010)]
-        [InlineData(ts_devices.M4XP, typeof(AVCom_Device), 5010)]
-        [InlineData(ts_devices.M3, typeof(CV_Device), 2000)]
-        [InlineData(ts_devices.iRIS170, typeof(CMI_Device), 9980)]
-        [InlineData(ts_devices.QVisio, typeof(LLKM_Device), 0)]
-        public void Save_ThenBuildBack_GivesTheDriverOfTheType_WithItsSettings_AndTheDefaultPort(ts_devices type, Type driver, int port)
-        {
-            using (new TestDatabase())
-            {
-                IA_Device device = NewDevice(type, device_direction.exit);
-                Assert.IsType(driver, device);
-                device.devName = "Gate";
-                device.direction_APB = true;
-                Assert.True(((TS_Device)device).save());
-
-                IA_Device back = TS_Device.FromID(device.idDevice);
-                Assert.IsType(driver, back);
-                Assert.Equal(("Gate", 7, "127.0.0.1", port, device_direction.exit, true, (int?)9),
-                    (back.devName, back.devNum, back.addr, back.Port, back.direction, back.direction_APB, back.workcode_value));
-            }
-        }
         [Fact]
         public void Download_OnADeviceWithAFixedDirection_AndAForcedWorkCode_TakesThem()
         {
@@ -290,54 +321,6 @@ namespace CModule.Tests
                 List<DeviceStatusReport> events = Events(device);
                 Assert.Null(Background(device, new List<int>(), cancel: true));
                 Assert.DoesNotContain(DeviceStatusReport.Completed, events);
-            }
-        }
-
-        [Fact]
-        public void CardController_SetUsers_WithoutCardOrPassword_OrWithTheCardOfAnother_UploadsNothing()
-        {
-            using (new TestDatabase())
-            {
-                Seed(ts_devices.M3);
-                IA_Device device = NewDevice(ts_devices.M3);
-                Assert.True(device.Connect(false));
-                bool cancel = false;
-                var result = device.SetUsers(new List<CTS_User> {
-                    new CTS_User { idUser = 4, Username = "Dario", Card = "", Pwd = "" },
-                    new CTS_User { idUser = 5, Username = "Elena", Card = "1001", Pwd = "" } }, ref cancel);
-                Assert.Equal("incomplete uncompatible", string.Join(" ", result.rows.Select(r => r.result)));
-                Assert.Equal(2, TCVIOACCESS_COM.Simulator.Users.Count);
-            }
-        }
-
-        [Fact]
-        public void Queue_ClaimsAFreeDevice_RefusesABusyOne_AStaleRowFreesIt_AndTheResourceLockIsPerSdk()
-        {
-            using (new TestDatabase())
-            {
-                IA_Device zk = NewDevice(ts_devices.i980), zk2 = NewDevice(ts_devices.xFace103), av = NewDevice(ts_devices.M6), av_old = NewDevice(ts_devices.i910);
-                void Age() => mysql.Execute("UPDATE ts_devices_queue SET time = @t", DateTime.Now.AddMinutes(-2));
-
-                Assert.True(zk.CheckQueue(true));
-                Assert.EndsWith(".ADMIN", mysql.Scalar<string>("SELECT source FROM ts_devices_queue WHERE idDevice = @id", zk.idDevice));
-                Assert.False(zk.CheckQueue(true));
-                Assert.True(zk2.CheckQueue());
-                Age();
-                zk.UpdateQueue("Download");
-                Assert.False(zk.CheckQueue());
-                Age();
-                Assert.True(zk.CheckQueue());
-                Assert.Equal(0, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_queue"));
-                Assert.True(zk.StartQueue());
-                zk.DeleteQueue();
-                Assert.True(zk.CheckQueue());
-
-                zk.OccupyResource();
-                av.OccupyResource();
-                Assert.Equal((false, false, true), (zk2.IsResourceFree(), av.IsResourceFree(), av_old.IsResourceFree()));
-                zk.FreeResource();
-                av.FreeResource();
-                Assert.True(zk2.IsResourceFree() && av.IsResourceFree());
             }
         }
 
@@ -420,6 +403,23 @@ namespace CModule.Tests
                     Assert.True(device.OpenDoor());
                     Assert.Equal(1, type == ts_devices.iRIS170 ? sim.RelayActivations : sim.DoorOpenings);
                 }
+            }
+        }
+
+        [Fact]
+        public void CardController_SetUsers_WithoutCardOrPassword_OrWithTheCardOfAnother_UploadsNothing()
+        {
+            using (new TestDatabase())
+            {
+                Seed(ts_devices.M3);
+                IA_Device device = NewDevice(ts_devices.M3);
+                Assert.True(device.Connect(false));
+                bool cancel = false;
+                var result = device.SetUsers(new List<CTS_User> {
+                    new CTS_User { idUser = 4, Username = "Dario", Card = "", Pwd = "" },
+                    new CTS_User { idUser = 5, Username = "Elena", Card = "1001", Pwd = "" } }, ref cancel);
+                Assert.Equal("incomplete uncompatible", string.Join(" ", result.rows.Select(r => r.result)));
+                Assert.Equal(2, TCVIOACCESS_COM.Simulator.Users.Count);
             }
         }
 
