@@ -24,7 +24,7 @@ Public Module mdlDeviceConnections
         connection_idle = 3
     End Enum
     Public myDevice As IA_Device
-    Public bgConnect_RetryConnection As Boolean = True
+    Public bgConnect_RetryConnection As Boolean = False
     Public BgConnConnected As Boolean = False
     Public ReturnVal As Integer
     Public ClockSync As Boolean = True

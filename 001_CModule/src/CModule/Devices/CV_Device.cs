@@ -205,6 +205,9 @@ namespace CModule.Devices
             int ret = -1;
             Console.WriteLine("Scarico da " + devicename_for_log + " in corso...");
             CV.CVReadRecordIndexFor_V4XX(0, ref recordlen, out ret);
+            // The count DelRecords checks before it wipes the records read here.
+            if (info == null) info = new TS_Device_info(devType);
+            info.iRec = (int)recordlen;
             EReportStatus(DeviceStatusReport.GetRecordsStart, (int)recordlen);
 
             telvetix.ts_directions dir_for_log;
@@ -779,6 +782,7 @@ namespace CModule.Devices
                                 CV.CVMulti_UserRegistry(0, (sbyte)1, ref pEditValue, ref objUser, out rrr); // Register user informations in a time 
                                 if (rrr == 0)
                                 {
+                                    res.SetSuccess(usr);
                                     EReportStatus(DeviceStatusReport.SetUsersUpdate, usr.idUser);
                                     if (pos == -1) // nuovo utente
                                     {
@@ -820,8 +824,6 @@ namespace CModule.Devices
                         secincomplete++;
                         res.SetValue(usr, e_device_cmd_result.incomplete);
                     }
-
-                    res.SetSuccess(usr);
                 }
 
                 if (!StopCommand)
