@@ -307,6 +307,12 @@ SetVisible:
                 End If
             End If
             Dept.FillAbsences(SqlConn, Date1, Date2)
+            ' The departments below the selection and the users of all of them are filled too:
+            ' GetAbsences reads them for every user of the selection.
+            Dept.RecurseDown(Sub(d As TS_Department)
+                                 If d IsNot Dept Then d.Absences = New List(Of UserSchedulesEx) From {New UserSchedulesEx(SqlConn, d.IdDept, Date1, Date2, False)}
+                                 For Each u In d.Users : u.FillAbsences(SqlConn, Date1, Date2) : Next
+                             End Sub)
         Else
             Dim u As TS_User = Nothing
             Dim Dept As TS_Department = Nothing
@@ -502,6 +508,12 @@ SetVisible:
             Dept.RecurseUp(Sub(d As TS_Department)
                                d.FillCalendars(SqlConn, DateStart, DateEnd)
                            End Sub)
+            ' So are the departments below the selection and the users of all of them, whose
+            ' calendars GetCalendars reads.
+            Dept.RecurseDown(Sub(d As TS_Department)
+                                 If d IsNot Dept Then d.FillCalendars(SqlConn, DateStart, DateEnd)
+                                 For Each u In d.Users : u.FillCalendars(SqlConn, DateStart, DateEnd) : Next
+                             End Sub)
         Else
             Dim u As TS_User = Nothing
             Dim Dept As TS_Department = Nothing
@@ -690,6 +702,12 @@ SetVisible:
             u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, 1, SqlConn)
         Else
             uDept = Find(Function(TNode As TS_Department) TNode Is Subject)
+            ' The departments below the selection and their users get their rules as well:
+            ' GetRules reads them for every user of the selection.
+            If uDept IsNot Nothing Then uDept.RecurseDown(Sub(x As TS_Department)
+                                                              x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, 0, SqlConn)
+                                                              For Each u As TS_User In x.Users : u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, 1, SqlConn) : Next
+                                                          End Sub)
         End If
         If uDept Is Nothing Then Throw New Exception("Department does not exist in tree")
         uDept.RecurseUp(Sub(x As TS_Department)

@@ -71,7 +71,9 @@ Public Class TS_CalculationEngine
     Public Function GetCorrectedRecords(ByVal User As telvetix.TS_User, ByVal Calendars As List(Of TS_Calendar), ByVal Absences As List(Of mdlData.UserSchedulesEx), ByRef Records As List(Of TS_Record), ByVal ReportOptions As telvetix.TS_CalcOptions) As List(Of TS_Record)
         Dim CalcPeriod = New TS_CalcPeriod(User, Records, ReportOptions)
         ' Calendars and absences are passed only when calendars are enabled, so with the flag
-        ' off, validation works without schedules.
+        ' off, validation works without schedules. The work-code functions PreProccess runs read
+        ' the same flag from the manager.
+        TS_ProjectsManager.CalendarsEnabled = CalendarsEnabled
         CalcPeriod.PreProccess(Records, WorkCodeMan, If(CalendarsEnabled, Calendars, Nothing), If(CalendarsEnabled, Absences, Nothing))
         MainValidationLoop(CalcPeriod)
         Return Records
@@ -153,6 +155,7 @@ Public Class TS_CalculationEngine
     Public Function GetReportData(ByVal User As TS_User, ByVal Calendars As List(Of TS_Calendar), ByVal Records As List(Of TS_Record), ByVal Absences As List(Of mdlData.UserSchedulesEx), ByVal DateStart As Date, ByVal DateEnd As Date, ByVal Opts As TS_CalcOptions) As TS_CalcPeriod
         Dim CalcPeriod As New TS_CalcPeriod(DateStart, DateEnd, User, Opts)
         CalcPeriod.Records = Records
+        TS_ProjectsManager.CalendarsEnabled = CalendarsEnabled
         CalcPeriod.PreProccess(Records, WorkCodeMan, If(CalendarsEnabled, Calendars, Nothing), If(CalendarsEnabled, Absences, Nothing))
         ' Writes a snapshot before validation to a fixed file name, so each call overwrites
         ' the previous one.

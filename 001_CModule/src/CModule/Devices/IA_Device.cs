@@ -113,9 +113,9 @@ namespace telvetix
         entrata = Entrance, ent = Entrance, IN = Entrance, CheckIn = Entrance, work_start = Entrance,
         uscita = Exit, usc = Exit, OUT = Exit, CheckOut = Exit, work_end = Exit,
         /// <summary>
-        /// No direction.
+        /// No direction: a door opening, which the calculation leaves out of the pairs.
         /// </summary>
-        nessuna = -1
+        nessuna = OpenDoor
     }
 
 }
