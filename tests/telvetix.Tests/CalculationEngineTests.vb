@@ -42,4 +42,146 @@ Public Class CalculationEngineTests
             Assert.Equal("09:00: work code 7 not authorized", Message(Bruno, 4, 9))
         End Using
     End Sub
+    ''' <summary>
+    ''' The report of one user for the week, as Smart Export asks for it: the tree's calendars,
+    ''' absences and rules, the punches of the widened period, GetReportData, then Calc.
+    ''' </summary>
+    Private Shared Function Report(idUser As Integer) As TS_CalcPeriod
+        Dim Tree = EngineWeek.Tree()
+        Tree.FillRules()
+        Tree.FillCalendars(Monday, Sunday)
+        Tree.FillAbsences(Monday, Sunday)
+        Dim User = Tree.GetUsers().Single(Function(u) u.idUser = idUser)
+        Dim Records = Tree.GetRecordsDividedByUser(TS_CalcPeriod.GetCalcDateStart(Monday), TS_CalcPeriod.GetCalcDateEnd(Sunday), RecordDirections.Both, RecordExtraInformation.None)(idUser)
+        Dim Engine = NewEngine()
+        Dim Options As New TS_CalcOptions
+        Options.LoadRule(Tree.GetRules(User))
+        Dim Period = Engine.GetReportData(User, Tree.GetCalendars(User, Monday, Sunday), Records, Tree.GetAbsences(User, Monday, Sunday), Monday, Sunday, Options)
+        Engine.Calc(Period)
+        Return Period
+    End Function
+
+    <Fact>
+    Public Sub Report_OfAWeek_BooksEachDay()
+        Using db As New TestDatabase()
+            Seed()
+            Dim Anna = Report(101)
+            Dim Week = Enumerable.Range(0, 7).Select(Function(i) Totals(Anna.Days(Monday.AddDays(i)))).ToArray
+            Assert.Equal({
+                "cal 480 ord 480/0 ot 0/0 disc 0/0 svc 480/0 absG 0 absNG 0 pause 0",
+                "cal 480 ord 480/0 ot 0/0 disc 0/0 svc 480/0 absG 0 absNG 0 pause 0",
+                "cal 480 ord 480/0 ot 90/0 disc 30/0 svc 600/0 absG 0 absNG 0 pause 0",
+                "cal 480 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 480 absNG 0 pause 0",
+                "cal 480 ord 480/0 ot 0/10 disc 0/230 svc 480/240 absG 0 absNG 0 pause 0",
+                "cal 0 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 0 pause 0",
+                "cal 0 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 0 pause 0"}, Week)
+            Assert.Equal({"19:00: maximum overtime extended by 01:00 (work code 5)"}, Anna.Days(Monday.AddDays(2)).Observations.WorkCodeMessages)
+
+            Dim Bruno = Report(102)
+            Assert.Equal("cal 480 ord 345/0 ot 0/0 disc 0/0 svc 345/0 absG 120 absNG 15 pause 0", Totals(Bruno.Days(Monday.AddDays(2))))
+            Assert.Equal("cal 480 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 480 pause 0", Totals(Bruno.Days(Monday.AddDays(3))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Report_TakesTheAutomaticPauseAndBalancesAWeeklyFlexibleWeek()
+        Using db As New TestDatabase()
+            SeedStaff()
+            ToolKit.mysql.Execute("INSERT INTO ts_users (idUser, Name_Last, Name_First, idDept) VALUES (103, 'Verdi', 'Carla', 2)")
+            TestDatabase.App.DayNight.Load()
+            TestDatabase.App.TimeSettings.Load()
+            ' Shop: 09:00-18:00, with half an hour of pause once six hours are worked.
+            Dim Work As New TS_TimeSegment(SegmentType.Time)
+            Dim Pause As New TS_TimeSegment(SegmentType.Pause)
+            For d = 1 To 5
+                Work.Days(d).ServiceChunk.StartTime = TimeSpan.FromHours(9)
+                Work.Days(d).ServiceChunk.Duration = TimeSpan.FromHours(9)
+                Pause.Days(d).BreakChunk.Duration = TimeSpan.FromMinutes(30)
+                Pause.Days(d).BreakChunk.MinimumService = TimeSpan.FromHours(6)
+            Next
+            Dim Shop As New TS_TimeTable With {.Name = "Shop"}
+            Shop.AddSegment(Work)
+            Shop.AddSegment(Pause)
+            Plan(Shop, telvetix_IUserDept.NewIUserDept(UserDeptType.User, UserDbId(101)), 7)
+            ' Flex: 40 hours a week, 8 a day, spread as one likes.
+            Dim Flex = OfficeTimetable(TimeFlexibility.full_weekly)
+            Plan(Flex, telvetix_IUserDept.NewIUserDept(UserDeptType.Dept, 2), 7)
+            Punch(101, 0, 9, ts_directions.Entrance) : Punch(101, 0, 18, ts_directions.Exit)
+            Punch(101, 1, 9, ts_directions.Entrance) : Punch(101, 1, 16, ts_directions.Exit)
+            Punch(101, 2, 9, ts_directions.Entrance) : Punch(101, 2, 14, ts_directions.Exit)
+            Dim BrunoHours = {9, 7, 8, 8, 9}, CarlaHours = {8, 7, 8, 8, 8}
+            For d = 0 To 4
+                Punch(102, d, 8, ts_directions.Entrance) : Punch(102, d, 8 + BrunoHours(d), ts_directions.Exit)
+                Punch(103, d, 8, ts_directions.Entrance) : Punch(103, d, 8 + CarlaHours(d), ts_directions.Exit)
+            Next
+
+            Dim Anna = Report(101)
+            Assert.Equal("cal 510 ord 510/0 ot 0/0 disc 0/0 svc 540/0 absG 0 absNG 0 pause 30", Totals(Anna.Days(Monday)))
+            Assert.Equal("cal 510 ord 390/0 ot 0/0 disc 0/0 svc 420/0 absG 0 absNG 120 pause 30", Totals(Anna.Days(Monday.AddDays(1))))
+            Assert.Equal("cal 510 ord 300/0 ot 0/0 disc 0/0 svc 300/0 absG 0 absNG 210 pause 0", Totals(Anna.Days(Monday.AddDays(2))))
+            ' 41 hours: Tuesday's short hour is made up by Monday, Friday's extra hour is overtime.
+            Dim Bruno = Report(102)
+            Assert.Equal("cal 0 ord 420/0 ot 0/0 disc 0/0 svc 420/0 absG 0 absNG 0 pause 0", Totals(Bruno.Days(Monday.AddDays(1))))
+            Assert.Equal("cal 0 ord 480/0 ot 60/0 disc 0/0 svc 540/0 absG 0 absNG 0 pause 0", Totals(Bruno.Days(Monday.AddDays(4))))
+            ' 39 hours: the missing hour is unjustified absence on the day that fell short.
+            Dim Carla = Report(103)
+            Assert.Equal("cal 0 ord 420/0 ot 0/0 disc 0/0 svc 420/0 absG 0 absNG 60 pause 0", Totals(Carla.Days(Monday.AddDays(1))))
+            Assert.Equal(60, Carla.Days.Values.Sum(Function(d) d.AbsenceNG))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IsUserInService_FollowsTheDaysPunches()
+        Using db As New TestDatabase()
+            Seed()
+            Dim Engine = NewEngine()
+            Dim Tree = EngineWeek.Tree()
+            Tree.FillCalendars(Monday, Sunday)
+            Tree.FillAbsences(Monday, Sunday)
+            Dim Records = Tree.GetRecordsDividedByUser(Monday, Sunday.AddDays(1), RecordDirections.All, RecordExtraInformation.None)
+            Dim State = Function(idUser As Integer, Time As Date, ByRef Entrance As TS_Record)
+                            Dim User = Tree.GetUsers().Single(Function(u) u.idUser = idUser)
+                            Return Engine.IsUserInService(User, Time, Records(idUser), Tree.GetCalendars(User, Monday, Sunday), Tree.GetAbsences(User, Monday, Sunday), Entrance)
+                        End Function
+            Dim LastEntrance As TS_Record = Nothing
+            Assert.Equal(EUserCurrentState.InService, State(101, Monday.AddHours(10), LastEntrance))
+            Assert.Equal(Monday.AddHours(7).AddMinutes(52), LastEntrance.logTime)
+            Assert.Equal(EUserCurrentState.Absent, State(101, Monday.AddHours(12.5), LastEntrance))
+            ' Work code 8 counts for presence, not for service.
+            Assert.Equal(EUserCurrentState.InPresence, State(102, Monday.AddDays(5).AddHours(11), LastEntrance))
+        End Using
+    End Sub
+
+    ''' <summary>The week's timelines of a timetable stored and read back, as a calendar builds them.</summary>
+    Private Shared Function TimeLines(Flexibility As TimeFlexibility) As TS_TimeLine()
+        Dim Stored = OfficeTimetable(Flexibility)
+        Using cn = ToolKit.mysql.NewCN(False)
+            Stored.Save(cn)
+        End Using
+        Return TS_CalculationEngine.GenerateTimeLinesFromTimeTable(New TS_TimeTable(Stored.id))
+    End Function
+
+    <Fact>
+    Public Sub GenerateTimeLines_ForFixedFlexibleAndWeeklyTimetables()
+        Using db As New TestDatabase()
+            Dim Fixed = TimeLines(TimeFlexibility.disabled)
+            Dim Monday_ = Fixed(DayOfWeek.Monday)
+            Assert.Equal("S08:00 E12:00 S13:00 E17:00", String.Join(" ", Monday_.TimePoints.Select(Function(p) If(p.Type = TimePointType.StartService, "S", "E") & p.Time.ToString("hh\:mm"))))
+            Monday_.CalculateTotals()
+            Assert.Equal({480, 60}, {Monday_.TotalService, Monday_.TotalBreak})
+            Assert.Empty(Fixed(DayOfWeek.Sunday).TimePoints)
+
+            Dim PartlyFlexible = TimeLines(TimeFlexibility.partial)(DayOfWeek.Monday)
+            Assert.Equal(60, PartlyFlexible.MaxPartialFlexibility)
+            Assert.All(PartlyFlexible.TimePoints, Sub(p) Assert.Equal(60, p.PartialFlex))
+
+            ' Full flexibility keeps the day's eight hours, with no points to keep to.
+            Dim DailyFlexible = TimeLines(TimeFlexibility.full_daily)(DayOfWeek.Monday)
+            Assert.Empty(DailyFlexible.TimePoints)
+            Assert.Equal({480, 480}, {DailyFlexible.DayFlexibilityProperties.AbsenceValue, DailyFlexible.DayFlexibilityProperties.MaxFlexibility})
+
+            Dim WeeklyFlexible = TimeLines(TimeFlexibility.full_weekly)(DayOfWeek.Monday)
+            Assert.Equal({2400, 480, 960}, {WeeklyFlexible.WeekFlexibility, WeeklyFlexible.DayFlexibilityProperties.AbsenceValue, WeeklyFlexible.DayFlexibilityProperties.MaxFlexibility})
+        End Using
+    End Sub
 End Class
