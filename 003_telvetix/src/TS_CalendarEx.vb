@@ -8,7 +8,7 @@ Imports ToolKit
 ''' </summary>
 Public Class TS_Calendar
     Public Shared Function CheckPlanExists(id As Integer) As Boolean
-        Return IsNothing(mysql.Scalar("Select * from Ts_Schedules Where Idplan = @Idplan LIMIT 1", id))
+        Return Not IsNothing(mysql.Scalar("Select * from Ts_Schedules Where Idplan = @Idplan LIMIT 1", id))
     End Function
 
     ''' <summary>
