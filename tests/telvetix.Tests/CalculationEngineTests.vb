@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class CalculationEngineTests
 
-    ''' <summary>A corrected punch as "HH:mm in|out|door pair|dropped", found by user and punched time.</summary>
+    ''' <summary>A corrected punch as "HH:mm in|out|door pair|dropped", found by the day and hour it was punched.</summary>
     Private Shared Function Corrected(Records As List(Of TS_Record), Day As Integer, Hours As Double) As String
         Dim Rec = Records.Single(Function(r) r.logTime = Monday.AddDays(Day).AddMinutes(Math.Round(Hours * 60)))
         Dim Action = If(Rec.Corrections.logAction = ts_directions.Entrance, "in", If(Rec.Corrections.logAction = ts_directions.Exit, "out", "door"))
@@ -42,6 +42,7 @@ Public Class CalculationEngineTests
             Assert.Equal("09:00: work code 7 not authorized", Message(Bruno, 4, 9))
         End Using
     End Sub
+
     ''' <summary>
     ''' The report of one user for the week, as Smart Export asks for it: the tree's calendars,
     ''' absences and rules, the punches of the widened period, GetReportData, then Calc.
@@ -182,6 +183,27 @@ Public Class CalculationEngineTests
 
             Dim WeeklyFlexible = TimeLines(TimeFlexibility.full_weekly)(DayOfWeek.Monday)
             Assert.Equal({2400, 480, 960}, {WeeklyFlexible.WeekFlexibility, WeeklyFlexible.DayFlexibilityProperties.AbsenceValue, WeeklyFlexible.DayFlexibilityProperties.MaxFlexibility})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Report_RoundsTheDaysTotals_SharingTheRoundingBetweenDayAndNight()
+        Using db As New TestDatabase()
+            SeedStaff()
+            Plan(OfficeTimetable(), telvetix_IUserDept.NewIUserDept(UserDeptType.Dept, 2), 7)
+            Dim Night As New TS_DayNight With {.Active = True, .NightStart = TimeSpan.FromHours(22), .NightEnd = TimeSpan.FromHours(6)}
+            Night.Save()
+            TestDatabase.App.DayNight.Load()
+            TestDatabase.App.TimeSettings.Load()
+            ' Bruno's totals go to the quarter hour, up from the 8th minute.
+            Dim Rounding As New TS_TimeSettings(UserDbId(102), UserDeptType.User) With {.Round = 15, .RoundOver = 8}
+            Rounding.Save_Rounding()
+            Punch(102, 0, 8, ts_directions.Entrance) : Punch(102, 0, 12, ts_directions.Exit)
+            Punch(102, 0, 13, ts_directions.Entrance) : Punch(102, 0, 23 + 7 / 60, ts_directions.Exit)
+
+            ' 367 minutes of overtime, 300 by day and 67 by night, round down to 360: the night
+            ' part gives up its odd minutes, 300 and 60.
+            Assert.Equal("cal 480 ord 480/0 ot 300/60 disc 0/0 svc 780/67 absG 0 absNG 0 pause 0", Totals(Report(102).Days(Monday)))
         End Using
     End Sub
 End Class
