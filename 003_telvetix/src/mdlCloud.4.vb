@@ -25,7 +25,9 @@ Partial Public Module mdlCloud
 
         Public Sub Save()
             If rec_idLog = 0 Then
-
+                ' Kept under the cloud's id, which autorizza, rifiuta and ripristina look up.
+                mysql.Execute("INSERT INTO ts_records_pending (id, idUser, logTime, logAction, logCode, logNote, logDevice, logLatitude, logLongitude, logAccuracy) VALUES (@id, @idUser, @logTime, @logAction, @logCode, @logNote, @logDevice, @lat, @lon, @acc)",
+                              rec_id, rec_pro_usernumber, rec_date_creation, CInt(rec_direction), rec_wrk_id, rec_note, rec_device, rec_latitude, rec_longitude, rec_accuracy)
             End If
         End Sub
 

@@ -1,5 +1,7 @@
 // Stand-in for the product's web side: the update server (hash list, installation and utility files),
-// the proxy test URL, the licence service (it always refuses), the mail service, and also an HTTP proxy
+// the proxy test URL, the licence service (it always refuses), the mail service, the SmartAccess cloud
+// (account, session, what the client pushes, the punches and absences made on the cloud, the cloud
+// profiles; a test seeds the cloud's side in sa/*.json), and also an HTTP proxy
 // for the clients' proxy settings. One small HTTP server on 127.0.0.1 that speaks the encrypted POST of
 // the project's SecureReq (ToolKit.WebCommBase) with the code's placeholder keys. Its state lives in the
 // folder given by --root; every request is logged there.
@@ -44,6 +46,7 @@ namespace WebServer
             new[] { "CRYPT_KEY_PLACEHOLDER", "CRYPT_IV_PLACEHOLDER" },  // ts_proxy.test_http (Launcher, proxy dialog)
             new[] { "YOUR_CRYPT_KEY_HERE", null },                       // mdlCloud sa_request.go
             new[] { "YOUR_CRYPT_KEY", "YOUR_CRYPT_IV" },                 // TS_User UpdateLog.Send
+            new[] { "", null },                                          // mdlCloud ts_web_send_mail.Send (no key set)
         };
 
         // Encrypted POST endpoints: request text in, reply text out.
@@ -66,6 +69,25 @@ namespace WebServer
                 ["activate_key"] = (c, req) => "0",
                 // and no database is the account's main one (OnlineCheckResponseCode.DbInvalid).
                 ["check_db_sign"] = (c, req) => "2",
+
+                // The SmartAccess cloud (TS_SmartAccess, TS_Account, mdlCloud), kept in sa/*.json.
+                ["check_account_state"] = (c, req) => Account(req)?.ToString(Formatting.None) ?? "",
+                ["start_ts_connection"] = StartSession,
+                ["refresh_ts_connection"] = (c, req) => new JObject { ["session_valid"] = ValidSession(req), ["session_token"] = (string)req["params"]["session_key"] }.ToString(Formatting.None),
+                ["stop_ts_connection"] = (c, req) => ValidSession(req) && Delete("session") ? "1" : "0",
+                ["set_workcodes"] = (c, req) => Keep(req, "workcodes"),
+                ["push_dept_tree"] = (c, req) => Keep(req, "dept_tree"),
+                ["set_ts_access_profiles"] = (c, req) => Keep(req, "access_profiles"),
+                ["get_environment_hashs"] = (c, req) => new JObject(new[] { "workcodes", "dept_tree", "access_profiles" }
+                    .Where(n => State(n) != null).Select(n => new JProperty(n + "_hash", State(n)[n + "_hash"]))).ToString(Formatting.None),
+                // the punches made on the cloud, until the client clears them
+                ["get_records"] = (c, req) => (State("records") ?? new JArray()).ToString(Formatting.None),
+                ["clear_records"] = (c, req) => Delete("records") ? "1" : "0",
+                // the absences asked for on the cloud that the client has not synced back yet
+                ["get_absences"] = (c, req) => new JArray(((JArray)State("absences") ?? new JArray()).Where(a => a["synced"] == null)).ToString(Formatting.None),
+                ["sync_absence"] = SyncAbsence,
+                ["set_profile"] = (c, req) => SetProfiles(req["params"]["profile"]),
+                ["set_profiles"] = (c, req) => SetProfiles(req["params"]["profiles"]),
             };
 
         // GET endpoints by path prefix.
@@ -327,6 +349,97 @@ namespace WebServer
             if (!SaSyncCommands.TryGetValue(cmd, out var command))
                 throw new InvalidOperationException("unknown command " + cmd);
             return command(call, req);
+        }
+
+        static readonly object StateLock = new object();
+
+        // sa/<name>.json, or null when there is none.
+        static JToken State(string name)
+        {
+            var file = Path.Combine(Root, "sa", name + ".json");
+            lock (StateLock)
+                return File.Exists(file) ? JToken.Parse(File.ReadAllText(file)) : null;
+        }
+
+        static void Store(string name, JToken value)
+        {
+            lock (StateLock)
+            {
+                Directory.CreateDirectory(Path.Combine(Root, "sa"));
+                File.WriteAllText(Path.Combine(Root, "sa", name + ".json"), value.ToString(Formatting.Indented));
+            }
+        }
+
+        static bool Delete(string name)
+        {
+            var file = Path.Combine(Root, "sa", name + ".json");
+            lock (StateLock)
+            {
+                if (!File.Exists(file)) return false;
+                File.Delete(file);
+                return true;
+            }
+        }
+
+        // The account (sa/account.json: id, email, cod, max_profiles) the request's acc_email names, with
+        // the number of its cloud profiles; null for another address.
+        static JObject Account(JObject req)
+        {
+            var account = (JObject)State("account");
+            if (account == null || !string.Equals((string)account["email"], (string)req["params"]["acc_email"], StringComparison.OrdinalIgnoreCase))
+                return null;
+            account["current_profiles"] = ((JArray)State("profiles") ?? new JArray()).Count;
+            return account;
+        }
+
+        // A session opens only for the account's own id and code.
+        static string StartSession(Call call, JObject req)
+        {
+            var account = (JObject)State("account");
+            bool valid = account != null && (int)account["id"] == (int)req["params"]["acc_id"] && (string)account["cod"] == (string)req["params"]["acc_cod"];
+            var session = new JObject { ["session_valid"] = valid, ["session_token"] = valid ? Guid.NewGuid().ToString("N") : null };
+            if (valid) Store("session", session);
+            return session.ToString(Formatting.None);
+        }
+
+        static bool ValidSession(JObject req)
+        {
+            var session = State("session");
+            return session != null && (string)session["session_token"] == (string)req["params"]["session_key"];
+        }
+
+        // A push (sa/<name>.json): what was sent under <name> and <name>_hash.
+        static string Keep(JObject req, string name)
+        {
+            Store(name, new JObject { [name] = req["params"][name], [name + "_hash"] = req["params"][name + "_hash"] });
+            return "1";
+        }
+
+        static string SyncAbsence(Call call, JObject req)
+        {
+            var absences = (JArray)State("absences") ?? new JArray();
+            var absence = absences.FirstOrDefault(a => (int)a["ada_id"] == (int)req["params"]["ada_id"]);
+            if (absence == null) return "0";
+            absence["synced"] = DateTime.Now;
+            Store("absences", absences);
+            return "1";
+        }
+
+        // Profiles by number (ts_web_profile.EWebProfileUpdateResult): 1 stored, 3 when a new one would
+        // pass the account's max_profiles.
+        static string SetProfiles(JToken sent)
+        {
+            var profiles = (JArray)State("profiles") ?? new JArray();
+            int max = (int?)State("account")?["max_profiles"] ?? 0;
+            foreach (var profile in sent is JArray list ? list : new JArray(sent))
+            {
+                var old = profiles.FirstOrDefault(p => (int)p["pro_usernumber"] == (int)profile["pro_usernumber"]);
+                if (old != null) old.Replace(profile);
+                else if (profiles.Count >= max) return "3";
+                else profiles.Add(profile);
+            }
+            Store("profiles", profiles);
+            return "1";
         }
 
         static readonly object MailLock = new object();
