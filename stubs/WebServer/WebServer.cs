@@ -351,6 +351,7 @@ namespace WebServer
             return command(call, req);
         }
 
+        // Held across a read and the write that follows it.
         static readonly object StateLock = new object();
 
         // sa/<name>.json, or null when there is none.
@@ -417,29 +418,35 @@ namespace WebServer
 
         static string SyncAbsence(Call call, JObject req)
         {
-            var absences = (JArray)State("absences") ?? new JArray();
-            var absence = absences.FirstOrDefault(a => (int)a["ada_id"] == (int)req["params"]["ada_id"]);
-            if (absence == null) return "0";
-            absence["synced"] = DateTime.Now;
-            Store("absences", absences);
-            return "1";
+            lock (StateLock)
+            {
+                var absences = (JArray)State("absences") ?? new JArray();
+                var absence = absences.FirstOrDefault(a => (int)a["ada_id"] == (int)req["params"]["ada_id"]);
+                if (absence == null) return "0";
+                absence["synced"] = DateTime.Now;
+                Store("absences", absences);
+                return "1";
+            }
         }
 
         // Profiles by number (ts_web_profile.EWebProfileUpdateResult): 1 stored, 3 when a new one would
         // pass the account's max_profiles.
         static string SetProfiles(JToken sent)
         {
-            var profiles = (JArray)State("profiles") ?? new JArray();
-            int max = (int?)State("account")?["max_profiles"] ?? 0;
-            foreach (var profile in sent is JArray list ? list : new JArray(sent))
+            lock (StateLock)
             {
-                var old = profiles.FirstOrDefault(p => (int)p["pro_usernumber"] == (int)profile["pro_usernumber"]);
-                if (old != null) old.Replace(profile);
-                else if (profiles.Count >= max) return "3";
-                else profiles.Add(profile);
+                var profiles = (JArray)State("profiles") ?? new JArray();
+                int max = (int?)State("account")?["max_profiles"] ?? 0;
+                foreach (var profile in sent is JArray list ? list : new JArray(sent))
+                {
+                    var old = profiles.FirstOrDefault(p => (int)p["pro_usernumber"] == (int)profile["pro_usernumber"]);
+                    if (old != null) old.Replace(profile);
+                    else if (profiles.Count >= max) return "3";
+                    else profiles.Add(profile);
+                }
+                Store("profiles", profiles);
+                return "1";
             }
-            Store("profiles", profiles);
-            return "1";
         }
 
         static readonly object MailLock = new object();
