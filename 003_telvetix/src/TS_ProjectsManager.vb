@@ -436,12 +436,13 @@ Public Class TS_ProjectsManager
         Dim Rec As TS_Record = LS.Parent.ParentWC.Record
         If Day.TimeLine IsNot Nothing Then
             ' Points are walked in time order from the record time on, and at most one point is
-            ' changed before Exit For. flip_records becomes fill_and_flip; any other precision
-            ' becomes fill_records.
+            ' changed before Exit For: the end of the service the record is in, or else of the
+            ' next one. An end that already fills (fill_records, fill_and_flip, max_correction) is
+            ' passed over; flip_records becomes fill_and_flip, max_precision fill_records.
             For Each E In (From t As TS_TimeTableTimePoint In Day.TimeLine.TimePoints Order By t.Time Where t.Time >= Rec.logTime.TimeOfDay)
                 If E.Type = TimePointType.StartService AndAlso E.PairedTimePoint.Type = TimePointType.EndService Then
                     Dim Paired As TS_TimeTableTimePoint = E.PairedTimePoint
-                    If Paired.Precision <> TimePrecision.fill_and_flip And Paired.Precision <> TimePrecision.fill_records Or Paired.Precision <> TimePrecision.max_correction Then
+                    If Paired.Precision <> TimePrecision.fill_and_flip And Paired.Precision <> TimePrecision.fill_records And Paired.Precision <> TimePrecision.max_correction Then
                         If Paired.Precision = TimePrecision.flip_records Then
                             Paired.Precision = TimePrecision.fill_and_flip
                         Else
@@ -450,7 +451,7 @@ Public Class TS_ProjectsManager
                         Exit For
                     End If
                 End If
-                If E.Type = TimePointType.EndService And E.Type = TimePointType.StartService AndAlso E.Type = TimePointType.EndService AndAlso (E.Precision <> TimePrecision.fill_and_flip And E.Precision <> TimePrecision.fill_records Or E.Precision <> TimePrecision.max_correction) Then
+                If E.Type = TimePointType.EndService AndAlso (E.Precision <> TimePrecision.fill_and_flip And E.Precision <> TimePrecision.fill_records And E.Precision <> TimePrecision.max_correction) Then
                     If E.Precision = TimePrecision.flip_records Then
                         E.Precision = TimePrecision.fill_and_flip
                     Else
@@ -725,7 +726,7 @@ Public Class TS_ProjectsManager
     ''' The new code exists only in memory until SaveWorkcodes is called.
     ''' </summary>
     Public Sub CreateNewWorkCode()
-        Dim nwc As New TS_WorkCode With {.Number = GetNextWorkCodeNumber, .ValidForService = True,
+        Dim nwc As New TS_WorkCode With {.Number = GetNextWorkCodeNumber, .Title = "", .ValidForService = True,
                                          .ValidForPresence = True, .WriteMessages = True}
         WorkCodes.Add(nwc)
     End Sub

@@ -1,0 +1,118 @@
+''' <summary>
+''' Work codes and projects on the shared week (EngineWeek): the manager's codes made, saved, given
+''' to a project and deleted; who may use a code; the day functions a code fires in a calculation.
+''' </summary>
+Public Class WorkCodeTests
+
+    ''' <summary>The report of one user for the week, as CalculationEngineTests makes it.</summary>
+    Private Shared Function Report(idUser As Integer) As TS_CalcPeriod
+        Dim Tree = EngineWeek.Tree()
+        Tree.FillRules()
+        Tree.FillCalendars(Monday, Sunday)
+        Tree.FillAbsences(Monday, Sunday)
+        Dim User = Tree.GetUsers().Single(Function(u) u.idUser = idUser)
+        Dim Records = Tree.GetRecordsDividedByUser(TS_CalcPeriod.GetCalcDateStart(Monday), TS_CalcPeriod.GetCalcDateEnd(Sunday), RecordDirections.Both, RecordExtraInformation.None)(idUser)
+        Dim Engine = NewEngine()
+        Dim Options As New TS_CalcOptions
+        Options.LoadRule(Tree.GetRules(User))
+        Dim Period = Engine.GetReportData(User, Tree.GetCalendars(User, Monday, Sunday), Records, Tree.GetAbsences(User, Monday, Sunday), Monday, Sunday, Options)
+        Engine.Calc(Period)
+        Return Period
+    End Function
+
+    ''' <summary>A day's totals and its work-code messages.</summary>
+    Private Shared Function Day(Period As TS_CalcPeriod, i As Integer) As String
+        Dim D = Period.Days(Monday.AddDays(i))
+        Return Totals(D) & " | " & String.Join("; ", D.Observations.WorkCodeMessages)
+    End Function
+
+    ''' <summary>A new code of the manager with one function of its catalog, as the work-code screen adds them.</summary>
+    Private Shared Function NewCode(Man As TS_ProjectsManager, DelegateID As Integer, Optional Value As Object = Nothing) As TS_WorkCode
+        Man.CreateNewWorkCode()
+        Dim WC = Man.GetWorkcodes.Last
+        Dim F As TS_WorkCode_Function = Man.GetWorkcodeFunctions.Single(Function(x) x.DelegateID = DelegateID).Clone(WC)
+        If Value IsNot Nothing Then F.Parameters(0).Value = Value
+        WC.AddFunction(F)
+        Return WC
+    End Function
+
+    ''' <summary>The Office timetable's mornings only, 08:00-12:00, stored.</summary>
+    Private Shared Function Mornings() As TS_TimeTable
+        Dim Segment As New TS_TimeSegment(SegmentType.Time)
+        For d = DayOfWeek.Monday To DayOfWeek.Friday
+            Segment.Days(d).ServiceChunk.StartTime = TimeSpan.FromHours(8)
+            Segment.Days(d).ServiceChunk.Duration = TimeSpan.FromHours(4)
+        Next
+        Dim TimeTable As New TS_TimeTable With {.Name = "Mornings"}
+        TimeTable.AddSegment(Segment)
+        Using cn = ToolKit.mysql.NewCN(False)
+            TimeTable.Save(cn)
+        End Using
+        Return TimeTable
+    End Function
+
+    <Fact>
+    Public Sub WorkCode_MadeSavedAndAuthorized_ChangesTheDaysTimetable_UntilDeleted()
+        Using db As New TestDatabase()
+            Seed()
+            Dim Man = TS_ProjectsManager.GetManager(True)
+            Assert.Equal({"0", "5", "7", "8"}, Man.GetWorkcodes.Select(Function(w) w.Number))
+            ' A new code takes the lowest free number; it applies the Mornings timetable.
+            Dim Short_ = NewCode(Man, 0, Mornings().id)
+            Assert.Equal("1", Short_.Number)
+            Man.SaveWorkcodes()
+            Dim Main = Man.Projects.Find(Function(p) p.ProjectID = 1)
+            Main.AuthWorkcodes.Add(Short_.dbId)
+            Main.Save()
+            Punch(102, 3, 8, ts_directions.Entrance, 1) : Punch(102, 3, 12, ts_directions.Exit)
+
+            Assert.Equal("cal 240 ord 240/0 ot 0/0 disc 0/0 svc 240/0 absG 0 absNG 0 pause 0 | 08:00: work code 1 applied the schedule Mornings; 08:00 [1]", Day(Report(102), 3))
+
+            Man.DeleteWorkCode(Short_)
+            Man.RefreshFromDB()
+            Assert.DoesNotContain("1", Man.GetWorkcodes.Select(Function(w) w.Number))
+            Assert.Equal("cal 480 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 480 pause 0 | ", Day(Report(102), 3))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Day completion, forced flexibility and service closing, each fired by the entrance that
+    ''' carries its code (the timetable change and the overtime extension are in the other tests).
+    ''' </summary>
+    <Fact>
+    Public Sub DayFunctions_CompleteTheDay_FreeIt_AndCloseTheCurrentService()
+        Using db As New TestDatabase()
+            Seed()
+            ' Carla keeps to her own Office timetable from Monday to Thursday, which flips punches
+            ' but adds none; on Friday to the department's.
+            ToolKit.mysql.Execute("INSERT INTO ts_users (idUser, Name_Last, Name_First, idDept) VALUES (103, 'Verdi', 'Carla', 2)")
+            Dim Own = OfficeTimetable()
+            Own.Segments(0).Precision = TimePrecision.flip_records
+            Plan(Own, telvetix_IUserDept.NewIUserDept(UserDeptType.User, UserDbId(103)), 4)
+            Dim Man = TS_ProjectsManager.GetManager(True)
+            Dim Codes = {NewCode(Man, 3), NewCode(Man, 2), NewCode(Man, 4)}
+            Man.SaveWorkcodes()
+            Dim Main = Man.Projects.Find(Function(p) p.ProjectID = 1)
+            For Each Code In Codes : Main.AuthWorkcodes.Add(Code.dbId) : Next
+            Main.Save()
+            Punch(103, 0, 8, ts_directions.Entrance, 1)
+            Punch(103, 1, 10, ts_directions.Entrance, 2) : Punch(103, 1, 18, ts_directions.Exit)
+            Punch(103, 2, 9, ts_directions.Entrance, 3)
+            Punch(103, 3, 13.5, ts_directions.Entrance, 3)
+            Punch(103, 4, 8, ts_directions.Entrance, 3) : Punch(103, 4, 12 + 5 / 60, ts_directions.Entrance) : Punch(103, 4, 13, ts_directions.Entrance) : Punch(103, 4, 17, ts_directions.Exit)
+
+            Dim Carla = Report(103)
+            ' A lone entrance at 8:00 gets the rest of the day from the schedule: 8 hours.
+            Assert.Equal("cal 480 ord 480/0 ot 0/0 disc 0/0 svc 480/0 absG 0 absNG 0 pause 0 | 08:00: working day completed automatically (work code 1); 08:00 [1]", Day(Carla, 0))
+            ' 10:00 to 18:00 with no times to keep to: the day's 8 hours, none of it overtime.
+            Assert.Equal("cal 480 ord 480/0 ot 0/0 disc 0/0 svc 480/0 absG 0 absNG 0 pause 0 | 10:00: flexibility applied (work code 2); 10:00 [2]", Day(Carla, 1))
+            ' An entrance at 9:00 is closed at the end of the morning, one at 13:30 at the end of the day.
+            Assert.Equal("cal 480 ord 180/0 ot 0/0 disc 0/0 svc 180/0 absG 0 absNG 300 pause 0 | 09:00: current service closed automatically (work code 3); 09:00 [3]", Day(Carla, 2))
+            Assert.Equal("cal 480 ord 210/0 ot 0/0 disc 0/0 svc 210/0 absG 0 absNG 270 pause 0 | 13:30: current service closed automatically (work code 3); 13:30 [3]", Day(Carla, 3))
+            ' Where the schedule fills the exits already, closing leaves its flips alone: the
+            ' entrance at 12:05 still ends the morning.
+            Assert.Equal("cal 480 ord 480/0 ot 0/0 disc 0/0 svc 480/0 absG 0 absNG 0 pause 0", Totals(Carla.Days(Monday.AddDays(4))))
+            Assert.Equal("12:05: record corrected to exit", Carla.Records.Single(Function(r) r.logTime = Monday.AddDays(4).AddMinutes(12 * 60 + 5)).Corrections.Message)
+        End Using
+    End Sub
+End Class
