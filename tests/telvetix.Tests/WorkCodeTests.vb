@@ -115,4 +115,77 @@ Public Class WorkCodeTests
             Assert.Equal("12:05: record corrected to exit", Carla.Records.Single(Function(r) r.logTime = Monday.AddDays(4).AddMinutes(12 * 60 + 5)).Corrections.Message)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Who may use a code: a project's excluded users, then its excluded departments (and the
+    ''' departments under them), then its users, then its departments (and those under them); a
+    ''' project's own lists only, its sub-projects counted as projects of their own.
+    ''' </summary>
+    <Fact>
+    Public Sub CheckWorkCode_TakesExclusionsBeforeAuthorizations_InEachProjectOfTheTree()
+        Using db As New TestDatabase()
+            Seed()
+            ToolKit.mysql.Execute("INSERT INTO ts_depts (IdDept, DeptName, IdUpDept) VALUES (3, 'Packing', 2)")
+            ToolKit.mysql.Execute("INSERT INTO ts_users (idUser, Name_Last, Name_First, idDept) VALUES (103, 'Verdi', 'Carla', 3)")
+            Dim Man = TS_ProjectsManager.GetManager(True)
+            Dim Main = Man.Projects.Find(Function(p) p.ProjectID = 2)
+            Dim Site As New TS_Project(Main) With {.Name = "Site works"}
+            Site.AuthWorkcodes.Add(Man.GetWorkcode("7").dbId)
+            Site.AuthDepartments.Add(2)
+            Site.ExclUsers.Add(UserDbId(102))
+            Site.Save()
+            Man.RefreshFromDB()
+            Assert.Equal("Site works", Man.Projects.Find(Function(p) p.ProjectID = 2).SubNodes.Single.Name)
+            Dim Users = EngineWeek.Tree().GetUsers()
+            Dim May = Function(Code As String) String.Join(" ", Users.OrderBy(Function(u) u.idUser).Select(Function(u) If(Man.CheckWorkCode(Man.GetWorkcode(Code), u), "yes", "no")))
+            ' Anna, Bruno, Carla; code 0 is anybody's.
+            Assert.Equal("yes no yes", May("7"))
+            Assert.Equal("yes yes yes", May("0"))
+
+            Site = Man.Projects.Find(Function(p) p.Name = "Site works")
+            Site.ExclUsers.Clear()
+            Site.AuthUsers.Add(UserDbId(103))
+            Site.ExclDepartments.Add(3)
+            Site.Save()
+            Man.RefreshFromDB()
+            Assert.Equal("yes yes no", May("7"))
+
+            Man.Projects.Find(Function(p) p.Name = "Site works").Delete()
+            Man.RefreshFromDB()
+            Assert.Equal("no no no", May("7"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Saving writes only the codes changed since loading: a function's new parameter, a
+    ''' function added or removed, a new title; RefreshWorkCode puts back what is stored.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveWorkcodes_WritesChangedParametersAndFunctions_RefreshWorkCodeUndoesEdits()
+        Using db As New TestDatabase()
+            Seed()
+            Dim Man = TS_ProjectsManager.GetManager(True)
+            Dim Extend As TS_WorkCode_Function = Man.GetWorkcode("5").Functions.Single
+            Extend.Parameters(0).Value = 90
+            Dim Visit = Man.GetWorkcode("8")
+            Visit.AddFunction(Man.GetWorkcodeFunctions()(2).Clone(Visit))
+            Visit.AddFunction(Man.GetWorkcodeFunctions()(3).Clone(Visit))
+            Man.SaveWorkcodes()
+            Visit.RemoveFunction(Visit.Functions.First)
+            Visit.Title = "Visits"
+            Man.SaveWorkcodes()
+
+            Man.RefreshFromDB()
+            Extend = Man.GetWorkcode("5").Functions.Single
+            Assert.Equal("90", Extend.Parameters(0).Value)
+            Visit = Man.GetWorkcode("8")
+            Assert.Equal({"Visits", "Completamento automatico del giorno di lavoro"}, {Visit.Title, Visit.Functions.Single.Title})
+            Assert.Equal(2, ToolKit.mysql.Scalar(Of Integer)("SELECT COUNT(*) FROM ts_workcodes_functions"))
+
+            Visit.Title = "Errand"
+            Assert.True(Man.RefreshWorkCode(Visit))
+            Assert.Equal("Visits", Man.GetWorkcode("8").Title)
+            Assert.Throws(Of Exception)(Function() Man.RefreshWorkCode(New TS_WorkCode()))
+        End Using
+    End Sub
 End Class
