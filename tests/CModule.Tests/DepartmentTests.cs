@@ -30,8 +30,8 @@ namespace CModule.Tests
                 Assert.Equal(new object[] { UserDeptType.User, u.idUser_db, tt.id, new DateTime(2024, 3, 31), 2 }, new object[] { c.UserDept.type, c.UserDept.id, c.IdTime, c.EndDate, c.Priority });
                 Assert.Equal(new object[] { true, 2, 1 }, new object[] { c.AlternateWeeks.Enabled, c.AlternateWeeks.WeekYes, c.AlternateWeeks.WeekNo });
                 Assert.Equal(tt.GetColor(), c.Color);
-                Assert.False(CTS_Calendar.CheckPlanExists(plan));
-                Assert.True(CTS_Calendar.CheckPlanExists(plan + 100));
+                Assert.True(CTS_Calendar.CheckPlanExists(plan));
+                Assert.False(CTS_Calendar.CheckPlanExists(plan + 100));
 
                 u.FillCalendars(new DateTime(2024, 3, 10), new DateTime(2024, 4, 10));
                 Assert.Equal(new[] { plan }, u.Calendars.Select(x => x.IdSched));

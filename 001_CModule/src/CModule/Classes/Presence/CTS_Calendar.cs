@@ -146,7 +146,7 @@ namespace CModule.Classes.Presence
 
 		public static bool CheckPlanExists(int id)
 		{
-			return mysql.Scalar("Select * from Ts_Schedules Where Idplan = @Idplan LIMIT 1", new object[] { id }) == null;
+			return mysql.Scalar("Select * from Ts_Schedules Where Idplan = @Idplan LIMIT 1", new object[] { id }) != null;
 		}
 
 		/// <summary>
