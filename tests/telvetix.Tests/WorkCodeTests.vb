@@ -51,6 +51,10 @@ Public Class WorkCodeTests
         Return TimeTable
     End Function
 
+    ''' <summary>
+    ''' A code made in the manager as the work-code screen makes it, saved, given to the root project
+    ''' (every department's), used by Bruno on Thursday, then deleted.
+    ''' </summary>
     <Fact>
     Public Sub WorkCode_MadeSavedAndAuthorized_ChangesTheDaysTimetable_UntilDeleted()
         Using db As New TestDatabase()
@@ -58,19 +62,23 @@ Public Class WorkCodeTests
             Dim Man = TS_ProjectsManager.GetManager(True)
             Assert.Equal({"0", "5", "7", "8"}, Man.GetWorkcodes.Select(Function(w) w.Number))
             ' A new code takes the lowest free number; it applies the Mornings timetable.
-            Dim Short_ = NewCode(Man, 0, Mornings().id)
-            Assert.Equal("1", Short_.Number)
+            Dim ToMornings = NewCode(Man, 0, Mornings().id)
+            Assert.Equal("1", ToMornings.Number)
             Man.SaveWorkcodes()
-            Dim Main = Man.Projects.Find(Function(p) p.ProjectID = 1)
-            Main.AuthWorkcodes.Add(Short_.dbId)
-            Main.Save()
+            Dim Root = Man.Projects.Find(Function(p) p.ProjectID = 1)
+            Root.AuthWorkcodes.Add(ToMornings.dbId)
+            Root.Save()
             Punch(102, 3, 8, ts_directions.Entrance, 1) : Punch(102, 3, 12, ts_directions.Exit)
 
+            ' The engine's manager reads the code back: 8:00 to 12:00 is the whole of the day's 4 hours.
             Assert.Equal("cal 240 ord 240/0 ot 0/0 disc 0/0 svc 240/0 absG 0 absNG 0 pause 0 | 08:00: work code 1 applied the schedule Mornings; 08:00 [1]", Day(Report(102), 3))
 
-            Man.DeleteWorkCode(Short_)
+            ' Deleted, code 1 is nobody's: the entrance is dropped, the exit pairs with nothing,
+            ' and the Office day's 8 hours are missing.
+            Man.DeleteWorkCode(ToMornings)
             Man.RefreshFromDB()
             Assert.DoesNotContain("1", Man.GetWorkcodes.Select(Function(w) w.Number))
+            Assert.Equal(0, ToolKit.mysql.Scalar(Of Integer)("SELECT (SELECT COUNT(*) FROM ts_workcodes_functions WHERE wcf_workcode_id = @id) + (SELECT COUNT(*) FROM ts_projects_associations WHERE pja_type = 3 AND pja_target_id = @id)", ToMornings.dbId))
             Assert.Equal("cal 480 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 480 pause 0 | ", Day(Report(102), 3))
         End Using
     End Sub
@@ -92,9 +100,9 @@ Public Class WorkCodeTests
             Dim Man = TS_ProjectsManager.GetManager(True)
             Dim Codes = {NewCode(Man, 3), NewCode(Man, 2), NewCode(Man, 4)}
             Man.SaveWorkcodes()
-            Dim Main = Man.Projects.Find(Function(p) p.ProjectID = 1)
-            For Each Code In Codes : Main.AuthWorkcodes.Add(Code.dbId) : Next
-            Main.Save()
+            Dim Root = Man.Projects.Find(Function(p) p.ProjectID = 1)
+            For Each Code In Codes : Root.AuthWorkcodes.Add(Code.dbId) : Next
+            Root.Save()
             Punch(103, 0, 8, ts_directions.Entrance, 1)
             Punch(103, 1, 10, ts_directions.Entrance, 2) : Punch(103, 1, 18, ts_directions.Exit)
             Punch(103, 2, 9, ts_directions.Entrance, 3)
