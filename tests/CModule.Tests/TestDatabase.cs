@@ -63,6 +63,8 @@ namespace CModule.Tests
         public void Dispose()
         {
             mysql.Execute("DROP DATABASE " + Name);
+            // the idle pooled connections to the dropped database would hold the server's connection limit
+            MySqlConnector.MySqlConnection.ClearAllPools();
         }
 
         static class Assert

@@ -4,14 +4,6 @@
 ''' </summary>
 Public Class SnapshotTests
 
-    ''' <summary>
-    ''' The idle connections kept for the databases of earlier tests are closed first: the server's
-    ''' connection limit is shared by the whole run.
-    ''' </summary>
-    Public Sub New()
-        MySqlConnector.MySqlConnection.ClearAllPools()
-    End Sub
-
     <Fact>
     Public Sub Snapshot_OfAReport_ReadBackAndCalculated_GivesTheSameWeek()
         Using db As New TestDatabase(), Folders As New AppFolders()

@@ -50,5 +50,7 @@ Public NotInheritable Class TestDatabase
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ToolKit.mysql.Execute("DROP DATABASE " & Name)
+        ' the idle pooled connections to the dropped database would hold the server's connection limit
+        MySqlConnector.MySqlConnection.ClearAllPools()
     End Sub
 End Class

@@ -4,14 +4,6 @@
 ''' </summary>
 Public Class WorkCodeTests
 
-    ''' <summary>
-    ''' The idle connections kept for the databases of earlier tests are closed first: the server's
-    ''' connection limit is shared by the whole run.
-    ''' </summary>
-    Public Sub New()
-        MySqlConnector.MySqlConnection.ClearAllPools()
-    End Sub
-
     ''' <summary>The report of one user for the week, as CalculationEngineTests makes it.</summary>
     Private Shared Function Report(idUser As Integer) As TS_CalcPeriod
         Dim Tree = EngineWeek.Tree()
