@@ -133,4 +133,23 @@ Public Module EngineWeek
                              D.DiscardedOverTimeDayTime, D.DiscardedOverTimeNightTime, D.ServiceTimeDay, D.ServiceTimeNight,
                              D.AbsenceG, D.AbsenceNG, D.Pause)
     End Function
+
+    ''' <summary>
+    ''' The report of one user for the week, as Smart Export asks for it: the tree's calendars,
+    ''' absences and rules, the punches of the widened period, GetReportData, then Calc.
+    ''' </summary>
+    Public Function Report(idUser As Integer) As TS_CalcPeriod
+        Dim Tree = EngineWeek.Tree()
+        Tree.FillRules()
+        Tree.FillCalendars(Monday, Sunday)
+        Tree.FillAbsences(Monday, Sunday)
+        Dim User = Tree.GetUsers().Single(Function(u) u.idUser = idUser)
+        Dim Records = Tree.GetRecordsDividedByUser(TS_CalcPeriod.GetCalcDateStart(Monday), TS_CalcPeriod.GetCalcDateEnd(Sunday), RecordDirections.Both, RecordExtraInformation.None)(idUser)
+        Dim Engine = NewEngine()
+        Dim Options As New TS_CalcOptions
+        Options.LoadRule(Tree.GetRules(User))
+        Dim Period = Engine.GetReportData(User, Tree.GetCalendars(User, Monday, Sunday), Records, Tree.GetAbsences(User, Monday, Sunday), Monday, Sunday, Options)
+        Engine.Calc(Period)
+        Return Period
+    End Function
 End Module

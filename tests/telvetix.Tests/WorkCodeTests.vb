@@ -4,22 +4,6 @@
 ''' </summary>
 Public Class WorkCodeTests
 
-    ''' <summary>The report of one user for the week, as CalculationEngineTests makes it.</summary>
-    Private Shared Function Report(idUser As Integer) As TS_CalcPeriod
-        Dim Tree = EngineWeek.Tree()
-        Tree.FillRules()
-        Tree.FillCalendars(Monday, Sunday)
-        Tree.FillAbsences(Monday, Sunday)
-        Dim User = Tree.GetUsers().Single(Function(u) u.idUser = idUser)
-        Dim Records = Tree.GetRecordsDividedByUser(TS_CalcPeriod.GetCalcDateStart(Monday), TS_CalcPeriod.GetCalcDateEnd(Sunday), RecordDirections.Both, RecordExtraInformation.None)(idUser)
-        Dim Engine = NewEngine()
-        Dim Options As New TS_CalcOptions
-        Options.LoadRule(Tree.GetRules(User))
-        Dim Period = Engine.GetReportData(User, Tree.GetCalendars(User, Monday, Sunday), Records, Tree.GetAbsences(User, Monday, Sunday), Monday, Sunday, Options)
-        Engine.Calc(Period)
-        Return Period
-    End Function
-
     ''' <summary>A day's totals and its work-code messages.</summary>
     Private Shared Function Day(Period As TS_CalcPeriod, i As Integer) As String
         Dim D = Period.Days(Monday.AddDays(i))
