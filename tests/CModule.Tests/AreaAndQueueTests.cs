@@ -12,53 +12,17 @@ namespace CModule.Tests
     /// </summary>
     public class AreaAndQueueTests
     {
-        /// <summary>
-        /// An area as a ts_areas row shows it; no parent is -1.
-        /// </summary>
-        class Area : IAreaTreeObject
-        {
-            public Area(DataRow dr)
-            {
-                id = dr["tsa_id"].ToInt();
-                name = dr["tsa_name"].ToString();
-                parent_id = dr["tsa_parent_id"] is System.DBNull ? -1 : dr["tsa_parent_id"].ToInt();
-            }
-
-            public AreaTreeObjectType object_type => AreaTreeObjectType.area;
-            public int id { get; }
-            public int parent_id { get; }
-            public string name { get; }
-            public string shortname => name;
-            public bool enabled => true;
-        }
-
-        /// <summary>
-        /// The areas of ts_areas, each hung under its parent through Find_Parent.
-        /// </summary>
-        class Areas : AreaTree
-        {
-            public override void FillTree()
-            {
-                TopNodes.AddRange(mysql.FillDT("SELECT * FROM ts_areas").Rows.Cast<DataRow>().Select(r => new AreaTreeObject(new Area(r))));
-                foreach (AreaTreeObject node in TopNodes.ToList())
-                    if (node.Find_Parent(this))
-                    {
-                        TopNodes.Remove(node);
-                        node.Parent.SubNodes.Add(node);
-                    }
-            }
-        }
-
         [Fact]
         public void AreaAssociations_Updated_ReadBackIntoTheirFourLists()
         {
             using (new TestDatabase())
             {
                 mysql.Execute("INSERT INTO ts_areas (tsa_id, tsa_name, tsa_parent_id) VALUES (1, 'Building', NULL), (2, 'Floor', 1)");
-                var tree = new Areas();
+                new CModule.Devices.TS_Device { devName = "Gate", idArea = 2, Port = 4370 }.save();
+                var tree = new AreaTree();
                 tree.FillTree();
                 AreaTreeObject floor = tree.Find(a => a.id == 2);
-                Assert.Equal("Building", floor.Parent.name);
+                Assert.Equal(("Building", "Gate"), (floor.Parent.name, floor.SubNodes.Single().name));
 
                 floor.GetAssociations();
                 Assert.Empty(floor.AuthItems);
@@ -70,7 +34,7 @@ namespace CModule.Tests
                 floor.UpdateAssociations();
                 Assert.False(floor.IsAssociationsChanged);
 
-                var again = new Areas();
+                var again = new AreaTree();
                 again.FillTree();
                 AreaTreeObject back = again.Find(a => a.id == 2);
                 back.GetAssociations();

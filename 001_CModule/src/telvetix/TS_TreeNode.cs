@@ -134,9 +134,22 @@ namespace telvetix
     }
 
     /// <summary>
-    /// The tree of areas and devices.
+    /// The tree of areas and devices: the areas of ts_areas under their parents, the devices of
+    /// ts_devices under their areas.
     /// </summary>
-    public abstract class AreaTree : DataTree<AreaTreeObject>
+    public class AreaTree : DataTree<AreaTreeObject>
     {
+        public override void FillTree()
+        {
+            TopNodes.Clear();
+            TopNodes.AddRange(ToolKit.mysql.FillDT("SELECT * FROM ts_areas").Rows.Cast<System.Data.DataRow>().Select(r => new AreaTreeObject(new Area(r))));
+            TopNodes.AddRange(ToolKit.mysql.FillDT("SELECT * FROM ts_devices").Rows.Cast<System.Data.DataRow>().Select(r => new AreaTreeObject(new CModule.Devices.TS_Device(r))));
+            foreach (AreaTreeObject node in TopNodes.ToList())
+                if (node.Find_Parent(this))
+                {
+                    TopNodes.Remove(node);
+                    node.Parent.SubNodes.Add(node);
+                }
+        }
     }
 }

@@ -281,6 +281,26 @@ namespace telvetix
     }
 
     /// <summary>
+    /// An area as a ts_areas row shows it; no parent is -1.
+    /// </summary>
+    public class Area : IAreaTreeObject
+    {
+        public Area(DataRow dr)
+        {
+            id = dr.Field<int>("tsa_id");
+            name = dr["tsa_name"].ToString();
+            parent_id = dr.Field<int?>("tsa_parent_id") ?? -1;
+        }
+
+        public AreaTreeObjectType object_type => AreaTreeObjectType.area;
+        public int id { get; }
+        public int parent_id { get; }
+        public string name { get; }
+        public string shortname => name;
+        public bool enabled => true;
+    }
+
+    /// <summary>
     /// One user or department entry in a node's permissions: its id, whether it is a user or a
     /// department, the association kind, and the node name.
     /// </summary>
