@@ -190,6 +190,17 @@ namespace CModule.Tests
         }
 
         [Fact]
+        public void NewDevice_SavedBeforeAnyIsRead_TakesTheDefaultPortOfItsType()
+        {
+            using (new TestDatabase())
+            {
+                devices_shared.devices_default_ports.Clear();
+                Assert.True(new TS_Device { devName = "Gate", devType = ts_devices.i985 }.save());
+                Assert.Equal(4370, mysql.Scalar<int>("SELECT port FROM ts_devices"));
+            }
+        }
+
+        [Fact]
         public void Queue_ClaimsAFreeDevice_RefusesABusyOne_AStaleRowFreesIt_AndTheResourceLockIsPerSdk()
         {
             using (new TestDatabase())

@@ -109,7 +109,7 @@ namespace CModule.Devices
         {
             // A port of 0 or less falls back to the default for devType. The lookup throws if
             // devType has no entry, including while it is still undefined.
-            get { return _port > 0 ? _port : devices_shared.devices_default_ports[devType]; }
+            get { if (_port > 0) return _port; devices_shared.LoadDefaults(); return devices_shared.devices_default_ports[devType]; }
             set { _port = value; }
         }
         public virtual bool isBiometric
@@ -341,6 +341,7 @@ namespace CModule.Devices
         {
             if (connType == ts_connection_mode.lan && addr.Length > 0)
             {
+                devices_shared.LoadDefaults();
                 ts_connection_protocol netProtocol = devices_shared.devices_default_protocol[devType];
                 PingReply pr;
                 switch (netProtocol)
@@ -563,9 +564,7 @@ namespace CModule.Devices
             if (dev_dr != null)
             {
                 // The default ports, protocols and names come from ts_devices_list, read once.
-                if (devices_shared.devices_default_ports.Count == 0)
-                    using (MySqlConnection cn = mysql.NewCN(false))
-                        devices_shared.LoadDefaults(cn);
+                devices_shared.LoadDefaults();
                 ts_devices type = dev_dr.Field<ts_devices>("devType");
                 if (devices_shared.devList_ZK.Contains(type))
                     return new ZK_Device(dev_dr);

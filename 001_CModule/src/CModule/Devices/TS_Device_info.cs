@@ -43,7 +43,7 @@ namespace CModule.Devices
         {
             // The built-in name for a known type takes priority over the model string the terminal
             // reported.
-            get { return devices_shared.devices_names.ContainsKey((int)type) ? devices_shared.devices_names[(int)type] : strmodello.Trim(); }
+            get { devices_shared.LoadDefaults(); return devices_shared.devices_names.ContainsKey((int)type) ? devices_shared.devices_names[(int)type] : strmodello.Trim(); }
         }
     }
 }

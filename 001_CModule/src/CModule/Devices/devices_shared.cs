@@ -201,6 +201,16 @@ namespace CModule.Devices {
         public static Dictionary<int, String> devices_names = new Dictionary<int, string>();
 
         /// <summary>
+        /// Fills the four tables once, before their first use.
+        /// </summary>
+        public static void LoadDefaults() {
+            lock (devices_default_ports)
+                if (devices_default_ports.Count == 0)
+                    using (MySqlConnection cn = mysql.NewCN(false))
+                        LoadDefaults(cn);
+        }
+
+        /// <summary>
         /// Fills the four tables above from ts_devices_list, which the schema upgrade keeps: the
         /// default port, connection mode, protocol (TCP/UDP) and name of each device type.
         /// </summary>
