@@ -45,7 +45,7 @@ namespace CModule.Tests
                 Assert.False(new CTS_User { idUser = 1000000 }.Save(out UserSaveResult result));
                 Assert.Equal(UserSaveResult.invalid_user_number, result);
 
-                var first = new CTS_User { idUser = 1, Cognome = "Bianchi", email = "b@example.com", enabled = false };
+                var first = new CTS_User { idUser = 1, Username = "lbianchi", Cognome = "Bianchi", email = "b@example.com", enabled = false };
                 first.Save(out result);
                 var second = new CTS_User { idUser = 2 };
                 second.Save(out result);
@@ -57,7 +57,7 @@ namespace CModule.Tests
                 Assert.True(merged.Save(out result, true));
                 Assert.Equal(UserSaveResult.success_edited, result);
                 var back = new CTS_User(1, false);
-                Assert.Equal(new[] { "Bianchi", "Luca", "b@example.com" }, new[] { back.Cognome, back.Nome, back.email });
+                Assert.Equal(new[] { "lbianchi", "Bianchi", "Luca", "b@example.com" }, new[] { back.Username, back.Cognome, back.Nome, back.email });
                 Assert.False(back.enabled);
                 Assert.Equal(1, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_users WHERE idUser = 1"));
             }

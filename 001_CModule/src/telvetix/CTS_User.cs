@@ -594,7 +594,7 @@ namespace telvetix
                         // the stored record.
                         if (partial)
                         {
-                            if (this.Username.Length == 0 && before.Username.Length != 0) { this.Username = before.Username; }
+                            if (this.username.Length == 0 && before.username.Length != 0) { this.Username = before.Username; }
                             else if (this.Username.Length > 0 && before.Username.IndexOf(this.Username) >= 0) { this.Username = before.Username; }
 
                             if (this.Nome.Length == 0 && before.Nome.Length > 0) { this.Nome = before.Nome; }
