@@ -271,7 +271,7 @@ Partial Public Class SmartExportManager
 
     Public Sub New(Optional id_se_schema As Integer = -1, Optional Name As String = "")
         If Name = "" Then
-            GLS(languageSection, "NewSchema")
+            Name = GLS(languageSection, "NewSchema")
         End If
         Me.SchemaName = Name
         id_db = id_se_schema
