@@ -116,12 +116,37 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' SmartAccess: the cloud session is opened, then kept alive.
+    ''' SmartAccess: the cloud session is opened, then kept alive. While it holds, the work codes go to
+    ''' the cloud on the first round, the department tree and the access profiles whenever the cloud's
+    ''' hash of the tree is not the one here; the punches made on the cloud come into
+    ''' ts_records_pending (to be authorised) and are cleared there, and its absences are saved.
     ''' </summary>
     Friend Sub RunSmartAccess()
         Dim sa As TS_SmartAccess = APP.Services.SmartAccess
         If Not sa.Active Then Exit Sub
         If sa.Session.session_valid Then sa.PingSession() Else sa.StartSession()
+        If Not sa.Session.session_valid Then Exit Sub
+
+        sa.CalculateDeptTreeForSmartAccess()
+        Dim hashes As Dictionary(Of String, String) = If(sa.GetEnvironmnetHashs(), New Dictionary(Of String, String))
+        If sa.force_update_workcodes OrElse Not hashes.ContainsKey("workcodes_hash") Then sa.SetWorkCodes()
+        If Not hashes.ContainsKey("dept_tree_hash") OrElse hashes("dept_tree_hash") <> sa.sa_tree_hash Then
+            sa.PushNewDeptTree()
+            sa.SendAccessProfiles()
+        End If
+
+        Dim records As ts_web_record() = sa.GetRecords()
+        If records?.Length > 0 Then
+            For Each record As ts_web_record In records
+                record.Save()
+            Next
+            sa.ClearRecords()
+        End If
+        Using cn As MySqlConnection = mysql.NewCN(False)
+            For Each absence As ts_web_absence In If(sa.GetAbsences(), {})
+                absence.Save(cn)
+            Next
+        End Using
     End Sub
 
     Private Sub Run(job As Action)

@@ -389,6 +389,8 @@ Public Class TS_Application
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub Load()
+        ' Online, the account is synced from the cloud first: the licence service and the cloud are asked with it.
+        If tsglobal.system_online Then Account.Load()
         Mods.Load(tsglobal.system_online)
         Services.load()
         DayNight.Load()

@@ -5,7 +5,8 @@ Imports Newtonsoft.Json.Linq
 ''' The SmartAccess cloud client (TS_SmartAccess, mdlCloud, TS_Account) against the web stand-in's
 ''' cloud, whose side (the account, punches and absences made on the cloud) each test seeds in its
 ''' state folder. The SmartAccess licence gates stay closed (-nomods, no licence): the tests call the
-''' service class directly, as the program does once its gate lets it.
+''' service class directly, as the program does once its gate lets it, or open the gate by their own
+''' hand to run the program's cycle.
 ''' </summary>
 Public Class CloudTests
     Implements IDisposable
@@ -231,6 +232,44 @@ Public Class CloudTests
         ToolKit.common.FileWrite(tsglobal.Folder.App & "acu.tsd", app.toAES("<eml>no address</eml><cod>ACME</cod><ido>7</ido>"), False, True)
         offline.LoadOffline()
         Assert.Equal("", offline.email)
+    End Sub
+
+    ''' <summary>
+    ''' The program's SmartAccess cycle after its start (APP.Load, online) on an installation that
+    ''' knows only its account's address, the SmartAccess licence opened by the test's own hand.
+    ''' </summary>
+    <Fact>
+    Public Sub ProgramsCycle_WithTheSyncedAccount_PushesOnce_FetchesPunchesAndAbsences()
+        Seed("records", "[{rec_id: 101, rec_pro_usernumber: 10, rec_direction: 0, rec_date_creation: '2024-03-04T08:58:00'},
+                          {rec_id: 102, rec_pro_usernumber: 11, rec_direction: 1, rec_date_creation: '2024-03-04T17:30:00'}]")
+        Seed("absences", "[{ada_id: 1, profile_num: 10, ada_cod: 'ADA-1', subject: 'Holiday', params: {abs_shortcode: 'FE', abs_validity: 0, abs_time: 0, abs_length: 1, abs_start_date: '2024-05-06'}}]")
+        ToolKit.mysql.Execute("INSERT INTO ts_workcodes (WorkCode_Number, WorkCode_Title) VALUES (1, 'Travel')")
+        app.Account.id = 0
+        app.Account.cod = ""
+        tsglobal.system_online = True
+        Try
+            app.Load()
+            Assert.True(web.Received("check_modules", """acc_id"":7"))
+            app.Mods.SmartAccess_Basic.Load(New TS_Module With {.cod_prod = app.Mods.SmartAccess_Basic.Cod})
+            app.Database.IsMainDB = True
+            sa.Enabled = True
+            TimeStudio_main.Program.RunSmartAccess()
+            TimeStudio_main.Program.RunSmartAccess()
+        Finally
+            tsglobal.system_online = False
+            app.Mods.SmartAccess_Basic.Load(CType(Nothing, TS_Module))
+            app.Database.IsMainDB = False
+        End Try
+
+        Assert.Equal({"0", "Travel"}, Cloud("workcodes")("workcodes").Select(Function(w) CStr(w("title"))))
+        Assert.Equal(sa.sa_tree_hash, CStr(Cloud("dept_tree")("dept_tree_hash")))
+        ' the second round finds the cloud up to date
+        Assert.Equal(1, web.Requests.Count(Function(r) r.Contains("push_dept_tree")))
+        Assert.Equal(1, web.Requests.Count(Function(r) r.Contains("set_workcodes")))
+        Assert.Equal("101:10:0 102:11:0", Pending("CONCAT(id, ':', idUser, ':', gestito)"))
+        Assert.Null(Cloud("records"))
+        Assert.Equal("ADA-1 Holiday FE", ToolKit.mysql.Scalar("SELECT CONCAT_WS(' ', c.ada_cod, e.exWhy, e.exCode) FROM ts_schedules_ex e JOIN ts_schedules_ex_cloud c USING (idEx)"))
+        Assert.True(web.Received("sync_absence", """ada_id"":1"))
     End Sub
 
     <Fact>
