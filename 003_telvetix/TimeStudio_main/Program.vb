@@ -84,7 +84,7 @@ Module Program
     ''' <summary>
     ''' The scheduled Smart Exports that are due (Smart Export Pro with scheduling).
     ''' </summary>
-    Private Sub RunDueExports()
+    Friend Sub RunDueExports()
         If Not APP.Mods.SmartExport_Pro.Scheduling Then Exit Sub
         Using cn As MySqlConnection = mysql.NewCN()
             For Each row As DataRow In mysql.FillDT("SELECT * FROM ts_export_schedules WHERE exs_state = 1", cn).Rows
@@ -98,7 +98,7 @@ Module Program
     ''' <summary>
     ''' SmartSync: the new records of every enabled terminal, one terminal after the other.
     ''' </summary>
-    Private Sub RunSmartSync()
+    Friend Sub RunSmartSync()
         If Not APP.Mods.SmartSync.Active Then Exit Sub
         Dim devices As List(Of IA_Device)
         Using cn As MySqlConnection = mysql.NewCN(False)
@@ -118,7 +118,7 @@ Module Program
     ''' <summary>
     ''' SmartAccess: the cloud session is opened, then kept alive.
     ''' </summary>
-    Private Sub RunSmartAccess()
+    Friend Sub RunSmartAccess()
         Dim sa As TS_SmartAccess = APP.Services.SmartAccess
         If Not sa.Active Then Exit Sub
         If sa.Session.session_valid Then sa.PingSession() Else sa.StartSession()
