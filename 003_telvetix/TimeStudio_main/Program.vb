@@ -34,6 +34,7 @@ Module Program
                                            End Sub
 
         APP.Inizializza()
+        SetUnattendedProfile()
         tsglobal.WriteLog(String.Format("TimeStudio {0} started{1}{2}", APP.GetVersionWithBuild,
                                If(APP.GetArg("launch", True), " by the launcher", ""), If(tsglobal.system_online, ", online", "")), True)
         If Not PrepareDatabase() Then Quit(1)
@@ -77,20 +78,33 @@ Module Program
         Return False
     End Function
 
+    ''' <summary>
+    ''' The profile the unattended runs are made under (the operator of the exports' logs): there is
+    ''' no sign-in here, so the OS user the program runs as, with no profile id.
+    ''' </summary>
+    Friend Sub SetUnattendedProfile()
+        APP.Profile = New TS_Profile(0, Environment.UserName)
+    End Sub
+
     Private Function ShutdownAsked() As Boolean
         Return Closing.WaitOne(0) OrElse IniCommands.Read("launcher", "shutdown", "0", IniCommands.iniPath).ToString = "1"
     End Function
 
     ''' <summary>
-    ''' The scheduled Smart Exports that are due (Smart Export Pro with scheduling).
+    ''' The scheduled Smart Exports that are due (Smart Export Pro with scheduling); one that fails is
+    ''' logged and the others still run.
     ''' </summary>
     Friend Sub RunDueExports()
         If Not APP.Mods.SmartExport_Pro.Scheduling Then Exit Sub
         Using cn As MySqlConnection = mysql.NewCN()
             For Each row As DataRow In mysql.FillDT("SELECT * FROM ts_export_schedules WHERE exs_state = 1", cn).Rows
                 Dim schedule As New SmartExport_Schedule
-                schedule.Load(row)
-                If schedule.must_execute Then schedule.Start(cn)
+                Try
+                    schedule.Load(row)
+                    If schedule.must_execute Then schedule.Start(cn)
+                Catch ex As Exception
+                    tsglobal.WriteException(String.Format("RunDueExports[{0}]", row("exs_id")), ex)
+                End Try
             Next
         End Using
     End Sub
