@@ -110,7 +110,8 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' SmartSync: the new records of every enabled terminal, one terminal after the other.
+    ''' SmartSync: the records of every enabled terminal, one terminal after the other, by the drivers'
+    ''' background download (which clears a terminal at the SmartSync clear-after count).
     ''' </summary>
     Friend Sub RunSmartSync()
         If Not APP.Mods.SmartSync.Active Then Exit Sub
@@ -120,9 +121,10 @@ Module Program
         End Using
         For Each device As IA_Device In devices
             If ShutdownAsked() Then Exit For
-            myDevice = device
             If device.Connect(ClockSync, MustPingDevice, 750) AndAlso device.GetInfo() Then
-                ScaricaRegistrazioni(True, True)
+                Dim records As List(Of TS_Record) = device.GetRecords("", True)
+                APP.Advanced.Load()
+                APP.Services.SmartSync.ScriviRecord(records, Nothing, APP.Advanced.Users_AutoCreate, Nothing)
             End If
             device.Disconnect(DeviceStatusReport.BgConnRuncompleted)
             device.FreeResource()

@@ -93,6 +93,34 @@ Public Class DeviceConnectionTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The program's SmartSync cycle (the SmartSync licence opened by the test): the terminal's
+    ''' punches are written through the SmartSync writer and, at the clear-after count, cleared from
+    ''' the terminal.
+    ''' </summary>
+    <Fact>
+    Public Sub ProgramSmartSync_WritesThePunches_AndClearsTheTerminalAtTheClearAfterCount()
+        Using folders As New AppFolders, db As New TestDatabase()
+            Dim app As TS_Application = TestDatabase.App
+            Dim clearAfter As Integer = app.Services.SmartSync.ClearAfter
+            ZkDevice(True)
+            app.Services.SmartSync.ClearAfter = 3
+            app.Services.SmartSync.Enabled = True
+            app.Database.IsMainDB = True
+            app.Mods.SmartSync.Load(New TS_Module With {.cod_prod = app.Mods.SmartSync.Cod})
+            Try
+                TimeStudio_main.Program.RunSmartSync()
+            Finally
+                app.Mods.SmartSync.Load()
+                app.Database.IsMainDB = False
+                app.Services.SmartSync.Enabled = False
+                app.Services.SmartSync.ClearAfter = clearAfter
+            End Try
+            Assert.Equal((3, 3), (Count("ts_records"), Count("ts_records_shadow")))
+            Assert.Empty(CZKEM.Simulator.Records)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub JobPool_RunsAtMostItsMaximumAtOnce_AndStartsOneQueuedJobForEachThatEnds()
         Dim pool As New mdlData.ThreadPoolForDevices
