@@ -229,6 +229,8 @@ Public Class TS_Application
         End If
 
         APP.popola_il_principali()
+        ' The mails of the C# classes (QR cards) go to the cloud host's mail service, as the VB ones.
+        CModule.WebMail.ServiceUrl = Services.SmartAccess.http_email
         Return True
     End Function
 

@@ -41,6 +41,32 @@ Public Class AppCoreTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' The application's start points the C# classes' mail at the cloud host's mail service: a QR
+    ''' card's mail reaches the web stand-in's.
+    ''' </summary>
+    <Fact>
+    Public Sub Inizializza_AQrCardsMail_ReachesTheCloudHostsMailService()
+        Using web As New WebStandIn, db As New TestDatabase(), started As New StartedApp
+            Dim card As New QR_Card(Now, Now.AddHours(1), 1)
+            Assert.True(card.add_device("ABCDEFGHIJKLMN", 13))
+            card.mailTo.Add(New CModule.mail_address("visitor@example.com"))
+            card.create_qr()
+            Assert.True(card.create_pdf())
+            Dim sent As Boolean
+            ' the message box that tells the result is closed as a user would
+            Using closer As New Windows.Forms.Timer With {.Interval = 100}
+                AddHandler closer.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).FirstOrDefault()?.Close()
+                closer.Start()
+                sent = card.send_mail(False)
+            End Using
+            Assert.True(sent)
+            Dim mail As String = Path.Combine(web.Root, "mail", "1.json")
+            Assert.True(SpinWait.SpinUntil(Function() File.Exists(mail), 5000))
+            Assert.Contains("visitor@example.com", File.ReadAllText(mail))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Inizializza_AnUnsupportedCulture_BecomesEnGB_AndIsKept()
         Using folders As New AppFolders

@@ -23,7 +23,7 @@ namespace CModule
     public class WebMail
     {
         /// <summary>
-        /// Address of the mail service; the main program points it at its cloud host.
+        /// Address of the mail service; the application's start (Inizializza) points it at its cloud host.
         /// </summary>
         public static string ServiceUrl = "https://service.example/services/send_email.php";
 
