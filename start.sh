@@ -11,7 +11,7 @@ bash db/mariadb.sh start
 out=002_Launcher/bin/Release/net48
 web=$PWD/.build/web
 files=$web/TimeStudio/files
-rm -rf "$files" && mkdir -p "$files/installation" "$files/launcher" "$files/utility"
+rm -rf "$files" "$web/port" && mkdir -p "$files/installation" "$files/launcher" "$files/utility"
 main=$(ls -d 003_telvetix/TimeStudio_main/bin/Release/net48 2>/dev/null || echo "$out")
 cp "$main"/*.dll "$main"/*.exe "$main"/*.config "$main"/*.so "$files/installation/"
 rm -f "$files/installation/Launcher.exe" "$files/installation/Launcher.exe.config"

@@ -225,5 +225,27 @@ namespace Launcher.Tests
                 Assert.False(Directory.Exists(otherInstallation));
             }
         }
+
+        [Fact]
+        public void StartScript_SecondStart_PointsTheLauncherAtTheServerItStarted()
+        {
+            using (var rig = new LauncherRig())
+            {
+                string repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."));
+                // a previous run's port file; the build is there (dotnet does nothing), and "mono Launcher.exe"
+                // only reaches the test URL of the settings, as the launcher does first
+                Directory.CreateDirectory(Path.Combine(repo, ".build", "web"));
+                File.WriteAllText(Path.Combine(repo, ".build", "web", "port"), "1");
+                File.WriteAllText(Path.Combine(rig.Dir, "dotnet"), "#!/bin/sh\n");
+                File.WriteAllText(Path.Combine(rig.Dir, "mono"), "#!/bin/sh\ncase \"$1\" in *Launcher.exe) exec curl -so /dev/null \"$(sed -n 's/^URL_Test=//p' "
+                    + IniCommands.iniPath + ")\";; esac\nPATH=${PATH#*:} exec mono \"$@\"\n");
+                Process.Start("chmod", $"+x {rig.Dir}/dotnet {rig.Dir}/mono").WaitForExit();
+                var psi = new ProcessStartInfo("bash", Path.Combine(repo, "start.sh")) { UseShellExecute = false };
+                psi.EnvironmentVariables["PATH"] = rig.Dir + ":" + Environment.GetEnvironmentVariable("PATH");
+                Process start = Process.Start(psi);
+                Assert.True(start.WaitForExit(120000));
+                Assert.Equal(0, start.ExitCode);
+            }
+        }
     }
 }
