@@ -1,8 +1,9 @@
 #!/usr/bin/env bash
 # Starts the Launcher as a user runs it: builds, starts MariaDB (db/mariadb.sh) and the web stand-in
 # (stubs/WebServer) serving the built program as the installation, points the launcher's settings at
-# it, then runs Launcher.exe under the user's display (or Xvfb when there is none). Arguments go to
-# the launcher (e.g. -verbose, -uninstall).
+# it, then runs Launcher.exe under the user's display (or Xvfb when there is none), and keeps the
+# stand-in up until the TimeStudio_main the launcher started ends. Arguments go to the launcher (e.g.
+# -verbose, -uninstall), after -host_cloud=<the stand-in>.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Attendance.sln -c Release -nologo -v q >/dev/null
@@ -44,4 +45,7 @@ PY
 # the launcher replaces its own file when the server offers another: run a copy
 mkdir -p .build/launcher && cp "$out"/*.dll "$out"/*.exe "$out"/*.config "$out"/*.so .build/launcher/
 export MONO_IOMAP=all Username=${USER:-$(id -un)}
-if [ -n "${DISPLAY:-}" ]; then mono .build/launcher/Launcher.exe "$@"; else xvfb-run -a mono .build/launcher/Launcher.exe "$@"; fi
+# -host_cloud: the cloud host of TimeStudio_main in debug (the launcher hands on its arguments, -verbose as -debug)
+if [ -n "${DISPLAY:-}" ]; then mono .build/launcher/Launcher.exe -host_cloud="$host" "$@"; else xvfb-run -a mono .build/launcher/Launcher.exe -host_cloud="$host" "$@"; fi
+# the stand-in stays up while the TimeStudio_main the launcher started (with these arguments) runs
+while pgrep -f "host_cloud=$host" >/dev/null; do sleep 1; done
