@@ -247,5 +247,18 @@ namespace Launcher.Tests
                 Assert.Equal(0, start.ExitCode);
             }
         }
+
+        [Fact]
+        public void Tests_LeaveTheMachinesSettingsAndUsersAsTheyFoundThem()
+        {
+            string[] files = { IniCommands.iniPath, LauncherRig.AppData + "users.json" };
+            byte[][] before = files.Select(f => File.Exists(f) ? File.ReadAllBytes(f) : null).ToArray();
+            using (var rig = new LauncherRig())
+            {
+                rig.Install();
+                Assert.Equal(0, rig.Run());
+            }
+            Assert.Equal(before, files.Select(f => File.Exists(f) ? File.ReadAllBytes(f) : null));
+        }
     }
 }

@@ -28,6 +28,9 @@ namespace Launcher.Tests
         public int Port;
         public readonly Dictionary<string, string> ExtraEnvironment = new Dictionary<string, string>();
         Process server;
+        // the machine's settings and users, put back as they were found
+        static readonly string[] MachineFiles = { IniCommands.iniPath, AppData + "users.json" };
+        readonly byte[][] found = MachineFiles.Select(f => File.Exists(f) ? File.ReadAllBytes(f) : null).ToArray();
 
         public LauncherRig()
         {
@@ -160,6 +163,16 @@ namespace Launcher.Tests
         public void Dispose()
         {
             try { server.Kill(); } catch (InvalidOperationException) { }
+            for (int i = 0; i < MachineFiles.Length; i++)
+            {
+                if (found[i] != null)
+                {
+                    Directory.CreateDirectory(AppData);
+                    File.WriteAllBytes(MachineFiles[i], found[i]);
+                }
+                else if (File.Exists(MachineFiles[i]))
+                    File.Delete(MachineFiles[i]);
+            }
             try { Directory.Delete(Dir, true); } catch (IOException) { }
         }
     }
