@@ -46,7 +46,7 @@ namespace Launcher
         /// <summary>
         /// Failure codes of UpdateFailure.
         /// </summary>
-        public const int FailHashListUnavailable = 1, FailHashMismatch = 2;
+        public const int FailHashListUnavailable = 1, FailHashMismatch = 2, FailDownload = 3;
 
         private readonly CancellationTokenSource cancellation;
         private HashList remote;
@@ -154,7 +154,7 @@ namespace Launcher
 
         /// <summary>
         /// Downloads the files found missing or changed, then raises UpdateSuccess, UpdateFailure
-        /// (a downloaded file does not match its hash) or UpdateError (an exception).
+        /// (a file cannot be downloaded or does not match its hash) or UpdateError (another exception).
         /// </summary>
         public async void UpdateAndIntegrityPart2()
         {
@@ -184,6 +184,11 @@ namespace Launcher
                 }
                 outdated.Clear();
                 Raise(UpdateSuccess);
+            }
+            catch (WebException ex)
+            {
+                tsglobal.WriteException("UpdateAndIntegrityPart2", ex);
+                Raise(UpdateFailure, FailDownload);
             }
             catch (Exception ex)
             {

@@ -133,17 +133,19 @@ namespace Launcher.Tests
         }
 
         [Fact]
-        public void Integrity_FileNotMatchingTheList_ShowsFailureAndStart()
+        public void Integrity_FileNotMatchingTheListOrNotOnTheServer_ShowsFailureAndStart()
         {
-            using (var rig = new LauncherRig())
-            {
-                rig.Install();
-                rig.Put("hashlist.json", System.Text.Encoding.UTF8.GetBytes(
-                    "{\"launcher\":\"\",\"files\":{\"data/readme.txt\":\"00000000000000000000000000000000\"}}"));
-                Assert.Equal(0, rig.Drive("click FMain.startApp"));
-                Assert.Contains("state: Update failed | startApp", rig.DriverLines);
-                Assert.True(File.Exists(rig.StartedFile));
-            }
+            // data/readme.txt downloads with another hash; the server has no data/gone.txt (404)
+            foreach (string file in new[] { "data/readme.txt", "data/gone.txt" })
+                using (var rig = new LauncherRig())
+                {
+                    rig.Install();
+                    rig.Put("hashlist.json", System.Text.Encoding.UTF8.GetBytes(
+                        "{\"launcher\":\"\",\"files\":{\"" + file + "\":\"00000000000000000000000000000000\"}}"));
+                    Assert.Equal(0, rig.Drive("click FMain.startApp"));
+                    Assert.Contains("state: Update failed | startApp", rig.DriverLines);
+                    Assert.True(File.Exists(rig.StartedFile));
+                }
         }
 
         [Fact]
