@@ -133,17 +133,19 @@ namespace Launcher.Tests
         }
 
         [Fact]
-        public void Integrity_FileNotMatchingTheList_ShowsFailureAndStart()
+        public void Integrity_FileNotMatchingTheListOrNotOnTheServer_ShowsFailureAndStart()
         {
-            using (var rig = new LauncherRig())
-            {
-                rig.Install();
-                rig.Put("hashlist.json", System.Text.Encoding.UTF8.GetBytes(
-                    "{\"launcher\":\"\",\"files\":{\"data/readme.txt\":\"00000000000000000000000000000000\"}}"));
-                Assert.Equal(0, rig.Drive("click FMain.startApp"));
-                Assert.Contains("state: Update failed | startApp", rig.DriverLines);
-                Assert.True(File.Exists(rig.StartedFile));
-            }
+            // data/readme.txt downloads with another hash; the server has no data/gone.txt (404)
+            foreach (string file in new[] { "data/readme.txt", "data/gone.txt" })
+                using (var rig = new LauncherRig())
+                {
+                    rig.Install();
+                    rig.Put("hashlist.json", System.Text.Encoding.UTF8.GetBytes(
+                        "{\"launcher\":\"\",\"files\":{\"" + file + "\":\"00000000000000000000000000000000\"}}"));
+                    Assert.Equal(0, rig.Drive("click FMain.startApp"));
+                    Assert.Contains("state: Update failed | startApp", rig.DriverLines);
+                    Assert.True(File.Exists(rig.StartedFile));
+                }
         }
 
         [Fact]
@@ -224,6 +226,41 @@ namespace Launcher.Tests
                 Assert.False(Directory.Exists(rig.UserLocal));
                 Assert.False(Directory.Exists(otherInstallation));
             }
+        }
+
+        [Fact]
+        public void StartScript_SecondStart_PointsTheLauncherAtTheServerItStarted()
+        {
+            using (var rig = new LauncherRig())
+            {
+                string repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."));
+                // a previous run's port file; the build is there (dotnet does nothing), and "mono Launcher.exe"
+                // only reaches the test URL of the settings, as the launcher does first
+                Directory.CreateDirectory(Path.Combine(repo, ".build", "web"));
+                File.WriteAllText(Path.Combine(repo, ".build", "web", "port"), "1");
+                File.WriteAllText(Path.Combine(rig.Dir, "dotnet"), "#!/bin/sh\n");
+                File.WriteAllText(Path.Combine(rig.Dir, "mono"), "#!/bin/sh\ncase \"$1\" in *Launcher.exe) exec curl -so /dev/null \"$(sed -n 's/^URL_Test=//p' "
+                    + IniCommands.iniPath + ")\";; esac\nPATH=${PATH#*:} exec mono \"$@\"\n");
+                Process.Start("chmod", $"+x {rig.Dir}/dotnet {rig.Dir}/mono").WaitForExit();
+                var psi = new ProcessStartInfo("bash", Path.Combine(repo, "start.sh")) { UseShellExecute = false };
+                psi.EnvironmentVariables["PATH"] = rig.Dir + ":" + Environment.GetEnvironmentVariable("PATH");
+                Process start = Process.Start(psi);
+                Assert.True(start.WaitForExit(120000));
+                Assert.Equal(0, start.ExitCode);
+            }
+        }
+
+        [Fact]
+        public void Tests_LeaveTheMachinesSettingsAndUsersAsTheyFoundThem()
+        {
+            string[] files = { IniCommands.iniPath, LauncherRig.AppData + "users.json" };
+            byte[][] before = files.Select(f => File.Exists(f) ? File.ReadAllBytes(f) : null).ToArray();
+            using (var rig = new LauncherRig())
+            {
+                rig.Install();
+                Assert.Equal(0, rig.Run());
+            }
+            Assert.Equal(before, files.Select(f => File.Exists(f) ? File.ReadAllBytes(f) : null));
         }
     }
 }
