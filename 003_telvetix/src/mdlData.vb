@@ -80,7 +80,8 @@ Public Module mdlData
 
                             End If
                             Dim j As Task = Jobs(i)
-                            If Not j.IsBusy Then
+                            ' A slot NewJob is still adding reads as Nothing: it is not a free one.
+                            If j IsNot Nothing AndAlso Not j.IsBusy Then
                                 Dim task As Queueitem = Nothing
                                 If Queue.Count > 0 Then
                                     Queue.TryDequeue(task)
