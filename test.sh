@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Builds every project and runs every test assembly under Mono, in a virtual display (Xvfb), with the
-# MariaDB of db/mariadb.sh running. Ends with "N passed, N failed"; exits non-zero when a test failed.
+# MariaDB of db/mariadb.sh running, each assembly for at most 20 minutes. Ends with "N passed, N failed";
+# exits non-zero when a test failed.
 set -uo pipefail
 cd "$(dirname "$0")"
 dotnet build Attendance.sln -c Release -nologo -v q || exit 1
@@ -10,7 +11,7 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
 passed=0; failed=0
 for dll in tests/*.Tests/bin/Release/net48/*.Tests.dll; do
-  out=$(cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" "$(basename "$dll")" -noshadow 2>&1)
+  out=$(cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 1200 mono "$runner" "$(basename "$dll")" -noshadow 2>&1)
   echo "$out" | grep -v "^  *at \|^\[\|^ok$\|^start download\|^Decompressing"
   totals=$(echo "$out" | grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*" | tail -1)
   if [ -z "$totals" ]; then failed=$((failed + 1)); continue; fi
