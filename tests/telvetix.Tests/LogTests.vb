@@ -14,7 +14,12 @@ Public Class LogTests
 
             Dim lines As String() = {}
             Assert.True(SpinWait.SpinUntil(Function()
-                                               lines = IO.File.ReadAllLines(file)
+                                               ' read as an editor does, leaving the writer its appends
+                                               Using reader As New IO.StreamReader(New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite))
+                                                   Dim read As New List(Of String)
+                                                   Do Until reader.EndOfStream : read.Add(reader.ReadLine()) : Loop
+                                                   lines = read.ToArray()
+                                               End Using
                                                Return lines.Any(Function(l) l.EndsWith(": second"))
                                            End Function, 5000))
             Dim at As Integer = Array.FindIndex(lines, Function(l) l.EndsWith(": first"))
