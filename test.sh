@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds every project and runs every test assembly under Mono, in a virtual display (Xvfb), with the
-# MariaDB of db/mariadb.sh running, each assembly for at most 20 minutes. Ends with "N passed, N failed";
+# MariaDB of db/mariadb.sh running, each assembly for at most 5 minutes. Ends with "N passed, N failed";
 # exits non-zero when a test failed.
 set -uo pipefail
 cd "$(dirname "$0")"
@@ -11,7 +11,13 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
 passed=0; failed=0
 for dll in tests/*.Tests/bin/Release/net48/*.Tests.dll; do
-  out=$(cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 1200 mono "$runner" "$(basename "$dll")" -noshadow 2>&1)
+  run() { (cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 300 mono "$runner" "$(basename "$dll")" -noshadow 2>&1); }
+  out=$(run)
+  # Mono can hang unloading the tests' AppDomain after the last test (its timer thread aborted
+  # mid-sort, then the runner's exit waits on the unload): such a run with no failure is made once more
+  if ! grep -q "Total: \|\[FAIL\]" <<<"$out" && grep -q "Finished: " <<<"$out"; then
+    echo "$(basename "$dll"): the runner hung after its last test; running it again"; out=$(run)
+  fi
   echo "$out" | grep -v "^  *at \|^\[\|^ok$\|^start download\|^Decompressing"
   totals=$(echo "$out" | grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*" | tail -1)
   if [ -z "$totals" ]; then failed=$((failed + 1)); continue; fi
