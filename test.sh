@@ -14,9 +14,10 @@ for dll in tests/*.Tests/bin/Release/net48/*.Tests.dll; do
   run() { (cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 300 mono "$runner" "$(basename "$dll")" -noshadow 2>&1); }
   out=$(run)
   # Mono can hang unloading the tests' AppDomain after the last test (its timer thread aborted
-  # mid-sort, then the runner's exit waits on the unload): such a run with no failure is made once more
-  if ! grep -q "Total: \|\[FAIL\]" <<<"$out" && grep -q "Finished: " <<<"$out"; then
-    echo "$(basename "$dll"): the runner hung after its last test; running it again"; out=$(run)
+  # mid-sort, then the runner's exit waits on the unload), and xvfb-run's display can be gone at
+  # once: such a run (hung with no failure, or without a display) is made once more
+  if { ! grep -q "Total: \|\[FAIL\]" <<<"$out" && grep -q "Finished: " <<<"$out"; } || grep -q "Could not open display" <<<"$out"; then
+    echo "$(basename "$dll"): the runner hung after its last test or had no display; running it again"; out=$(run)
   fi
   echo "$out" | grep -v "^  *at \|^\[\|^ok$\|^start download\|^Decompressing"
   totals=$(echo "$out" | grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*" | tail -1)
