@@ -119,11 +119,11 @@ Module Program
         Using cn As MySqlConnection = mysql.NewCN(False)
             devices = GetDevices(cn, False)
         End Using
+        APP.Advanced.Load()
         For Each device As IA_Device In devices
             If ShutdownAsked() Then Exit For
             If device.Connect(ClockSync, MustPingDevice, 750) AndAlso device.GetInfo() Then
                 Dim records As List(Of TS_Record) = device.GetRecords("", True)
-                APP.Advanced.Load()
                 APP.Services.SmartSync.ScriviRecord(records, Nothing, APP.Advanced.Users_AutoCreate, Nothing)
             End If
             device.Disconnect(DeviceStatusReport.BgConnRuncompleted)
