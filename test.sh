@@ -10,8 +10,8 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
 passed=0; failed=0
+run() { (cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 300 mono "$runner" "$(basename "$dll")" -noshadow 2>&1); }
 for dll in tests/*.Tests/bin/Release/net48/*.Tests.dll; do
-  run() { (cd "$(dirname "$dll")" && xvfb-run -a -s "-screen 0 1024x768x24" timeout 300 mono "$runner" "$(basename "$dll")" -noshadow 2>&1); }
   out=$(run)
   # Mono can hang unloading the tests' AppDomain after the last test (its timer thread aborted
   # mid-sort, then the runner's exit waits on the unload), and xvfb-run's display can be gone at
