@@ -232,7 +232,7 @@ namespace CModule {
                 p.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                 p.Dispose();
 
-                bio.preview = Image.FromStream(ms);
+                using (Image img = Image.FromStream(ms)) bio.preview = new Bitmap(img);
                 ms.Close();
 
                 AvzProcess(gpImage, gpFeature, gpBin, 1, 1, 94);
@@ -242,13 +242,13 @@ namespace CModule {
                 ms = new MemoryStream();
                 k.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                 k.Dispose();
-                bio.keymap = Image.FromStream(ms);
+                using (Image img = Image.FromStream(ms)) bio.keymap = new Bitmap(img);
                 ms.Close();
 
-                // These assign references to the shared static buffers, not copies. The next
-                // capture through this class overwrites their contents, including bio.gpFeature1.
+                // Apart from gpFeature1, which is copied, these assign references to the shared
+                // static buffers. The next capture through this class overwrites their contents.
                 bio.gpImage = gpImage;
-                bio.gpFeature1 = gpFeature;
+                bio.gpFeature1 = gpFeature.ToArray();
                 bio.gpBin = gpBin;
                 bio.gpFeatureBuf = gpFeatureBuf;
 
@@ -291,7 +291,7 @@ namespace CModule {
                 ms = new MemoryStream();
                 keyMap.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                 keyMap.Dispose();
-                keyMap = Image.FromStream(ms);
+                using (Image img = Image.FromStream(ms)) keyMap = new Bitmap(img);
 
                 ms.Close();
 
