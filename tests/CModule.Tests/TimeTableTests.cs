@@ -168,6 +168,9 @@ namespace CModule.Tests
                 var back = new CTS_Rule(ETS_Rules_Code.Rounding, 3, (int)UserDeptType.User);
                 Assert.Equal(new[] { "30", null, "Rounding" }, new[] { back.value1, back.value2, mysql.Scalar<string>("SELECT rls_name FROM ts_rules WHERE rls_subj_id = 3") });
                 Assert.False(new CTS_Rule(ETS_Rules_Code.Rounding, 3, (int)UserDeptType.Dept).exist);
+                // a loaded rule that then loads a key with no row saves a row of its own
+                Assert.False(early.load(ETS_Rules_Code.Rounding, 4, (int)UserDeptType.User));
+                Assert.NotEqual(rule.id, early.save());
 
                 Assert.True(back.delete());
                 Assert.False(back.exist);

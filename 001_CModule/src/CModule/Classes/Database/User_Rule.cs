@@ -83,7 +83,8 @@ namespace CModule.Classes.Database
             } else
             {
                 // When no row is found, only the key is set so that a later save inserts under it.
-                // Id and values keep whatever they held.
+                // Values keep whatever they held; the id is cleared.
+                this.id = 0;
                 this.subject_id = _subject_id;
                 this.subject_type = _subject_type;
                 this.code = _code;
