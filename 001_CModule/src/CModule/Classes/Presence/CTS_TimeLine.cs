@@ -277,7 +277,7 @@ timelineCopy.WeekFlexibilityRedistributeOrdinaryTime = WeekFlexibilityRedistribu
 			timelineCopy._TotalFlexBreak = _TotalFlexBreak;
 			timelineCopy._EndOfServiceTime = _EndOfServiceTime;
 			timelineCopy._StartOfServiceTime = _StartOfServiceTime;
-			timelineCopy.MaxOverTimeDay = MaxOverTimeDay;
+			timelineCopy.MaxOverTimeWeek = MaxOverTimeWeek;
 			timelineCopy.WeekFlexibility = WeekFlexibility;
 			// The copy is detached from its day segment.
 			timelineCopy.SegmentDay = null;
