@@ -18,6 +18,7 @@ namespace CModule.Classes.Presence
 		[JsonConstructor]
 		public CTS_TimeLineContainer()
 		{
+			TimeLines = new CTS_TimeLine[7];
 		}
 
 		public CTS_TimeLineContainer(CTS_TimeLine[] Days)
