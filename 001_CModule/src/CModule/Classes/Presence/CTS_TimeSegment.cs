@@ -497,6 +497,7 @@ namespace CModule.Classes.Presence
                 if (errors.Count == 1) msg = "Giorno non valido: " + CModule.Classes.Moduli.Comune.APP.WriteDay(errors[0]);
             }
 
+            _Valid = errors.Count == 0;
             if(_Valid) msg = "";
             ErrorMessage = msg;
             return _Valid;
