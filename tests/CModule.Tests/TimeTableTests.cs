@@ -101,6 +101,22 @@ namespace CModule.Tests
         }
 
         [Fact]
+        public void ValidateHours_RefusesAnAutomaticPauseAsLongAsTheDaysService()
+        {
+            using (new TestDatabase())
+            {
+                PrepareLanguages();
+                var tt = Office();
+                var pause = new CTS_TimeSegment(ESegmentType.Pause);
+                pause.Days[(int)DayOfWeek.Monday].BreakChunk.Duration = H8;
+                tt.AddSegment(pause);
+
+                Assert.False(tt.Valid);
+                Assert.Equal("Monday: la pausa eccede la durata del servizio giornaliero", pause.ErrorMessage);
+            }
+        }
+
+        [Fact]
         public void PlannedPoints_GiveTheDayTotals_AndVirtualRecords()
         {
             CTS_TimeLine monday = CTS_CalculationEngine.GenerateTimeLinesFromTimeTable(Office())[(int)DayOfWeek.Monday];

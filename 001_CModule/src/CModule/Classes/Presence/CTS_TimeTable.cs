@@ -348,6 +348,7 @@ namespace CModule.Classes.Presence
 
             foreach (CTS_TimeSegment seg in _Segments)
             {
+                seg.PropertyChanged -= OnSegmentPropertyChanged;
                 seg.PropertyChanged += OnSegmentPropertyChanged;
                 foreach (CTS_TimeSegment_Day seg_day in seg.Days)
                     seg_day.Validate();
@@ -722,12 +723,12 @@ namespace CModule.Classes.Presence
                             }
                         }
                         
-                        // Only auto breaks whose whole-minute duration is 0 or less enter this
+                        // Only auto breaks whose whole-minute duration is above 0 enter this
                         // block. Breaks whose minimum service exceeds the day total, or whose mode
                         // is straordinario, are left out of totalwithoutflexbreak.
                         foreach (CTS_AutoBreak break_chunk in line.AutoBreakChunks)
                         {
-                            if (break_chunk.Duration.TotalMinutes.ToInt() <= 0)
+                            if (break_chunk.Duration.TotalMinutes.ToInt() > 0)
                             {
                                 //Se la durata della pausa raggiunge o supera il totale giornaliero
                                 if(break_chunk.Duration.TotalMinutes>=totalMinutes)
