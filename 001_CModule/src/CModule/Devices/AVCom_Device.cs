@@ -41,9 +41,7 @@ namespace CModule.Devices
                 AV_handle = IntPtr.Zero;
                 AV_handle = AVCom.CChex_Start();
                 success = this._Connect(false, true);
-                // When ret is -1 the failure was either DNS resolution or a non-LAN connection,
-                // and in that case the handle is left running rather than stopped.
-                if (!success  && ret != -1)
+                if (!success)
                 {
                     Console.WriteLine("ClearMessageQueue FAILED");
                     Disconnect(DeviceStatusReport.Undefinded);
@@ -61,6 +59,7 @@ namespace CModule.Devices
         {
             try
             {
+                ret = 0;
                 if(connType== ts_connection_mode.lan)
                 {
                     if(!ping_device || CheckNetPort(max_latency))
@@ -161,9 +160,8 @@ namespace CModule.Devices
             ret = 0;
             var connected = _Connect(ForceSyncClock, ping_device, max_latency);
 
-            // A return of -1 skips the Disconnect and ConnFailed report, yet the method still
-            // returns false.
-            if (!connected && ret != -1)
+            // Any failure, -1 included, stops the session and reports ConnFailed.
+            if (!connected)
             {
                 Console.WriteLine("Connect_AVCom: [" + (this.connType == ts_connection_mode.lan ? addr.ToString() : "USB/RS") + "] connessione fallita");
                 Disconnect(DeviceStatusReport.ConnFailed);
