@@ -113,14 +113,15 @@ namespace CModule.Devices
                 tsglobal.WriteLog("Ex[Connect_AVOld]:" + ex.Message, true);
                 Result = false;
             }
-            // ret of -1 (DNS failure or unknown connection type) falls into the else branch and
-            // raises Connected even though Result is false; callers must check the return value,
-            // not the event.
+            // ret of -1 (DNS failure or unknown connection type) skips Disconnect and raises
+            // ConnFailed directly; Connected is raised only when Result is true.
             if (Result == false && ret != -1)
             {
                 Console.WriteLine($"Connect_AVOld: [{(connType == ts_connection_mode.lan ? addr.ToString() : "USB/RS")}] connessione fallita");
                 Disconnect(DeviceStatusReport.ConnFailed);
             }
+            else if (Result == false)
+                EReportStatus(DeviceStatusReport.ConnFailed);
             else
                 EReportStatus(DeviceStatusReport.Connected);
             return Result;
