@@ -300,6 +300,7 @@ namespace CModule.Tests
                 Assert.Equal(3, Punches_left(sim));
                 Assert.True(device.DelRecords());
                 Assert.Equal(0, Punches_left(sim));
+                if (sim is ZkSimulatedTerminal zk) Assert.True(zk.Enabled);
 
                 Seed(type, false);
                 Assert.False(device.Connect(false));
@@ -460,7 +461,7 @@ namespace CModule.Tests
             using (new TestDatabase())
             using (var cn = mysql.NewCN())
             {
-                Seed(ts_devices.i980);
+                Seed(ts_devices.i980).Users.Add(new ZkUser { EnrollNumber = "4", Name = "Dario" });
                 IA_Device device = NewDevice(ts_devices.i980);
                 var devices = new List<IA_Device> { device };
                 foreach (var u in new[] { (1, "Anna", "1001"), (2, "Bruno", ""), (3, "Carla", "3003") })

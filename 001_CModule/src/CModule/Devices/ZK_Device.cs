@@ -596,8 +596,7 @@ namespace CModule.Devices
         }
 
         /// <summary>
-        /// Clears all punch records on the device. On success it returns from inside the try,
-        /// skipping the EnableDevice(true) call below.
+        /// Clears all punch records on the device and re-enables it afterwards.
         /// </summary>
         public bool DelRecords()
         {
@@ -616,7 +615,6 @@ namespace CModule.Devices
                     ZK.RefreshData(1);
 
                 }
-                return ok;
             }
             catch (Exception ex)
             {
@@ -927,18 +925,17 @@ namespace CModule.Devices
 
                     EReportStatus(DeviceStatusReport.DelUsersStep, usr.idUser);
 
-                    // Every user is reported as deleted because the SDK delete result is not
-                    // checked.
+                    // A user is reported as deleted only when the SDK delete call succeeds.
                     bool delete_ok = true;
                     if (isTFT)
                     {
                         // Backup index 12 is passed to remove the user together with all enrolled
                         // data.
-                        ZK.SSR_DeleteEnrollDataExt(1, usr.idUser.ToString(), 12);
+                        delete_ok = ZK.SSR_DeleteEnrollDataExt(1, usr.idUser.ToString(), 12);
                     }
                     else
                     {
-                        ZK.DeleteEnrollData(1, usr.idUser, 1, 12);
+                        delete_ok = ZK.DeleteEnrollData(1, usr.idUser, 1, 12);
                     }
 
                     if (!delete_ok)
