@@ -82,9 +82,9 @@ namespace CModule.Tests
 
             Assert.Equal(new Size(160, 160), qr.Size);
             string[] f = QrFields(qr);
-            // door controller, visitor, conditional net control; 2 hours; 3 uses; normal user; auto floor
+            // door controller, visitor, conditional net control; 2 hours in minutes; 3 uses; normal user; auto floor
             Assert.Equal(new[] { "0", "1", "1" }, f.Take(3));
-            Assert.Equal(new[] { "2", "3", "0" }, f.Skip(4).Take(3));
+            Assert.Equal(new[] { "120", "3", "0" }, f.Skip(4).Take(3));
             Assert.Equal("1", f[8]);
             // start in minutes and creation in milliseconds on the same time base
             Assert.InRange(ulong.Parse(f[7]) / 60000.0 - uint.Parse(f[3]) - (DateTime.Now - start).TotalMinutes, -1, 1);

@@ -54,11 +54,12 @@ namespace CModule {
             qrCodeInput.qrcode_type = LLKM.QrCodeType_Vistor;
             qrCodeInput.qrcode_usr_type = LLKM.UserType_Normal;
 
-            // Clamped to 0..4095 before the ushort cast. The cast truncates any fractional part,
-            // so 2.9 becomes 2.
-            if (valid_hours < 0) valid_hours = 0;
-            if (valid_hours > 4095) valid_hours = 4095;
-            qrCodeInput.qrcode_valid_minutes = (ushort)valid_hours;
+            // The hours are converted to minutes, then clamped to 0..4095 before the ushort cast.
+            // The cast truncates any fractional part, so 2.9 minutes becomes 2.
+            double valid_minutes = valid_hours * 60;
+            if (valid_minutes < 0) valid_minutes = 0;
+            if (valid_minutes > 4095) valid_minutes = 4095;
+            qrCodeInput.qrcode_valid_minutes = (ushort)valid_minutes;
             qrCodeInput.qrcode_valid_times = valid_times; //motion count
 
             // Writes the edits back into the native struct. The SDK reads from the native pointer,
