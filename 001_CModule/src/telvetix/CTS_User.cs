@@ -429,7 +429,7 @@ namespace telvetix
         {
             get
             {
-                string strings = string.Join("", this.UserHashStrings);
+                string strings = string.Join("", this.UserHashStrings ?? new List<string>());
                 if (string.IsNullOrWhiteSpace(strings)) { return null; }
                 else { return common.SimpleMD5(this.idUser.ToString() + strings); }
             }
@@ -525,9 +525,9 @@ namespace telvetix
         {
             Boolean check = false;
 
-            // The WHERE always filters on idUser; IsDatabaseID only changes which column is
-            // selected, so the lookup is by user number either way.
-            object result = mysql.Scalar($"SELECT {(IsDatabaseID ? "id" : "iduser")} FROM ts_users WHERE idUser = {id}", cn);
+            // IsDatabaseID chooses the column that is selected and filtered, so the lookup is by
+            // database id or by user number.
+            object result = mysql.Scalar($"SELECT {(IsDatabaseID ? "id" : "iduser")} FROM ts_users WHERE {(IsDatabaseID ? "id" : "idUser")} = {id}", cn);
             if (result != null) { check = true; }
 
             return check;
