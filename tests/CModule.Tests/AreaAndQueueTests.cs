@@ -80,6 +80,7 @@ namespace CModule.Tests
                 new QueueAction(5, 10, QueueActionType.DeleteUser).Save(cn, u);
                 Assert.Equal(1, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_users"));
                 Assert.False(QueueAction.Clear(cn));
+                Assert.False(QueueAction.Clear(cn, -1));
                 Assert.True(QueueAction.Clear(cn, 10));
                 Assert.Equal(0, mysql.Scalar<int>("SELECT COUNT(*) FROM ts_devices_users"));
             }

@@ -57,12 +57,12 @@ namespace telvetix
             return l;
         }
         /// <summary>
-        /// Refuses to run with both filters at 0, which would otherwise delete every row in
+        /// Refuses to run when no filter would be added, which would otherwise delete every row in
         /// ts_devices_users.
         /// </summary>
         public static bool Clear(MySqlConnection cn, int nUser = 0, int idDevice = 0)
         {
-            if (nUser == 0 && idDevice == 0) { return false; }
+            if (nUser <= 0 && idDevice == 0) { return false; }
 
             string sql = "DELETE FROM ts_devices_users";
             bool has_your_params = false;
