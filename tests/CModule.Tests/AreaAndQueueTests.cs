@@ -38,6 +38,7 @@ namespace CModule.Tests
                 again.FillTree();
                 AreaTreeObject back = again.Find(a => a.id == 2);
                 back.GetAssociations();
+                Assert.False(back.RequiresSave);
                 Assert.Equal(new[] { 10, 3, 11, 4 }, new[] { back.AuthUsers.Single(), back.AuthDepartments.Single(), back.ExclUsers.Single(), back.ExclDepartments.Single() });
                 Assert.Equal(new[] { AssociationType.User, AssociationType.Department, AssociationType.ExclUser, AssociationType.ExclDepartment }, back.AuthItems.Select(i => i.assoc).ToArray());
                 back.UpdateAssociations();

@@ -250,33 +250,42 @@ namespace telvetix
 
         public void GetAssociations(MySqlConnection cn, int layer = 0)
         {
-            // The lists are cleared while IsLoading is false, so each Clear may fire the change
-            // event. The flag is reset at the end of this method.
-            AuthUsers.Clear();
-            AuthDepartments.Clear();
-            ExclUsers.Clear();
-            ExclDepartments.Clear();
-            // AuthItems builds a new list on every read, so this Clear affects only that temporary
-            // copy.
-            AuthItems.Clear();
-
-            foreach (DataRow ada_DR in ToolKit.mysql.FillDT(cn, "SELECT * FROM ts_areadev_associations WHERE ada_areadev_id = @id AND ada_areadev_type = @type;", this.id, this.object_type).Rows)
+            // The lists are cleared and filled while IsLoading is true, so RequiresSave is not
+            // changed. The association flag is reset at the end of this method.
+            bool was_loading = IsLoading;
+            IsLoading = true;
+            try
             {
-                // A null type or id becomes -1. A type of -1, or any unknown type, matches no case
-                // and the row is skipped.
-                int target_type = !ToolKit.common.IsDBNullOrNothing(ada_DR["ada_target_type"]) ? ada_DR.Field<int>("ada_target_type") : -1;
-                int target_id = !ToolKit.common.IsDBNullOrNothing(ada_DR["ada_target_id"]) ? ada_DR.Field<int>("ada_target_id") : -1;
-                switch (target_type)
-                {
-                    case (int)AssociationType.User: AuthUsers.Add(target_id); break;
-                    case (int)AssociationType.Department: AuthDepartments.Add(target_id); break;
-                    case (int)AssociationType.ExclUser: ExclUsers.Add(target_id); break;
-                    case (int)AssociationType.ExclDepartment: ExclDepartments.Add(target_id); break;
-                }
-            }
+                AuthUsers.Clear();
+                AuthDepartments.Clear();
+                ExclUsers.Clear();
+                ExclDepartments.Clear();
+                // AuthItems builds a new list on every read, so this Clear affects only that temporary
+                // copy.
+                AuthItems.Clear();
 
-            // After a load the lists match the database, so the change flag is reset.
-            _IsAssociationsChanged = false;
+                foreach (DataRow ada_DR in ToolKit.mysql.FillDT(cn, "SELECT * FROM ts_areadev_associations WHERE ada_areadev_id = @id AND ada_areadev_type = @type;", this.id, this.object_type).Rows)
+                {
+                    // A null type or id becomes -1. A type of -1, or any unknown type, matches no case
+                    // and the row is skipped.
+                    int target_type = !ToolKit.common.IsDBNullOrNothing(ada_DR["ada_target_type"]) ? ada_DR.Field<int>("ada_target_type") : -1;
+                    int target_id = !ToolKit.common.IsDBNullOrNothing(ada_DR["ada_target_id"]) ? ada_DR.Field<int>("ada_target_id") : -1;
+                    switch (target_type)
+                    {
+                        case (int)AssociationType.User: AuthUsers.Add(target_id); break;
+                        case (int)AssociationType.Department: AuthDepartments.Add(target_id); break;
+                        case (int)AssociationType.ExclUser: ExclUsers.Add(target_id); break;
+                        case (int)AssociationType.ExclDepartment: ExclDepartments.Add(target_id); break;
+                    }
+                }
+
+                // After a load the lists match the database, so the change flag is reset.
+                _IsAssociationsChanged = false;
+            }
+            finally
+            {
+                IsLoading = was_loading;
+            }
         }
     }
 
