@@ -37,7 +37,8 @@ namespace telvetix
                     this.isDisposed = true;
                 }
                 this.isExecuting = false;
-            }), null, WaitTime, Period);
+            }), null, Timeout.Infinite, Timeout.Infinite);
+            this.timer.Change(WaitTime, Period);
         }
 
         /// <summary>
