@@ -42,7 +42,7 @@ Public Class TS_Rule
         End Using
     End Function
     ''' <summary>
-    ''' Returns True only when a row is found. Otherwise only the key fields are set and id and the
+    ''' Returns True only when a row is found. Otherwise the key fields are set, id is cleared and the
     ''' values stay as they were, so a later save targets these keys.
     ''' </summary>
     Function load(ByVal code_ As TS_Rules_Codes, ByVal subject_id_ As Integer, ByVal subject_type_ As Integer, ByVal cn As Devart.Data.MySql.MySqlConnection) As Boolean
@@ -58,6 +58,7 @@ Public Class TS_Rule
             value2 = If(IsDBNull(r("rls_value2")), Nothing, r("rls_value2"))
             Return True
         End If
+        id = 0
         subject_id = subject_id_
         subject_type = subject_type_
         code = code_

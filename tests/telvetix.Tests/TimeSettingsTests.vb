@@ -47,6 +47,9 @@ Public Class TimeSettingsTests
             Assert.True(Loaded.exist)
             Assert.Equal("30;15;0;0;0", Loaded.value1)
             Assert.Equal(1, ToolKit.mysql.Scalar(Of Integer)("SELECT COUNT(*) FROM ts_rules WHERE rls_subj_id = 3"))
+            ' A loaded rule that then loads keys with no row saves a row of its own.
+            Assert.False(Again.load(TS_Rules_Codes.Rounding, 4, UserDeptType.Dept))
+            Assert.NotEqual(Rule.id, Again.save())
 
             Assert.True(Loaded.delete())
             Assert.False(New TS_Rule().load(TS_Rules_Codes.Rounding, 3, UserDeptType.Dept))

@@ -108,13 +108,14 @@ namespace CModule.Devices
             }
 
             // A failure only closes the port when a connection mode was chosen; an unknown
-            // connection type falls to the else branch and reports Connected while returning
-            // false.
+            // connection type reports ConnFailed without closing it.
             if (!_ok && connMode > 0)
             {
                 Console.WriteLine("CV->Connect: [" + addr + "] connessione fallita");
                 Disconnect(DeviceStatusReport.ConnFailed);
             }
+            else if (!_ok)
+                EReportStatus(DeviceStatusReport.ConnFailed);
             else
             {
                 EReportStatus(DeviceStatusReport.Connected);
