@@ -17,6 +17,9 @@ Partial Public Class SmartExportManager
     Public ThInterrupt As Boolean = False
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
+    Public Delegate Sub CounterChangedEventHandler(sender As Object, e As CounterChangedEventArgs)
+    Public Delegate Sub ExportFinishedEventHandler(sender As Object, e As SEFinishedEventArgs)
+    Public Delegate Sub ExportChangedEventHandler(sender As Object, e As EventArgs)
     Public Event CounterChanged As CounterChangedEventHandler
     Public Event ExportFinished As ExportFinishedEventHandler
     Public Event ExportChanged As ExportChangedEventHandler
