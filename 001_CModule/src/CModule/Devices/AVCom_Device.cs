@@ -256,7 +256,7 @@ namespace CModule.Devices
         {
             Console.WriteLine(this.devicename_for_log + ": sync clock with time " +date_and_time.ToString("F"));
             ret = 0;
-            ret=AVCom.CChex_SetTime(AV_handle, (int)devIdx, date_and_time.Year , date_and_time.Month,  date_and_time.Day , date_and_time.Hour , date_and_time.Minute ,date_and_time.Second );
+            ret=AVCom.CChex_SetTime(AV_handle, devIdx, date_and_time.Year , date_and_time.Month,  date_and_time.Day , date_and_time.Hour , date_and_time.Minute ,date_and_time.Second );
             return ret == 1; //success
         }
         public bool SyncClock()
@@ -271,7 +271,7 @@ namespace CModule.Devices
                 info = new TS_Device_info(this.devType);
             }
             bool success = false;
-            if (AVCom.CChex_GetSNConfig(AV_handle, (int)devIdx) == 1)
+            if (AVCom.CChex_GetSNConfig(AV_handle, devIdx) == 1)
             {
                 AVCom.CCHEX_RET_GET_SN_STRU sn = new AVCom.CCHEX_RET_GET_SN_STRU();
                 List<AVCom.MsgType> msgs = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_GET_SN_TYPE };
@@ -302,7 +302,7 @@ namespace CModule.Devices
             }
             bool success = false;
 
-            if (AVCom.CChex_GetRecordInfoStatus(AV_handle, (int)devIdx)== ccHexAPIret.Ret_Success)
+            if (AVCom.CChex_GetRecordInfoStatus(AV_handle, devIdx)== ccHexAPIret.Ret_Success)
             {
                 AVCom.CCHEX_RET_DEV_STATUS_STRU dev_status = new AVCom.CCHEX_RET_DEV_STATUS_STRU();
                 // Either reply type is accepted as the status answer.
@@ -346,7 +346,7 @@ namespace CModule.Devices
             }
 
             // Waits up to 30 s for any of the listed reply types.
-            if (AVCom.RunAsyncUpdate<T>(AV_handle, (int)devIdx, messages, out data, 30000))
+            if (AVCom.RunAsyncUpdate<T>(AV_handle, devIdx, messages, out data, 30000))
             {
                 return true;
             }
@@ -373,7 +373,7 @@ namespace CModule.Devices
                     if (info.iRec > 0)
                     {
                         EReportStatus(DeviceStatusReport.GetRecordsStart, info.iRec);
-                        if (AVCom.CChex_DownloadAllRecords(AV_handle, (int)devIdx)==ccHexAPIret.Ret_Success)
+                        if (AVCom.CChex_DownloadAllRecords(AV_handle, devIdx)==ccHexAPIret.Ret_Success)
                         {
                             var totalRec = info.iRec;
                             int prevCur_Records = 0;
@@ -608,7 +608,7 @@ namespace CModule.Devices
             AVCom.CCHEX_DEL_RECORD_INFO_STRU del = new AVCom.CCHEX_DEL_RECORD_INFO_STRU();
             del.del_type = 0;
             del.del_count = 0;
-            return (AVCom.CChex_DeleteRecordInfo(AV_handle, (int)devIdx, ref del) == ccHexAPIret.Ret_Success);
+            return (AVCom.CChex_DeleteRecordInfo(AV_handle, devIdx, ref del) == ccHexAPIret.Ret_Success);
 
         }
 
@@ -632,7 +632,7 @@ namespace CModule.Devices
                 Console.WriteLine("Lettura utenti da " + this.devicename_for_log + " in corso...");
                 if ((GetDevStatus() && info.iUsers > 0))
                 {
-                    if (AVCom.CChex_ListPersonInfo(AV_handle, (int)devIdx) == ccHexAPIret.Ret_Success)
+                    if (AVCom.CChex_ListPersonInfo(AV_handle, devIdx) == ccHexAPIret.Ret_Success)
                     {
                         {
                             int prevCur_Records = 0;
@@ -852,7 +852,7 @@ namespace CModule.Devices
             structName.Rserved1 = Convert.ToByte(0);
             structName.Rserved2 = user.isAdmin ? (byte)0x1 : (byte)0x0;
 
-            ret = AVCom.CChex_ModifyPersonInfo(AV_handle, (int)devIdx, ref structName, 1);
+            ret = AVCom.CChex_ModifyPersonInfo(AV_handle, devIdx, ref structName, 1);
 
             if (ret == 1)
             {
@@ -936,12 +936,12 @@ namespace CModule.Devices
         }
         public bool OpenDoor()
         {
-            var ret = AVCom.CCHex_ForcedUnlock(AV_handle, (int)devIdx, IntPtr.Zero);
+            var ret = AVCom.CCHex_ForcedUnlock(AV_handle, devIdx, IntPtr.Zero);
             return ret == ccHexAPIret.Ret_Success;
         }
         public bool DelUsers()
         {
-            return AVCom.CChex_InitUserArea(AV_handle, (int)devIdx) == ccHexAPIret.Ret_Success;
+            return AVCom.CChex_InitUserArea(AV_handle, devIdx) == ccHexAPIret.Ret_Success;
         }
         public dev_userCmd_result DelUsers(List<CTS_User> users, ref bool StopCommand)
         {
@@ -962,7 +962,7 @@ namespace CModule.Devices
 
                 del_structure.operation = 0xFF;
 
-                ret = AVCom.CChex_DeletePersonInfo(AV_handle, (int)devIdx, ref del_structure);
+                ret = AVCom.CChex_DeletePersonInfo(AV_handle, devIdx, ref del_structure);
 
                 // When the send itself fails, the user is neither marked succeeded nor failed.
                 if (ret == 1)
@@ -1007,7 +1007,7 @@ namespace CModule.Devices
 
             del_structure.operation = 0xFF;
 
-            ret = AVCom.CChex_DeletePersonInfo(AV_handle, (int)devIdx, ref del_structure);
+            ret = AVCom.CChex_DeletePersonInfo(AV_handle, devIdx, ref del_structure);
 
             if (ret == 1)
             {
@@ -1041,7 +1041,7 @@ namespace CModule.Devices
             for (byte Finger_ID = 1; Finger_ID <= 2; Finger_ID++)
             {
                 List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_DLFINGERPRT_TYPE };
-                if (AVCom.CChex_DownloadFingerPrint(AV_handle, (int)devIdx, Employee_ID, Finger_ID)== ccHexAPIret.Ret_Success)
+                if (AVCom.CChex_DownloadFingerPrint(AV_handle, devIdx, Employee_ID, Finger_ID)== ccHexAPIret.Ret_Success)
                 {
                     AVCom.CCHEX_RET_DLFINGERPRT_STRU fp_loading_structure_info = new AVCom.CCHEX_RET_DLFINGERPRT_STRU() { };
                     if (AVComReadSocketMessage(messages, ref fp_loading_structure_info))
@@ -1119,7 +1119,7 @@ namespace CModule.Devices
                 byte[] user_id_ascii = new byte[5];
                 AVCom.string_to_byte(BioData.idUser.ToString(), user_id_ascii, 5);
 
-                if (AVCom.CChex_UploadFingerPrint(AV_handle, (int)devIdx, user_id_ascii, (byte)BioData.bioIndex, bytes
+                if (AVCom.CChex_UploadFingerPrint(AV_handle, devIdx, user_id_ascii, (byte)BioData.bioIndex, bytes
                     , BioData.nData1) == ccHexAPIret.Ret_Success)
                 {
                     AVCom.CCHEX_RET_DLFINGERPRT_STRU fp_loading_structure_info = new AVCom.CCHEX_RET_DLFINGERPRT_STRU() { };
@@ -1143,7 +1143,7 @@ namespace CModule.Devices
         {
             AVCom.CCHEX_GET_PERIOD_TIME_STRU_EXT_INF result = new AVCom.CCHEX_GET_PERIOD_TIME_STRU_EXT_INF();
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_GET_PERIOD_TIME_TYPE };
-            if (AVCom.CChex_GetPeriodTime(AV_handle, (int)devIdx, (byte)period_id) == ccHexAPIret.Ret_Success)
+            if (AVCom.CChex_GetPeriodTime(AV_handle, devIdx, (byte)period_id) == ccHexAPIret.Ret_Success)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_GET_PERIOD_TIME_STRU_EXT_INF>(messages, ref result);
 
@@ -1160,7 +1160,7 @@ namespace CModule.Devices
             result.Result = -1;
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_SET_PERIOD_TIME_TYPE };
 
-            ret = AVCom.CChex_SetPeriodTime(AV_handle, (int)devIdx, ref period);
+            ret = AVCom.CChex_SetPeriodTime(AV_handle, devIdx, ref period);
             if (ret == 1)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_RET_COMMON_STRU>(messages, ref result);
@@ -1176,7 +1176,7 @@ namespace CModule.Devices
             AVCom.CCHEX_GET_TEAM_INFO_STRU_EXT_INF result = new AVCom.CCHEX_GET_TEAM_INFO_STRU_EXT_INF();
             result.Result = -1;
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_GET_TEAM_INFO_TYPE };
-            ret = AVCom.CChex_GetTeamInfo(AV_handle, (int)devIdx, (byte)team_id);
+            ret = AVCom.CChex_GetTeamInfo(AV_handle, devIdx, (byte)team_id);
             if (ret == 1)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_GET_TEAM_INFO_STRU_EXT_INF>(messages, ref result);
@@ -1191,7 +1191,7 @@ namespace CModule.Devices
             result.Result = -1;
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_SET_TEAM_INFO_TYPE };
 
-            ret = AVCom.CChex_SetTeamInfo(AV_handle, (int)devIdx, ref team);
+            ret = AVCom.CChex_SetTeamInfo(AV_handle, devIdx, ref team);
             if (ret == 1)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_RET_COMMON_STRU>(messages, ref result);
@@ -1205,7 +1205,7 @@ namespace CModule.Devices
             result.Result = -1;
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_GET_BASIC_CFG_TYPE };
 
-            ret = AVCom.CChex_GetBasicConfigInfo(AV_handle, (int)devIdx);
+            ret = AVCom.CChex_GetBasicConfigInfo(AV_handle, devIdx);
             if (ret == 1)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_RET_GET_BASIC_CFG_STRU>(messages, ref result);
@@ -1221,7 +1221,7 @@ namespace CModule.Devices
             // result.
             messages.Add(AVCom.MsgType.CCHEX_RET_GET_BASIC_CFG_TYPE); //strange it has a footer bug-reply
             
-            ret = AVCom.CChex_SetBasicConfigInfo(AV_handle, (int)devIdx, ref basic_cfg);
+            ret = AVCom.CChex_SetBasicConfigInfo(AV_handle, devIdx, ref basic_cfg);
             return ret == 1;
         }
 
@@ -1266,7 +1266,7 @@ namespace CModule.Devices
             AVCom.CCHEX_RET_GET_BASIC_CFG2_STRU_EXT_INF result = new AVCom.CCHEX_RET_GET_BASIC_CFG2_STRU_EXT_INF();
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_GET_BASIC_CFG2_TYPE };
 
-            ret = AVCom.CChex_GetBasicConfigInfo2(AV_handle, (int)devIdx);
+            ret = AVCom.CChex_GetBasicConfigInfo2(AV_handle, devIdx);
             if (ret == 1)
             {
                 AVComReadSocketMessage<AVCom.CCHEX_RET_GET_BASIC_CFG2_STRU_EXT_INF>(messages, ref result);
@@ -1282,7 +1282,7 @@ namespace CModule.Devices
             List<AVCom.MsgType> messages = new List<AVCom.MsgType>() { AVCom.MsgType.CCHEX_RET_SET_BASIC_CFG2_TYPE };
 
             {
-                ret = AVCom.CChex_SetBasicConfigInfo2(AV_handle, (int)devIdx, ref basic_cfg2);
+                ret = AVCom.CChex_SetBasicConfigInfo2(AV_handle, devIdx, ref basic_cfg2);
                
                 AVCom.CCHEX_RET_COMMON_STRU result = new AVCom.CCHEX_RET_COMMON_STRU();
                 result.Result = -1;

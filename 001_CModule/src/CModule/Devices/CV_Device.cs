@@ -564,7 +564,7 @@ namespace CModule.Devices
                             {
                                 UserID = key,
                                 UserName = name,
-                                GroupID = (int)(objUser.SegmentID),
+                                GroupID = objUser.SegmentID,
                                 Pwd = pwd,
                                 Card = card,
                                 HexCard = hc,
