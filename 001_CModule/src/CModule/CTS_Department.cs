@@ -215,7 +215,7 @@ namespace CModule
             if (Conn == null)
                 Conn = mysql.NewCN();
 
-            string sql = string.Format("Select IdPlan,IdDeptUser From ts_schedules where IdDeptUser = @idDept and TypeDeptUser = {0}", ((int)UserDeptType.Dept).ToInt());
+            string sql = string.Format("Select IdPlan,IdDeptUser From ts_schedules where IdDeptUser = @idDept and TypeDeptUser = {0}", (int)UserDeptType.Dept);
             object[] parms;
 
             // Parameter order must match the order in which @IdDept, @EndDate and @StartDate first

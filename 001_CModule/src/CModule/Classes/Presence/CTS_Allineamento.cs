@@ -25,7 +25,7 @@ namespace CModule.Classes.Presence
             {
                 if (!(item.Target is System.ComponentModel.ISynchronizeInvoke target) || !target.InvokeRequired)
                 {
-                    item.DynamicInvoke((object)sender, e);
+                    item.DynamicInvoke(sender, e);
                 }
                 else
                 {

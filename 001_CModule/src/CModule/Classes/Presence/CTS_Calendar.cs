@@ -74,8 +74,8 @@ namespace CModule.Classes.Presence
 				var arraychar = Set1Data.ToCharArray();
 				// Any first digit other than "2" reads as disabled.
 				Enabled = arraychar[0].ToString() == "2";
-				WeekYes = ((string)arraychar[1].ToString()).ToInt();
-				WeekNo = ((string)arraychar[2].ToString()).ToInt();
+				WeekYes = arraychar[1].ToString().ToInt();
+				WeekNo = arraychar[2].ToString().ToInt();
 			}
 		}
 

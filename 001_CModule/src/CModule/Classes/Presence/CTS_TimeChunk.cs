@@ -68,7 +68,7 @@ namespace CModule.Classes.Presence
         {
             // Rounding of fractional minutes depends on ToInt. For example, 08:00 to 12:30 gives
             // 270.
-            return ToolKit.extensions.ToInt((object)(EndTime - StartTime).TotalMinutes);
+            return ToolKit.extensions.ToInt((EndTime - StartTime).TotalMinutes);
         }
 
         public TimeSpan TotalTime()

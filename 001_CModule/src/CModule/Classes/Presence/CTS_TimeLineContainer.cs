@@ -31,7 +31,7 @@ namespace CModule.Classes.Presence
 		{
 			get
 			{
-				return TimeLines[((int)day).ToInt()];
+				return TimeLines[(int)day];
 			}
 			set
 			{
@@ -42,7 +42,7 @@ namespace CModule.Classes.Presence
 		public IEnumerator<CTS_TimeLine> GetEnumerator()
 		{
 			// Days with no time line are stored as null and are skipped here.
-			return TimeLines.Where(x => x != null).Cast<CTS_TimeLine>().GetEnumerator();
+			return TimeLines.Where(x => x != null).GetEnumerator();
 		}
 		IEnumerator IEnumerable.GetEnumerator()
 		{
