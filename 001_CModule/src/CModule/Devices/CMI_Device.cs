@@ -745,7 +745,7 @@ namespace CModule.Devices
             List<CMIFace> Faces = new List<CMIFace>();
             // Biotype 4 holds all the faces of a user in one row; only the first matching row is
             // read.
-            string sql = $"Select * from ts_users_bio where iduser = {UUID} and biotype = 4";
+            string sql = $"Select * from ts_users_bio where iduser = {UUID} and biotype = {(int)bioType.CMI_Face}";
             var dt = mysql.FillDT(cn, sql);
             if(dt.Rows.Count > 0)
             {
@@ -819,7 +819,7 @@ namespace CModule.Devices
         public CMIIris CMIGetEyeTemplate(MySqlConnection cn, int UUID, CMIEye EyeType)
         {
             // Biotype 5 holds irises, one row per eye, with bioindex set to the CMIEye value.
-            string sql = $"Select * from ts_users_bio where iduser = {UUID} and biotype = 5 and bioindex = {(int)EyeType}";
+            string sql = $"Select * from ts_users_bio where iduser = {UUID} and biotype = {(int)bioType.CMI_Iris} and bioindex = {(int)EyeType}";
             CMIIris EyeInformation = new CMIIris();
             byte[] emptyArray = new byte[] { };
             var dt = mysql.FillDT(cn, sql);

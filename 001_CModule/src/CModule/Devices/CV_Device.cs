@@ -212,15 +212,15 @@ namespace CModule.Devices
             EReportStatus(DeviceStatusReport.GetRecordsStart, (int)recordlen);
 
             telvetix.ts_directions dir_for_log;
-            switch ((byte)direction)
+            switch (direction)
             {
-                case 0:
+                case device_direction.manual:
                     dir_for_log = ts_directions.OpenDoor;
                     break;
-                case 1:
+                case device_direction.entrance:
                     dir_for_log = ts_directions.Entrance;
                     break;
-                case 2:
+                case device_direction.exit:
                     dir_for_log = ts_directions.Exit;
                     break;
                 default:
@@ -229,15 +229,15 @@ namespace CModule.Devices
             }
 
             telvetix.ts_directions dir_slave_for_log;
-            switch ((byte)direction_slave)
+            switch (direction_slave)
             {
-                case 0:
+                case device_direction.manual:
                     dir_slave_for_log = ts_directions.OpenDoor;
                     break;
-                case 1:
+                case device_direction.entrance:
                     dir_slave_for_log = ts_directions.Entrance;
                     break;
-                case 2:
+                case device_direction.exit:
                     dir_slave_for_log = ts_directions.Exit;
                     break;
                 default:

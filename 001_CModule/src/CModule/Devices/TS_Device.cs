@@ -225,7 +225,7 @@ namespace CModule.Devices
             Enabled = dr["enabled"].ToBool();
             // Older tables without the workcode columns fall back to use_original and to the value
             // already held.
-            workcode_mode = dr.Table.Columns.Contains("workcode_mode") ? dr.Field<EDeviceWorkcodeMode>("workcode_mode") : 0;
+            workcode_mode = dr.Table.Columns.Contains("workcode_mode") ? dr.Field<EDeviceWorkcodeMode>("workcode_mode") : EDeviceWorkcodeMode.use_original;
             workcode_value = dr.Table.Columns.Contains("workcode_value") ? dr.Field<int?>("workcode_value") : null;
         }
 
