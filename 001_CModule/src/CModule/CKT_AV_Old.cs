@@ -568,9 +568,9 @@ namespace CModule
             /// The year is passed as a ushort and the month and day as bytes, so a value outside
             /// those ranges is cut off by the caller's cast before it gets here.
             /// </summary>
-            public int CKT_SetDeviceDate(int Sno, ushort Year_Renamed, byte Month_Renamed, byte Day_Renamed)
+            public int CKT_SetDeviceDate(int Sno, ushort Year, byte Month, byte Day)
             {
-                return CKT_AV_Old_interop.CKT_SetDeviceDate(Sno, Year_Renamed, Month_Renamed, Day_Renamed);
+                return CKT_AV_Old_interop.CKT_SetDeviceDate(Sno, Year, Month, Day);
             }
 
             /// <summary>
@@ -613,14 +613,14 @@ namespace CModule
                 return CKT_AV_Old_interop.CKT_SetDeviceServerIPAddr(Sno, Svr);
             }
 
-            public int CKT_SetDeviceTime(int Sno, byte Hour_Renamed, byte Minute_Renamed, byte Second_Renamed)
+            public int CKT_SetDeviceTime(int Sno, byte Hour, byte Minute, byte Second)
             {
-                return CKT_AV_Old_interop.CKT_SetDeviceTime(Sno, Hour_Renamed, Minute_Renamed, Second_Renamed);
+                return CKT_AV_Old_interop.CKT_SetDeviceTime(Sno, Hour, Minute, Second);
             }
 
-            public int CKT_SetDoor(int Sno, int Second_Renamed)
+            public int CKT_SetDoor(int Sno, int Second)
             {
-                return CKT_AV_Old_interop.CKT_SetDoor(Sno, Second_Renamed);
+                return CKT_AV_Old_interop.CKT_SetDoor(Sno, Second);
             }
 
             public int CKT_SetDoorAlarmDelay(int Sno, int Second)

@@ -531,11 +531,11 @@ namespace CModule.Devices
         }
 
         /// <summary>
-        /// Year_Renamed is a ushort and month and day are bytes. No calendar check is made here.
+        /// Year is a ushort and month and day are bytes. No calendar check is made here.
         /// </summary>
-        public int CKT_SetDeviceDate(int Sno, ushort Year_Renamed, byte Month_Renamed, byte Day_Renamed)
+        public int CKT_SetDeviceDate(int Sno, ushort Year, byte Month, byte Day)
         {
-            return CKT_AV_New_interop.CKT_SetDeviceDate(Sno, Year_Renamed, Month_Renamed, Day_Renamed);
+            return CKT_AV_New_interop.CKT_SetDeviceDate(Sno, Year, Month, Day);
         }
 
         /// <summary>
@@ -580,14 +580,14 @@ namespace CModule.Devices
         /// <summary>
         /// Hour, minute and second are bytes passed without any range check.
         /// </summary>
-        public int CKT_SetDeviceTime(int Sno, byte Hour_Renamed, byte Minute_Renamed, byte Second_Renamed)
+        public int CKT_SetDeviceTime(int Sno, byte Hour, byte Minute, byte Second)
         {
-            return CKT_AV_New_interop.CKT_SetDeviceTime(Sno, Hour_Renamed, Minute_Renamed, Second_Renamed);
+            return CKT_AV_New_interop.CKT_SetDeviceTime(Sno, Hour, Minute, Second);
         }
 
-        public int CKT_SetDoor(int Sno, int Second_Renamed)
+        public int CKT_SetDoor(int Sno, int Second)
         {
-            return CKT_AV_New_interop.CKT_SetDoor(Sno, Second_Renamed);
+            return CKT_AV_New_interop.CKT_SetDoor(Sno, Second);
         }
 
         public int CKT_SetDoorAlarmDelay(int Sno, int Second)
