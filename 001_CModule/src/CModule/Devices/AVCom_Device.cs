@@ -702,7 +702,7 @@ namespace CModule.Devices
 
                             if (recs_received.Count > 0)
                             {
-                                foreach (AVCom.CCHEX_RET_PERSON_INFO_STRU _today in recs_received)
+                                foreach (AVCom.CCHEX_RET_PERSON_INFO_STRU person in recs_received)
                                 {
                                     if (Cancel)
                                     {
@@ -711,14 +711,14 @@ namespace CModule.Devices
                                     else
                                     {
                                         bool cancella_record = false;
-                                        int id = AVCom.Employee_array_to_int32(_today.EmployeeId);
-                                        var username = AVCom.byte_to_unicode_string(_today.EmployeeName);
+                                        int id = AVCom.Employee_array_to_int32(person.EmployeeId);
+                                        var username = AVCom.byte_to_unicode_string(person.EmployeeName);
                                         var pwd = "";
                                         // 1048575 is 0xFFFFF, the value SetUser writes for "no
                                         // password".
-                                        if (_today.password != 1048575)
+                                        if (person.password != 1048575)
                                         {
-                                            var pwdTemp = _today.password;
+                                            var pwdTemp = person.password;
                                             pwd = pwdTemp.ToString();
                                         }
 
@@ -726,19 +726,19 @@ namespace CModule.Devices
                                         // These are the two "no card" sentinels: all ones in 24
                                         // bits when max_card_id is 6, and all ones in 32 bits when
                                         // it is 10. Either one gives an empty card string.
-                                        if (!(_today.max_card_id == 6 && _today.card_id == 16777215))
+                                        if (!(person.max_card_id == 6 && person.card_id == 16777215))
                                         {
-                                            if (!(_today.max_card_id == 10 && _today.card_id == UInt32.MaxValue))
+                                            if (!(person.max_card_id == 10 && person.card_id == UInt32.MaxValue))
                                             {
-                                                var cardIDtemp = _today.card_id;
+                                                var cardIDtemp = person.card_id;
                                                 CardID = cardIDtemp.ToString();
                                             }
                                         }
 
-                                        int tmgrp = _today.GroupId;
+                                        int tmgrp = person.GroupId;
                                         // 0xC0 marks an admin, matching the Special value that
                                         // SetUser writes.
-                                        bool isAdmin = _today.Special == 0xC0;
+                                        bool isAdmin = person.Special == 0xC0;
 
 
                                         if (id > 0 && !cancella_record)

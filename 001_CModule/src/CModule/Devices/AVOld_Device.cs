@@ -466,8 +466,8 @@ namespace CModule.Devices
         {
             int antiLoop2 = 0;
             int realUsers = 0;
-            // info here is the field and must have been filled by GetInfo or GetRecordsCount
-            // before this call; the local declared below shadows it for the rest of the method.
+            // info is the field and must have been filled by GetInfo or GetRecordsCount before
+            // this call.
             EReportStatus(DeviceStatusReport.GetUsersStart, info.iUsers);
             List<CTS_User> Result = new List<CTS_User>();
             try
@@ -477,7 +477,7 @@ namespace CModule.Devices
                 int pInteration = 0;
                 int curOffset = 0;
                 int taskId = 0;
-                var info = new CKT_AV.PERSONINFO();
+                var person = new CKT_AV.PERSONINFO();
                 int curAddress;
                 int DevNum = 0;
                 // A Serial that is not numeric falls back to device number 0.
@@ -522,26 +522,26 @@ namespace CModule.Devices
                                     // Each record is copied out of unmanaged memory at curOffset,
                                     // then the offset moves on by the struct size, so the struct
                                     // layout must match the device's record size exactly.
-                                    AV.RtlMoveMemory(ref info, curOffset, System.Runtime.InteropServices.Marshal.SizeOf(info));
-                                    curOffset += System.Runtime.InteropServices.Marshal.SizeOf(info);
-                                    string CurrName = AV_CommonMethods.AV_ClearString(Encoding.Default.GetString(info.Name));
-                                    string CurrPwd = AV_CommonMethods.AV_ClearString(Encoding.Default.GetString(info.Password));
+                                    AV.RtlMoveMemory(ref person, curOffset, System.Runtime.InteropServices.Marshal.SizeOf(person));
+                                    curOffset += System.Runtime.InteropServices.Marshal.SizeOf(person);
+                                    string CurrName = AV_CommonMethods.AV_ClearString(Encoding.Default.GetString(person.Name));
+                                    string CurrPwd = AV_CommonMethods.AV_ClearString(Encoding.Default.GetString(person.Password));
                                     string CurrCard = "";
                                     // 0 and 0xFFFFFFFF both mean no card and give an empty string.
-                                    if (info.CardNo > 0x0 && info.CardNo != Convert.ToUInt32("FFFFFFFF", 16))
-                                        CurrCard = info.CardNo.ToString();
-                                    int CurrGroup = info.Group;
+                                    if (person.CardNo > 0x0 && person.CardNo != Convert.ToUInt32("FFFFFFFF", 16))
+                                        CurrCard = person.CardNo.ToString();
+                                    int CurrGroup = person.Group;
                                     bool isAdmin = false;
-                                    if (info.Other > 0) isAdmin = true;
+                                    if (person.Other > 0) isAdmin = true;
                                     Result.Add(new CTS_User()
                                     {
-                                        idUser = info.PersonID,
+                                        idUser = person.PersonID,
                                         Username = CurrName,
                                         Pwd = CurrPwd,
                                         Card = CurrCard,
                                         tzGroup = CurrGroup,
                                         isAdmin = isAdmin,
-                                        tmp1 = info.FPMark.ToString()
+                                        tmp1 = person.FPMark.ToString()
                                     });
                                     realUsers++;
                                 }

@@ -163,7 +163,7 @@ namespace CModule.Devices
         }
         public bool GetInfo()
         {
-            Boolean return_code = false;
+            Boolean failed = false;
 
             try
             {
@@ -183,12 +183,12 @@ namespace CModule.Devices
             {
                 // Here the flag marks failure, so the finally block drops the partially built info
                 // and callers see null.
-                return_code = true;
+                failed = true;
                 return false;
             }
             finally
             {
-                if (return_code)
+                if (failed)
                     info = null;
             }
         }

@@ -199,7 +199,7 @@ namespace CModule.Devices
         public List<TS_Record> GetRecords(string download_id = "", bool isBackground = false)
         {
             List<TS_Record> list = new List<TS_Record>();
-            int is_ss_enabled = tsglobal.Iapp.shortcut_smartsync_clearafter;
+            int auto_delete_threshold = tsglobal.Iapp.shortcut_smartsync_clearafter;
             int is_ss_made = 0;
             var bw = new BGW_controller(tsglobal.bgDownload_CV);
             uint recordlen = 0;
@@ -413,11 +413,11 @@ namespace CModule.Devices
                     // read (count equals the device index), nothing was cancelled, and the count
                     // has reached the configured threshold.
                     if (isBackground && list != null && list.Count > 0 && !bw.CancellationPending
-                        && recordlen >= is_ss_enabled && recordlen > 0
+                        && recordlen >= auto_delete_threshold && recordlen > 0
                         && recordlen == is_ss_made)
                     {
                         if (DelRecords() && tsglobal.Iapp.shortcut_smartsync_logger)
-                            tsglobal.WriteLog(string.Format("{0}: records wiped by SmartSync [threshold reached: {1}/{2}]", devicename_for_log, recordlen, is_ss_enabled.ToString()), false);
+                            tsglobal.WriteLog(string.Format("{0}: records wiped by SmartSync [threshold reached: {1}/{2}]", devicename_for_log, recordlen, auto_delete_threshold.ToString()), false);
                     }
                 }
 
