@@ -237,13 +237,13 @@ namespace CModule
 
         private void Helper_FillTree(int idDeptUser, UserDeptType idType, EFillDirection Direction, DTreeUserOptions UserOptions)
         {
-            string SQLConnection =
+            string DeptsQuery =
                 "SELECT IdDept,DeptName,IdUpDept FROM ts_depts;";
 
             // The department table is keyed on IdDept so that Rows.Find can look a row up by id.
             DataTable AllDeptsTable = Comune.AsyncFunc(ref SqlTask, () =>
             {
-                DataTable dt = ToolKit.mysql.FillDT(SQLConnection, SqlConn);
+                DataTable dt = ToolKit.mysql.FillDT(DeptsQuery, SqlConn);
                 dt.PrimaryKey = new DataColumn[1] { dt.Columns["IdDept"] };
                 return dt;
             });
@@ -280,12 +280,12 @@ namespace CModule
 
         public void Helper_FillTree(CTS_User SingleUser)
         {
-            string SQLConnection =
+            string DeptsQuery =
                 "SELECT idDept,Deptname,IdUpDept FROM ts_depts;";
 
             DataTable AllDepts = Comune.AsyncFunc(ref SqlTask, () =>
             {
-                DataTable dt = ToolKit.mysql.FillDT(SQLConnection, this.SqlConn);
+                DataTable dt = ToolKit.mysql.FillDT(DeptsQuery, this.SqlConn);
                 dt.PrimaryKey = new DataColumn[1] { dt.Columns["IdDept"] };
                 return dt;
             });
@@ -303,12 +303,12 @@ namespace CModule
 
         public void Helper_FillTree(CTS_Department OriginDepartment, EFillDirection Direction, DTreeUserOptions UserOptions)
         {
-            string SQLConnection =
+            string DeptsQuery =
                "SELECT idDept,Deptname,IdUpDept FROM ts_depts;";
 
             DataTable AllDepts = Comune.AsyncFunc(ref SqlTask, () =>
             {
-                DataTable dt = ToolKit.mysql.FillDT(SQLConnection, this.SqlConn);
+                DataTable dt = ToolKit.mysql.FillDT(DeptsQuery, this.SqlConn);
                 dt.PrimaryKey = new DataColumn[1] { dt.Columns["IdDept"] };
                 return dt;
             });

@@ -109,7 +109,7 @@ namespace CModule
 
         private static ConcurrentDictionary<string, string> LoadSEJson()
         {
-            ConcurrentDictionary<string, string> nullableDkrdContract = new ConcurrentDictionary<string, string>();
+            ConcurrentDictionary<string, string> elements = new ConcurrentDictionary<string, string>();
             // The SE resource is decoded as UTF-8. Keys are normalized like dictionary keys, and
             // on duplicates after normalization the first one wins.
             string jsonString = new System.Text.UTF8Encoding(true).GetString(Properties.Resources.SE, 0, Properties.Resources.SE.Length);
@@ -119,10 +119,10 @@ namespace CModule
             foreach (KeyValuePair<string, string> item in deserialized_jsonString)
             {
                 string formattedKey = FormatKey(item.Key);
-                nullableDkrdContract.TryAdd(formattedKey, item.Value);
+                elements.TryAdd(formattedKey, item.Value);
             }
 
-            return nullableDkrdContract;
+            return elements;
         }
 
         /// <summary>

@@ -136,16 +136,16 @@ namespace CModule
 
         public void GetUsers(bool ShowInactive)
         {
-            MySqlConnection cmd = mysql.NewCN();
+            MySqlConnection cn = mysql.NewCN();
 
             DTreeUserOptions opts = new DTreeUserOptions();
             opts.ShowInactive = ShowInactive;
 
-            GetUsers(ref cmd, opts);
+            GetUsers(ref cn, opts);
 
             // This overload opens its own connection and closes it here. The ref overloads leave
             // the caller's connection open.
-            cmd.Close(); cmd.Dispose(); cmd = null;
+            cn.Close(); cn.Dispose(); cn = null;
         }
 
         public void GetUsers(ref MySqlConnection Conn)

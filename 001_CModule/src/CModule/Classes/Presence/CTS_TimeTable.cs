@@ -620,15 +620,15 @@ namespace CModule.Classes.Presence
                         //per ogni segmento
                         foreach (CTS_TimeTableTimePoint point in TimePoints)
                         {
-                            var pointEnd = point;
+                            var startPoint = point;
 
-                            if (pointEnd.ParentSegment == null || !pointEnd.ParentSegment.Valid)
+                            if (startPoint.ParentSegment == null || !startPoint.ParentSegment.Valid)
                             {
                                 valid = false;
                                 continue;
                             }
 
-                            var thisChunk = new CTS_TimeChunk(ref pointEnd, ref pointEnd.PairedTimePoint);
+                            var thisChunk = new CTS_TimeChunk(ref startPoint, ref startPoint.PairedTimePoint);
 
                             // Zero-length chunks are neither checked for overlap nor counted, so
                             // they add nothing to the day and do not set _validflag.
@@ -678,14 +678,14 @@ namespace CModule.Classes.Presence
                                 ThisTotalMinutes = thisChunk.TotalMinutes();
 
                                 //Se non ho una breaktime manuale allora posso sottrarre il minuto dal totale giornaliero
-                                if (pointEnd.HasFlexBreak)
+                                if (startPoint.HasFlexBreak)
                                 {
-                                    if (pointEnd.FlexBreak.MinService.TotalMinutes > ThisTotalMinutes)
+                                    if (startPoint.FlexBreak.MinService.TotalMinutes > ThisTotalMinutes)
                                     {
-                                        pointEnd.ParentSegment.ErrorMessage = "il servizio minimo per la pausa eccede il servizio del giorno";
+                                        startPoint.ParentSegment.ErrorMessage = "il servizio minimo per la pausa eccede il servizio del giorno";
                                         valid = false;
                                     }
-                                    ThisTotalMinutes -= pointEnd.FlexBreak.BreakDuration.TotalMinutes.ToInt();
+                                    ThisTotalMinutes -= startPoint.FlexBreak.BreakDuration.TotalMinutes.ToInt();
                                 }
 
                                 totalMinutes += ThisTotalMinutes;
