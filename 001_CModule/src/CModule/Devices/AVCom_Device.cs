@@ -73,8 +73,7 @@ namespace CModule.Devices
                             // address replaces addr for later calls.
                             if(System.Uri.CheckHostName(addr)==UriHostNameType.Dns)
                             {
-                                var address= System.Net.Dns.GetHostEntry(addr).AddressList[0].ToString() ;
-                                addr = address;
+                                addr = System.Net.Dns.GetHostEntry(addr).AddressList[0].ToString();
                             }
                         }
                       
@@ -206,8 +205,7 @@ namespace CModule.Devices
 
         public bool GetRecordsCount()
         {
-            bool success = GetDevStatus();
-            return success;
+            return GetDevStatus();
         }
         public bool GetInfo()
         {
@@ -562,8 +560,7 @@ namespace CModule.Devices
                         {
                             System.Console.WriteLine($@"{devicename_for_log}: svuotamento memoria [soglia raggiunta: {cur_records}/{shortcut_smart}]");
                         }
-                        var svuotato = DelRecords();
-                        if (svuotato && tsglobal.Iapp.shortcut_smartsync_logger)
+                        if (DelRecords() && tsglobal.Iapp.shortcut_smartsync_logger)
                         {
                             tsglobal.WriteLog(
                                 $@"{devicename_for_log}: records wiped by SmartSync [threshold reached: {cur_records}/{shortcut_smart.ToString()}]"
@@ -718,8 +715,7 @@ namespace CModule.Devices
                                         // password".
                                         if (person.password != 1048575)
                                         {
-                                            var pwdTemp = person.password;
-                                            pwd = pwdTemp.ToString();
+                                            pwd = person.password.ToString();
                                         }
 
                                         string CardID = "";
@@ -730,8 +726,7 @@ namespace CModule.Devices
                                         {
                                             if (!(person.max_card_id == 10 && person.card_id == UInt32.MaxValue))
                                             {
-                                                var cardIDtemp = person.card_id;
-                                                CardID = cardIDtemp.ToString();
+                                                CardID = person.card_id.ToString();
                                             }
                                         }
 
@@ -936,8 +931,7 @@ namespace CModule.Devices
         }
         public bool OpenDoor()
         {
-            var ret = AVCom.CCHex_ForcedUnlock(AV_handle, devIdx, IntPtr.Zero);
-            return ret == ccHexAPIret.Ret_Success;
+            return AVCom.CCHex_ForcedUnlock(AV_handle, devIdx, IntPtr.Zero) == ccHexAPIret.Ret_Success;
         }
         public bool DelUsers()
         {
@@ -1086,8 +1080,7 @@ namespace CModule.Devices
             // Errors in the user list come back as an empty list, which gives an empty result.
             foreach (var usr in GetUsers( ref canc))
             {
-                var bioInfo = GetBiometricData(usr.idUser);
-                output.AddRange(bioInfo);
+                output.AddRange(GetBiometricData(usr.idUser));
             }
             return output;
         }

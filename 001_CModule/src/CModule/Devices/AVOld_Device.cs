@@ -69,8 +69,7 @@ namespace CModule.Devices
                                 // written back into addr, so later connects skip the DNS step.
                                 if (Uri.CheckHostName(addr) == UriHostNameType.Dns)
                                 {
-                                    string IP_address = Dns.GetHostEntry(addr).AddressList[0].ToString();
-                                    addr = IP_address;
+                                    addr = Dns.GetHostEntry(addr).AddressList[0].ToString();
                                 }
                             }
                             catch (Exception eDNS)

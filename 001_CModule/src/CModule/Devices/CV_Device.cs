@@ -328,8 +328,7 @@ namespace CModule.Devices
                                 record.logMode = 0;
                                 try
                                 {
-                                    DateTime logDate = DateTime.Parse(record.tmp3, System.Globalization.CultureInfo.InstalledUICulture);
-                                    record.logTime = logDate;
+                                    record.logTime = DateTime.Parse(record.tmp3, System.Globalization.CultureInfo.InstalledUICulture);
                                     list.Add(record.Clone());
                                 }
                                 catch (Exception ex)
@@ -538,8 +537,7 @@ namespace CModule.Devices
                             {
                                 // Otherwise the card ID is hex and shown as decimal, e.g.
                                 // "0000FF10" becomes "65296".
-                                long card_long = Convert.ToInt64(objUser.CardID, 16);
-                                card = card_long.ToString();
+                                card = Convert.ToInt64(objUser.CardID, 16).ToString();
                                 pwd = "";
                                 string t = objUser.Password.Trim();
                                 // Placeholder passwords "000000" and "888888" are kept as they

@@ -325,8 +325,7 @@ namespace CModule.Devices
         {
             try
             {
-                Ping p = new Ping();
-                return p.Send(addr, timeout);
+                return new Ping().Send(addr, timeout);
             }
             catch
             {
@@ -440,8 +439,7 @@ namespace CModule.Devices
         }
         public void DeleteQueue(MySqlConnection cn)
         {
-            string queryDelete = "DELETE From ts_devices_queue WHERE idDevice = @idDevice";
-            mysql.Execute(cn, queryDelete, idDevice);
+            mysql.Execute(cn, "DELETE From ts_devices_queue WHERE idDevice = @idDevice", idDevice);
         }
         public void DeleteQueue()
         {
@@ -539,8 +537,7 @@ namespace CModule.Devices
         {
             try
             {
-                var dr_device = GetDR(device_id, conn);
-                return FromDR(dr_device);
+                return FromDR(GetDR(device_id, conn));
             }
             catch (Exception ex)
             {

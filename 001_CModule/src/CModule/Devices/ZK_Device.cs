@@ -434,8 +434,7 @@ namespace CModule.Devices
                                         // Percentage of records read so far; for example 40 of 200
                                         // gives 20. total_recs is known to be above zero inside
                                         // this branch.
-                                        int progressint = iCount * 100 / total_recs;
-                                        bgw.ReportProgress(progressint, this);
+                                        bgw.ReportProgress(iCount * 100 / total_recs, this);
                                     }
                                 }
 
