@@ -187,8 +187,7 @@ namespace CModule
         /// <param name="Direction">Direction of filling downwards or upwards</param>
         public void FillTree(Interfaces.IUserDept ISel, EFillDirection Direction)
         {
-            DTreeUserOptions Options = new DTreeUserOptions(true);
-            FillTree(ISel, Direction, Options);
+            FillTree(ISel, Direction, new DTreeUserOptions(true));
         }
 
         /// <summary>
@@ -296,9 +295,7 @@ namespace CModule
             CTS_Department Department = new CTS_Department(DbDepts["IdDept"].ToString(), DbDepts["DeptName"].ToString(), DbDepts["IdUpDept"].ToString());
             Department.Users.Add(SingleUser);
             // No further users are loaded, so the tree holds this single user only.
-            DTreeUserOptions UserOption = new DTreeUserOptions(false);
-
-            FillTreeDepartments(AllDepts, Department, EFillDirection.Upwards, UserOption);
+            FillTreeDepartments(AllDepts, Department, EFillDirection.Upwards, new DTreeUserOptions(false));
         }
 
         public void Helper_FillTree(CTS_Department OriginDepartment, EFillDirection Direction, DTreeUserOptions UserOptions)

@@ -239,8 +239,7 @@ namespace CModule
             {
                 // Each calendar is loaded on the same connection while the result set is being
                 // iterated.
-                CTS_Calendar cFeast = new CTS_Calendar(row["IdPlan"].ToString(), Conn);
-                Calendars.Add(cFeast);
+                Calendars.Add(new CTS_Calendar(row["IdPlan"].ToString(), Conn));
             }
         }
 

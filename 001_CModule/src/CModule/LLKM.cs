@@ -84,8 +84,7 @@ namespace CModule {
             qr_write.Options = new QrCodeEncodingOptions {
                 Width = 160, Height = 160, Margin = 0, CharacterSet = "UTF-8",
                 ErrorCorrection = ZXing.QrCode.Internal.ErrorCorrectionLevel.M };
-            Bitmap outp = qr_write.Write(createString);
-            return outp;
+            return qr_write.Write(createString);
         }
     }
 }

@@ -50,13 +50,11 @@ namespace CModule {
         public void Write(string Message) {
             // Text is cleaned before queueing. WriteLine adds the common newline sequence; Write
             // adds nothing.
-            string Message_use = Message.CleanString(false);
-            MessagePump.Enqueue(Message_use);
+            MessagePump.Enqueue(Message.CleanString(false));
         }
 
         public void WriteLine(string Message) {
-            string Message_use = Message.CleanString(false);
-            MessagePump.Enqueue(Message_use + ToolKit.common.NL);
+            MessagePump.Enqueue(Message.CleanString(false) + ToolKit.common.NL);
         }
 
         private void LinkControl(ref Control control) {

@@ -271,8 +271,7 @@ namespace CModule
                         ph_info.Add(new Chunk(QR_Card.NL));
                         ph_info.Add(ph_newline);
                     }
-                    Phrase phmp = new Phrase(ss);
-                    ph_info.Add(phmp);
+                    ph_info.Add(new Phrase(ss));
                 }
                 ph_info.Alignment = Element.ALIGN_LEFT;
 

@@ -108,8 +108,7 @@ namespace CModule.Classes.Database
             }
             if(id == 0)
             {
-                var UpdQuery = "INSERT INTO ts_rules (rls_code, rls_name, rls_subj_id, rls_subj_type, rls_value1, rls_value2) VALUES (@code, @name, @sid, @stype, @val1, @val2)";
-                id = mysql.Execute_ReturnInsert(UpdQuery, conn, code, name, subject_id, subject_type, value1, value2);
+                id = mysql.Execute_ReturnInsert("INSERT INTO ts_rules (rls_code, rls_name, rls_subj_id, rls_subj_type, rls_value1, rls_value2) VALUES (@code, @name, @sid, @stype, @val1, @val2)", conn, code, name, subject_id, subject_type, value1, value2);
             } else
             {
                 mysql.Execute("UPDATE ts_rules SET rls_code = @code, rls_name = @name, rls_subj_id = @sid, rls_subj_type = @stype, rls_value1 = @val1, rls_value2 = @val2 WHERE rls_id = @id", conn, code, name, subject_id, subject_type, value1, value2, id);

@@ -337,8 +337,7 @@ namespace CModule.Classes.Presence
             if (!Dr["segments"].IsDBNullOrNothing())
             {
                 _Segments = new List<CTS_TimeSegment>();
-                List<CTS_TimeSegment> Ll = common.FromJson<CTS_TimeSegment[]>(Dr["segments"].ToString()).ToList();
-                AddSegments(Ll);
+                AddSegments(common.FromJson<CTS_TimeSegment[]>(Dr["segments"].ToString()).ToList());
             }
             else
             {
@@ -555,9 +554,7 @@ namespace CModule.Classes.Presence
             if (id <= 0) return;
 
             IsReloading = true;
-            DataTable DT;
-            DT = mysql.FillDT(cn, "SELECT * FROM ts_timetables where idTime = @ID" , id);
-            LoadDBData(DT.Rows[0]);
+            LoadDBData(mysql.FillDT(cn, "SELECT * FROM ts_timetables where idTime = @ID" , id).Rows[0]);
 
             IsReloading = false;
         }
