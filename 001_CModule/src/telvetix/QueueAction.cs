@@ -65,13 +65,13 @@ namespace telvetix
             if (nUser <= 0 && idDevice == 0) { return false; }
 
             string sql = "DELETE FROM ts_devices_users";
-            bool has_your_params = false;
+            bool has_where = false;
             if (nUser > 0)
             {
-                if (!has_your_params)
+                if (!has_where)
                 {
                     sql += " WHERE nUser = " + nUser;
-                    has_your_params = true;
+                    has_where = true;
                 }
                 else { sql += " And nUser = " + nUser; }
             }
@@ -79,10 +79,10 @@ namespace telvetix
             // here.
             if (idDevice != 0)
             {
-                if (!has_your_params)
+                if (!has_where)
                 {
                     sql += " WHERE idDevice = " + idDevice;
-                    has_your_params = true;
+                    has_where = true;
                 }
                 else { sql += " And idDevice = " + idDevice; }
             }
@@ -121,7 +121,7 @@ namespace telvetix
         /// </summary>
         public static void Update(MySqlConnection cn, CTS_User u, int idDevice, bool ignore_biometric = false)
         {
-            bool chekBiometricInfo = (!ignore_biometric && tsglobal.Iapp.shortcut_PersonalInfo_use);
+            bool checkBiometricInfo = (!ignore_biometric && tsglobal.Iapp.shortcut_PersonalInfo_use);
 
             string log = JsonConvert.SerializeObject(u.UserHashStrings, Formatting.None);
            
@@ -138,13 +138,13 @@ namespace telvetix
                 // placeholders built into the SQL text.
                 sql = "INSERT INTO ts_devices_users (idDevice, nUser, userHash";
                 l.AddRange(new object[] { idDevice, u.idUser, u.UserHash });
-                if (chekBiometricInfo)
+                if (checkBiometricInfo)
                 {
                     sql = sql + ", userBio";
                 }
                 sql = sql + ", userHash_log, lastUpdatePC) VALUES (@idDev, @nUser, @uHash";
 
-                if (chekBiometricInfo) 
+                if (checkBiometricInfo) 
                 {
                     sql = sql + ", @uBio";
                     l.Add(u.BioHash);

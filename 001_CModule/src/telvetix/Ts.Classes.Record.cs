@@ -553,19 +553,19 @@ namespace telvetix
         {
             // Device 0 always gives an empty name. A device missing from the dictionary is shown
             // by its number, for example 12 becomes "[12]".
-            string Dtx = devices_dictionary.ContainsKey(deviceNum) ? devices_dictionary[deviceNum] : "";
+            string deviceName = devices_dictionary.ContainsKey(deviceNum) ? devices_dictionary[deviceNum] : "";
 
             if (deviceNum == 0)
             {
-                Dtx = "";
+                deviceName = "";
             }
-            else if (Dtx == "")
+            else if (deviceName == "")
             {
-                Dtx = string.Format("[{0}]", deviceNum);
+                deviceName = string.Format("[{0}]", deviceNum);
             }
 
             // controllo dispositivo per eventi virtuali
-            if (Dtx.Length == 0 && logMode == 6)
+            if (deviceName.Length == 0 && logMode == 6)
             {
                 bool dispose_cn = false;
                 if (cn is null)
@@ -579,7 +579,7 @@ namespace telvetix
                     object obj_Device = ToolKit.mysql.Scalar("SELECT logDevice FROM ts_records_pending WHERE idLog = @idlog", cn, idLog);
                     if (!ToolKit.common.IsDBNullOrNothing(obj_Device))
                     {
-                        Dtx = obj_Device.ToString();
+                        deviceName = obj_Device.ToString();
                     }
                 }
                 finally
@@ -590,7 +590,7 @@ namespace telvetix
                 }
             }
 
-            return Dtx;
+            return deviceName;
         }
 
         /// <summary>
@@ -739,12 +739,12 @@ namespace telvetix
 
         public void ChangeRecordState(RecordStateUpdate State)
         {
-            string gpgn = "CalculationEngine";
+            string engineSection = "CalculationEngine";
             switch (State)
             {
                 case RecordStateUpdate.Invalidate:
                     this.Corrections.CalculationState = RecordCalculationState.Invalid;
-                    this.Corrections.Message = CModule.tsglobal.GPS(gpgn, "LE_logErr", this.Corrections.logTime.ToString("HH:mm"));
+                    this.Corrections.Message = CModule.tsglobal.GPS(engineSection, "LE_logErr", this.Corrections.logTime.ToString("HH:mm"));
                     break;
                 case RecordStateUpdate.Pair:
                     this.Corrections.CalculationState = RecordCalculationState.Pair;
@@ -752,21 +752,21 @@ namespace telvetix
                 case RecordStateUpdate.FlipEnter:
                     this.Corrections.Action = RecordCorrectionAction.flippedEnter;
                     this.Corrections.logAction = ts_directions.Entrance;
-                    this.Corrections.Message = CModule.tsglobal.GPS(gpgn, "LE_corrIN", this.Corrections.logTime.ToString("HH:mm"));
+                    this.Corrections.Message = CModule.tsglobal.GPS(engineSection, "LE_corrIN", this.Corrections.logTime.ToString("HH:mm"));
                     break;
                 case RecordStateUpdate.FlipExit:
                     this.Corrections.Action = RecordCorrectionAction.flippedExit;
                     this.Corrections.logAction = ts_directions.Exit;
-                    this.Corrections.Message = CModule.tsglobal.GPS(gpgn, "LE_corrOut", this.Corrections.logTime.ToString("HH:mm"));
+                    this.Corrections.Message = CModule.tsglobal.GPS(engineSection, "LE_corrOut", this.Corrections.logTime.ToString("HH:mm"));
                     break;
                 case RecordStateUpdate.WorkCodeNotAuthorized:
                     this.Corrections.CalculationState = RecordCalculationState.NotAuthorized;
                     // WorkCode must not be null here, or reading its Number throws.
-                    this.Corrections.Message = CModule.tsglobal.GPS(gpgn, "LE_WcInvalid", this.Corrections.logTime.ToString("HH:mm"), this.WorkCode.Number);
+                    this.Corrections.Message = CModule.tsglobal.GPS(engineSection, "LE_WcInvalid", this.Corrections.logTime.ToString("HH:mm"), this.WorkCode.Number);
                     break;
                 case RecordStateUpdate.SingleRecord:
                     this.Corrections.CalculationState = RecordCalculationState.Invalid;
-                    this.Corrections.Message = CModule.tsglobal.GPS(gpgn, "LE_SingleLog", this.Corrections.logTime.ToString("HH:mm"));
+                    this.Corrections.Message = CModule.tsglobal.GPS(engineSection, "LE_SingleLog", this.Corrections.logTime.ToString("HH:mm"));
                     break;
                 case RecordStateUpdate.NotForService:
                     this.Corrections.CalculationState = RecordCalculationState.NotAuthorized;
