@@ -12,11 +12,11 @@ namespace Launcher
     /// <summary>
     /// Event data of the update events: args[0] is the failure code or the exception.
     /// </summary>
-    public class MyEventArgs : EventArgs
+    public class UpdateEventArgs : EventArgs
     {
         public object[] args;
 
-        public MyEventArgs(params object[] args)
+        public UpdateEventArgs(params object[] args)
         {
             this.args = args;
         }

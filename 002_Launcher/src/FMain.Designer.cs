@@ -74,9 +74,9 @@ namespace Launcher
             this.lLog.Size = new System.Drawing.Size(290, 19);
             this.lLog.TabIndex = 7;
             this.lLog.Text = ".";
-            this.lLog.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.lLog.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.lLog.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.lLog.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.lLog.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // pbStart
             // 
@@ -86,9 +86,9 @@ namespace Launcher
             this.pbStart.Step = 1;
             this.pbStart.TabIndex = 6;
             this.pbStart.Visible = false;
-            this.pbStart.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.pbStart.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.pbStart.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.pbStart.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.pbStart.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // PictureBox1
             // 
@@ -99,9 +99,9 @@ namespace Launcher
             this.PictureBox1.SizeMode = System.Windows.Forms.PictureBoxSizeMode.AutoSize;
             this.PictureBox1.TabIndex = 5;
             this.PictureBox1.TabStop = false;
-            this.PictureBox1.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.PictureBox1.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.PictureBox1.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.PictureBox1.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.PictureBox1.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // flp_buttons
             // 
@@ -116,9 +116,9 @@ namespace Launcher
             this.flp_buttons.Name = "flp_buttons";
             this.flp_buttons.Size = new System.Drawing.Size(183, 33);
             this.flp_buttons.TabIndex = 10;
-            this.flp_buttons.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.flp_buttons.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.flp_buttons.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.flp_buttons.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.flp_buttons.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // btn_proxy
             // 
@@ -155,9 +155,9 @@ namespace Launcher
             this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.FMain_FormClosing);
             this.Load += new System.EventHandler(this.FMain_Load);
             this.Shown += new System.EventHandler(this.FMain_Shown);
-            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             ((System.ComponentModel.ISupportInitialize)(this.PictureBox1)).EndInit();
             this.flp_buttons.ResumeLayout(false);
             this.flp_buttons.PerformLayout();

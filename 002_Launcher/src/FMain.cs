@@ -92,7 +92,7 @@ namespace Launcher
         {
             #region Events
 
-            versionController.CloduHashNotMatching += Event_CloudNotMatching;
+            versionController.CloudHashNotMatching += Event_CloudNotMatching;
             versionController.UpdateStart += Event_UpdateStarted;
             versionController.UpdateSuccess += Event_UpdateSuccess;
             versionController.SoftwareUpToDate += Event_SoftwareUpToDate;
@@ -143,7 +143,7 @@ namespace Launcher
         public void Event_UpdateError(object sender, EventArgs e)
         {
             {
-                Exception err = (Exception)((MyEventArgs)(object)e).args[0];
+                Exception err = (Exception)((UpdateEventArgs)(object)e).args[0];
                 tsglobal.WriteException("LauncherUpdate", err);
                 MessageBox.Show(err.Message, "Aggiornamento fallito", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
@@ -152,7 +152,7 @@ namespace Launcher
         public void Event_UpdateFailed(object sender, EventArgs e)
         {
             {
-                var err = (MyEventArgs)(object)e;
+                var err = (UpdateEventArgs)(object)e;
                 tsglobal.WriteLog($"Aggiornmento TimeStudio fallito, fail code {err.args[0].ToInt()}");
                 lLog.Text = tsglobal.GLS(Program.LauncherLanguageSection, "Llog_UpdateFailed");
                 startApp.Visible = true;
@@ -212,12 +212,12 @@ namespace Launcher
         private CancellationTokenSource Cancellation;
         private string launchIniPath;
 
-        private void FrmMouserUp(object sender, MouseEventArgs e)
+        private void FrmMouseUp(object sender, MouseEventArgs e)
         {
             drag = false;
         }
 
-        private void FrmMouserDown(object sender, MouseEventArgs e)
+        private void FrmMouseDown(object sender, MouseEventArgs e)
         {
             drag = true;
             mousex = Cursor.Position.X - this.Left;
@@ -276,12 +276,12 @@ namespace Launcher
 
             versionController = new VersionController(ref Cancellation);
 
-            int remaning_delay = 1500 - (int)sw.ElapsedMilliseconds;
-            if (remaning_delay > 0)
+            int remaining_delay = 1500 - (int)sw.ElapsedMilliseconds;
+            if (remaining_delay > 0)
             {
                 if (Program.appInstance.Debug_Verbose)
-                    tsglobal.WriteLog($"[{Program.appInstance.PresentDateAndTime}] left daley = {remaning_delay}, waiting...");
-                await Task.Delay(remaning_delay);
+                    tsglobal.WriteLog($"[{Program.appInstance.PresentDateAndTime}] left daley = {remaining_delay}, waiting...");
+                await Task.Delay(remaining_delay);
                 if (Program.appInstance.Debug_Verbose)
                     tsglobal.WriteLog("[" + Program.appInstance.PresentDateAndTime + "] wait completed");
             }

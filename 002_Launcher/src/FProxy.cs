@@ -74,7 +74,7 @@ namespace Launcher
         /// </summary>
         /// <param name="sender">Option button</param>
         /// <param name="e">Argomenti</param>
-        private void FrmMouserUp(System.Object sender, System.Windows.Forms.MouseEventArgs e)
+        private void FrmMouseUp(System.Object sender, System.Windows.Forms.MouseEventArgs e)
         {
             this.drag = false;
         }
@@ -84,7 +84,7 @@ namespace Launcher
         /// </summary>
         /// <param name="sender">Option button</param>
         /// <param name="e">Argomenti</param>
-        private void FrmMouserDown(System.Object sender, System.Windows.Forms.MouseEventArgs e)
+        private void FrmMouseDown(System.Object sender, System.Windows.Forms.MouseEventArgs e)
         {
             this.drag = true;
             // The form has no border or title bar, so it is dragged by hand. The stored offset
@@ -101,7 +101,7 @@ namespace Launcher
         private void FrmMouseMove(System.Object sender, System.Windows.Forms.MouseEventArgs e)
         {
             // Move events also arrive without a press, so the form moves only during a drag
-            // started in FrmMouserDown.
+            // started in FrmMouseDown.
             if (this.drag)
             {
                 this.Top = System.Windows.Forms.Cursor.Position.Y - this.mousey;
@@ -490,9 +490,9 @@ namespace Launcher
             this.pa_tutto.Name = "pa_tutto";
             this.pa_tutto.Size = new System.Drawing.Size(391, 458);
             this.pa_tutto.TabIndex = 1;
-            this.pa_tutto.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.pa_tutto.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.pa_tutto.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.pa_tutto.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.pa_tutto.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // quit
             // 
@@ -555,9 +555,9 @@ namespace Launcher
             this.Pa_Settings.Name = "Pa_Settings";
             this.Pa_Settings.Size = new System.Drawing.Size(391, 291);
             this.Pa_Settings.TabIndex = 4;
-            this.Pa_Settings.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.Pa_Settings.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.Pa_Settings.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.Pa_Settings.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.Pa_Settings.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // la_title_settings
             // 
@@ -631,9 +631,9 @@ namespace Launcher
             this.pa_cred_manual.Name = "pa_cred_manual";
             this.pa_cred_manual.Size = new System.Drawing.Size(381, 78);
             this.pa_cred_manual.TabIndex = 8;
-            this.pa_cred_manual.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.pa_cred_manual.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.pa_cred_manual.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.pa_cred_manual.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.pa_cred_manual.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // tb_proxy_psw
             // 
@@ -714,9 +714,9 @@ namespace Launcher
             this.la_title_cred.Size = new System.Drawing.Size(146, 21);
             this.la_title_cred.TabIndex = 4;
             this.la_title_cred.Text = "Credenziali Proxy";
-            this.la_title_cred.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.la_title_cred.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.la_title_cred.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.la_title_cred.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.la_title_cred.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // la_title
             // 
@@ -727,9 +727,9 @@ namespace Launcher
             this.la_title.Size = new System.Drawing.Size(54, 21);
             this.la_title.TabIndex = 3;
             this.la_title.Text = "Proxy";
-            this.la_title.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.la_title.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.la_title.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.la_title.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.la_title.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             // 
             // rb_proxy_on
             // 
@@ -780,9 +780,9 @@ namespace Launcher
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
             this.Text = "Proxy Settings";
             this.Load += new System.EventHandler(this.FProxy_Load);
-            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouserDown);
+            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.FrmMouseDown);
             this.MouseMove += new System.Windows.Forms.MouseEventHandler(this.FrmMouseMove);
-            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouserUp);
+            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.FrmMouseUp);
             this.pa_tutto.ResumeLayout(false);
             this.pa_tutto.PerformLayout();
             this.Pa_Settings.ResumeLayout(false);

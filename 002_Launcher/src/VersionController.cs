@@ -21,7 +21,7 @@ namespace Launcher
     /// </summary>
     public class VersionController
     {
-        public event EventHandler CloduHashNotMatching;
+        public event EventHandler CloudHashNotMatching;
         public event EventHandler UpdateStart;
         public event EventHandler UpdateSuccess;
         public event EventHandler SoftwareUpToDate;
@@ -84,7 +84,7 @@ namespace Launcher
 
         private void Raise(EventHandler handler, params object[] args)
         {
-            handler?.Invoke(this, new MyEventArgs(args));
+            handler?.Invoke(this, new UpdateEventArgs(args));
         }
 
         /// <summary>
@@ -129,7 +129,7 @@ namespace Launcher
 
         /// <summary>
         /// Compares the installation with the server's hash list: raises SoftwareUpToDate or
-        /// CloduHashNotMatching (or UpdateFailure when the list cannot be had).
+        /// CloudHashNotMatching (or UpdateFailure when the list cannot be had).
         /// </summary>
         public void CheckOnlineHashSecure()
         {
@@ -149,7 +149,7 @@ namespace Launcher
             if (outdated.Count == 0)
                 Raise(SoftwareUpToDate);
             else
-                Raise(CloduHashNotMatching);
+                Raise(CloudHashNotMatching);
         }
 
         /// <summary>
