@@ -106,7 +106,7 @@ namespace telvetix
                 string dex = "";
 
                 if (string.IsNullOrWhiteSpace(this.Card)) { dex = "00000000"; }
-                else { dex = Convert.ToUInt64(this.Card.ToString()).ToString("X"); }
+                else { dex = Convert.ToUInt64(this.Card).ToString("X"); }
 
                 // Pad to an even number of hex digits so the string splits cleanly into whole
                 // bytes.
@@ -419,7 +419,7 @@ namespace telvetix
                 if (this.idUser == 0) { return null; }
                 // The order of these values fixes the hash; reordering or adding a field changes
                 // every UserHash and makes all devices look out of date.
-                return new List<string> { this.Username, this.GetCard().ToString(), this.Pwd, this.isAdmin.ToInt().ToString(), this.tzGroup.ToString() };
+                return new List<string> { this.Username, this.GetCard(), this.Pwd, this.isAdmin.ToInt().ToString(), this.tzGroup.ToString() };
             }
         }
         /// <summary>

@@ -74,11 +74,11 @@ namespace telvetix.report
 
         public void SaveToIni(string iniPath, string section)
         {
-            // The boxing cast lets the generic ToInt extension turn the enum into its number.
+            // ToInt turns the enum into its number.
             // Horizontal is stored as 0.
-            CModule.IniCommands.Write(section, "Orientation", ((object)this.orientation).ToInt().ToString(), iniPath);
-            CModule.IniCommands.Write(section, "Color", ((object)this.isColored).ToInt().ToString(), iniPath);
-            CModule.IniCommands.Write(section, "PageSize", ((object)this.pageSize).ToInt().ToString(), iniPath);
+            CModule.IniCommands.Write(section, "Orientation", this.orientation.ToInt().ToString(), iniPath);
+            CModule.IniCommands.Write(section, "Color", this.isColored.ToInt().ToString(), iniPath);
+            CModule.IniCommands.Write(section, "PageSize", this.pageSize.ToInt().ToString(), iniPath);
 
             CModule.IniCommands.Write(section, "PageHeight", this.pageHeight.ToString(), iniPath);
             CModule.IniCommands.Write(section, "PageWidth", this.pageWidth.ToString(), iniPath);
