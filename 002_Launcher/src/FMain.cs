@@ -143,7 +143,7 @@ namespace Launcher
         public void Event_UpdateError(object sender, EventArgs e)
         {
             {
-                Exception err = (Exception)((UpdateEventArgs)(object)e).args[0];
+                Exception err = (Exception)((UpdateEventArgs)e).args[0];
                 tsglobal.WriteException("LauncherUpdate", err);
                 MessageBox.Show(err.Message, "Aggiornamento fallito", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
@@ -152,7 +152,7 @@ namespace Launcher
         public void Event_UpdateFailed(object sender, EventArgs e)
         {
             {
-                var err = (UpdateEventArgs)(object)e;
+                var err = (UpdateEventArgs)e;
                 tsglobal.WriteLog($"Aggiornmento TimeStudio fallito, fail code {err.args[0].ToInt()}");
                 lLog.Text = tsglobal.GLS(Program.LauncherLanguageSection, "Llog_UpdateFailed");
                 startApp.Visible = true;
@@ -313,7 +313,7 @@ namespace Launcher
         {
             string dirIniPath = Path.GetDirectoryName(IniCommands.iniPath);
 
-            while (Process.GetProcessesByName("TimeStudio_main") is Process[] && Process.GetProcessesByName("TimeStudio_main").Length > 0)
+            while (Process.GetProcessesByName("TimeStudio_main").Length > 0)
             {
                 if (Directory.Exists(dirIniPath))
                     IniCommands.Write("launcher", "shutdown", "1", IniCommands.iniPath);
@@ -593,8 +593,8 @@ namespace Launcher
         {
             try
             {
-                double bytesIn = double.Parse(e.BytesReceived.ToString());
-                double totalBytes = double.Parse(e.TotalBytesToReceive.ToString());
+                double bytesIn = e.BytesReceived;
+                double totalBytes = e.TotalBytesToReceive;
                 int perc_c = Convert.ToInt32((bytesIn / totalBytes) * 100);
                 if (perc_c >= 0)
                 {
