@@ -163,7 +163,7 @@ namespace CModule.Tests
         {
             var card = new QR_Card();
             card.mailTo.Add(new mail_address("visitor@example.com"));
-            Assert.False(card.add_device("", 13));
+            Assert.False(card.add_device("", (int)devType.R4));
             Assert.Null(card.create_qr());
             Assert.False(card.create_pdf());
             Assert.Equal("", card.qr_pdf_location);
@@ -189,7 +189,7 @@ namespace CModule.Tests
             var card = new QR_Card(start, start.AddHours(-3), 1);
             Assert.Equal(0, card.validation_length);
             Assert.Equal(start.AddMinutes(-1), card.date_validation_end);
-            card.add_device("SN", 14);
+            card.add_device("SN", (int)devType.R5);
             Assert.Equal("0", QrFields(card.create_qr())[4]);
 
             card.validation_length = 5000;

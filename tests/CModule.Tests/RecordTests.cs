@@ -64,7 +64,7 @@ namespace CModule.Tests
                 Assert.Equal("[2]", r.WriteDeviceName(new Dictionary<int, string>()));
                 Assert.Equal("Gate", r.WriteDeviceName(new Dictionary<int, string> { [2] = "Gate" }));
 
-                var cloud = new TS_Record { idUser = 5, logTime = Eight, logMode = 6 };
+                var cloud = new TS_Record { idUser = 5, logTime = Eight, logMode = (int)TS_RecordMode.Cloud };
                 cloud.SQLInsert();
                 mysql.Execute("INSERT INTO ts_records_pending (idLog, logDevice) VALUES (@idLog, @device)", cloud.idLog, "phone");
                 Assert.Equal("phone", cloud.WriteDeviceName(new Dictionary<int, string>()));

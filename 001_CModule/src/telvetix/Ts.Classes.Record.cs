@@ -565,7 +565,7 @@ namespace telvetix
             }
 
             // controllo dispositivo per eventi virtuali
-            if (deviceName.Length == 0 && logMode == 6)
+            if (deviceName.Length == 0 && logMode == (int)TS_RecordMode.Cloud)
             {
                 bool dispose_cn = false;
                 if (cn is null)
