@@ -160,8 +160,7 @@ namespace CModule.Tests
                 Seed();
                 foreach (var r in new[] { (10, 0, ts_directions.Entrance), (10, 60, ts_directions.OpenDoor), (10, 240, ts_directions.Exit), (13, 30, ts_directions.Entrance), (10, 60 * 24, ts_directions.Entrance) })
                     new TS_Record { idUser = r.Item1, logTime = Eight.AddMinutes(r.Item2), logAction = r.Item3 }.SQLInsert();
-                var invalid = new TS_Record { idUser = 10, logTime = Eight.AddHours(9), logAction = ts_directions.Exit, Valid = false };
-                invalid.SQLInsert();
+                new TS_Record { idUser = 10, logTime = Eight.AddHours(9), logAction = ts_directions.Exit, Valid = false }.SQLInsert();
                 var noon = new TS_Record();
                 noon.GetRecord(3);
                 new TS_Record_extra { IdLog = 3, LogNote = "lunch" }.SQLInsert();

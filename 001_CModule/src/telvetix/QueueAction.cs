@@ -34,12 +34,10 @@ namespace telvetix
         /// </summary>
         public static Dictionary<int, CTS_User> GetCTSUserListForQueue(MySqlConnection cn, bool GetBio = true)
         {
-            string sqlTemplate;
             DataTable dt;
             var l = new Dictionary<int, CTS_User>();
 
-            sqlTemplate = "SELECT id, idUser as num, name_first, name_last, username, idDept, Card, Pwd, isAdmin, tzGroup FROM ts_users WHERE Enabled = 1";
-            dt = ToolKit.mysql.FillDT(cn, sqlTemplate);
+            dt = ToolKit.mysql.FillDT(cn, "SELECT id, idUser as num, name_first, name_last, username, idDept, Card, Pwd, isAdmin, tzGroup FROM ts_users WHERE Enabled = 1");
 
             foreach (DataRow dr in dt.Rows)
             {
@@ -52,7 +50,6 @@ namespace telvetix
 
             dt.Dispose();
             dt = null;
-            sqlTemplate = null;
 
             return l;
         }
