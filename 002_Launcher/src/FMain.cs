@@ -48,7 +48,7 @@ namespace Launcher
 
         private void FMain_Load(object sender, EventArgs e)
         {
-            _ = CModule.tsglobal.Iapp = Program.appInstance;
+            CModule.tsglobal.Iapp = Program.appInstance;
 
             Program.appInstance.InitLauncher();
 
@@ -409,8 +409,7 @@ namespace Launcher
             {
                 string tempFilePath = Path.GetTempPath() + "TsLauncherUninstallEC.txt";
                 File.Create(tempFilePath).Close();
-                var uninsResult = Uninstaller.Uninstall();
-                System.IO.File.WriteAllText(tempFilePath, uninsResult.ToInt().ToString());
+                System.IO.File.WriteAllText(tempFilePath, Uninstaller.Uninstall().ToInt().ToString());
                 Environment.Exit(ExitCodes.allGood.ToInt());
             }
             catch (Exception err)
@@ -457,8 +456,7 @@ namespace Launcher
             var json = usersInWindows.ToJson();
 
             FileStream fs = File.Open(jsonPath, FileMode.OpenOrCreate);
-            UTF8Encoding temp = new UTF8Encoding(true);
-            Byte[] info = temp.GetBytes(json);
+            Byte[] info = new UTF8Encoding(true).GetBytes(json);
 
             fs.Write(info, 0, info.Length);
             fs.Close();
