@@ -34,7 +34,7 @@ namespace CModule.Tests
             }
         }
 
-        /// <param name="schema">false: an empty database; "base": db/schema.sql only; otherwise upgraded.</param>
+        /// <param name="schema">null: an empty database; "base": db/schema.sql only; otherwise upgraded.</param>
         public TestDatabase(string schema = "upgraded")
         {
             mysql.ConnectionString = Server;
