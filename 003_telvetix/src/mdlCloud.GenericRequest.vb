@@ -33,7 +33,7 @@ Partial Public Module mdlCloud
         ''' </summary>
         Public Function send(URL_ As String, Optional proxy_ As Net.WebProxy = Nothing, Optional encoding_ As System.Text.Encoding = Nothing) As String
             req = New SecureReq(URL_, proxy_, Nothing, encoding_)
-            With DirectCast(req, WebCommBase)
+            With req
                 .Crypt_key = "YOUR_CRYPT_KEY_HERE"
                 .Crypt_iv = Nothing
                 .EncryptionType = "1"

@@ -217,7 +217,7 @@ Partial Public Module mdlCloud
             Me.pro_lastname = User.Cognome
             Me.pro_email = User.email
             If Not newState = EWebProfileState.undefined Then
-                Me.pro_state = CInt(newState)
+                Me.pro_state = newState
             Else
                 Me.pro_state = If(User.enabled, EWebProfileState.active, EWebProfileState.disabled)
             End If

@@ -282,8 +282,8 @@ Public Class TS_Database
             ' Credentials reach mysqldump through the defaults file rather than the command line.
             ' The file must be deleted after the process ends.
             Dim dumpArgs As String = String.Format("--defaults-file=""{0}"" --no-create-db {1}", cfgTemp, Name)
-            Dim dParams As New ProcessStartInfo(String.Format("{0}", DumpExe))
-            dParams.Arguments = dumpArgs.ToString
+            Dim dParams As New ProcessStartInfo(DumpExe)
+            dParams.Arguments = dumpArgs
             dParams.WindowStyle = ProcessWindowStyle.Hidden
             dParams.CreateNoWindow = True
             dParams.RedirectStandardOutput = True

@@ -372,8 +372,8 @@ Public Module mdlData
 
                 ' dayStart.Date drops any time of day before storing.
                 idEx = ToolKit.mysql.Execute_ReturnInsert(Conn, Sql,
-                                                          {CDate(dayStart.Date), CInt(subject.id), CInt(subject.type),
-                                                           exWhy, exCode, CInt(exLen_days), CInt(exLen_time)})
+                                                          {dayStart.Date, subject.id, CInt(subject.type),
+                                                           exWhy, exCode, exLen_days, exLen_time})
 
                 ' The cloud link row is written only when the insert produced a key and a cloud
                 ' code is set; updates never touch that table.
@@ -391,7 +391,7 @@ Public Module mdlData
                         "UPDATE ts_schedules_ex SET dayStart = @dayStart, idDeptUser = @idDU, typeDeptUser = @typeDU, exWhy = @exWhy, exCode = @exCode, exLen_Days = @lDays, exLen_Time = @lTime WHERE idEx = @idEx"
 
                 Return ToolKit.mysql.Execute(Conn, Sql,
-                                             {CDate(dayStart.Date), subject.id, subject.type, exWhy, exCode, exLen_days,
+                                             {dayStart.Date, subject.id, subject.type, exWhy, exCode, exLen_days,
                                               exLen_time, idEx})
 
             End If

@@ -231,7 +231,7 @@ Public Module mdlDeviceConnections
                 Dim key As String = New ShadowKey(rec.idUser, rec.logTime).ToString
                 ' When rows share a key, only the first one read is kept.
                 If Not shadow_records.ContainsKey(key) Then
-                    shadow_records.Add(key.ToString, rec)
+                    shadow_records.Add(key, rec)
                 End If
 
             Next

@@ -1019,9 +1019,9 @@ Public Module mdlUpdates
                 ' at least 56 characters long or Substring throws.
                 Dim i = If(d = 0, 6, d - 1) * 8
                 Dim ServiceStart = New TimeSpan(0, OldServiceTime.Substring(i, 4), 0)
-                Dim ServiceDuration = New TimeSpan(0, OldServiceTime.ToString.Substring(i + 4, 4), 0)
+                Dim ServiceDuration = New TimeSpan(0, OldServiceTime.Substring(i + 4, 4), 0)
                 Dim BreakStart = New TimeSpan(0, OldPauseTime.Substring(i, 4), 0)
-                Dim BreakDuration = New TimeSpan(0, OldPauseTime.ToString.Substring(i + 4, 4), 0)
+                Dim BreakDuration = New TimeSpan(0, OldPauseTime.Substring(i + 4, 4), 0)
                 TTS.Days(d).ServiceChunk.StartTime = ServiceStart
                 TTS.Days(d).ServiceChunk.Duration = ServiceDuration
                 TTS.Days(d).BreakChunk.Duration = BreakDuration
