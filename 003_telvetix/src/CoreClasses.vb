@@ -333,20 +333,20 @@ Public Class TS_Application
 
 
         profile_names = New Dictionary(Of Integer, String)
-        profile_names.Add(6, GLS(Me.languageSection, "level6_name"))
-        profile_names.Add(4, GLS(Me.languageSection, "level4_name"))
-        profile_names.Add(3, GLS(Me.languageSection, "level3_name"))
-        profile_names.Add(2, GLS(Me.languageSection, "level2_name"))
+        profile_names.Add(profile_level.SuperAdmin, GLS(Me.languageSection, "level6_name"))
+        profile_names.Add(profile_level.Supervisor, GLS(Me.languageSection, "level4_name"))
+        profile_names.Add(profile_level.Admin, GLS(Me.languageSection, "level3_name"))
+        profile_names.Add(profile_level.User, GLS(Me.languageSection, "level2_name"))
 
         APP.Lang = sysLang
 
     End Sub
 
 #Region "Write Day/Month"
-    Default Public ReadOnly Property WriteDay(idDay As DayOfWeek, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = -1) As String
+    Default Public ReadOnly Property WriteDay(idDay As DayOfWeek, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = CModule.AppMultilanguage.MultilanguageLangs.undefined) As String
         Get
-            ' -1 means the current Lang; key -2 is reached only when passed explicitly.
-            If LangToUse = -1 Then LangToUse = Me.Lang
+            ' undefined (-1) means the current Lang; key -2 is reached only when passed explicitly.
+            If LangToUse = CModule.AppMultilanguage.MultilanguageLangs.undefined Then LangToUse = Me.Lang
             Dim culture = Me.Cultures(LangToUse)
             Return culture.DateTimeFormat.GetDayName(idDay).FirstCharToUpper
         End Get
@@ -358,17 +358,17 @@ Public Class TS_Application
     Private Function CTS_Application_WriteDay(day As DayOfWeek) As String Implements CModule.CTS_Application.WriteDay
         Return WriteDay(day)
     End Function
-    Public ReadOnly Property WriteDayShort(idDay As DayOfWeek, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = -1) As String
+    Public ReadOnly Property WriteDayShort(idDay As DayOfWeek, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = CModule.AppMultilanguage.MultilanguageLangs.undefined) As String
         Get
-            If LangToUse = -1 Then LangToUse = Me.Lang
+            If LangToUse = CModule.AppMultilanguage.MultilanguageLangs.undefined Then LangToUse = Me.Lang
             Dim culture = Me.Cultures(LangToUse)
             Return culture.DateTimeFormat.GetAbbreviatedDayName(idDay).FirstCharToUpper
         End Get
     End Property
 
-    Public ReadOnly Property WriteMonth(Month As Integer, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = -1) As String
+    Public ReadOnly Property WriteMonth(Month As Integer, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = CModule.AppMultilanguage.MultilanguageLangs.undefined) As String
         Get
-            If LangToUse = -1 Then LangToUse = Me.Lang
+            If LangToUse = CModule.AppMultilanguage.MultilanguageLangs.undefined Then LangToUse = Me.Lang
             Dim culture = Me.Cultures(LangToUse)
             ' GetMonthName accepts 1 to 13 and throws ArgumentOutOfRangeException outside that
             ' range.
@@ -376,9 +376,9 @@ Public Class TS_Application
         End Get
     End Property
 
-    Public ReadOnly Property WriteMonthShort(Month As Integer, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = -1) As String
+    Public ReadOnly Property WriteMonthShort(Month As Integer, Optional LangToUse As CModule.AppMultilanguage.MultilanguageLangs = CModule.AppMultilanguage.MultilanguageLangs.undefined) As String
         Get
-            If LangToUse = -1 Then LangToUse = Me.Lang
+            If LangToUse = CModule.AppMultilanguage.MultilanguageLangs.undefined Then LangToUse = Me.Lang
             Dim culture = Me.Cultures(LangToUse)
             Return culture.DateTimeFormat.GetAbbreviatedMonthName(Month)
         End Get

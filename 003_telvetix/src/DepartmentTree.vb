@@ -675,12 +675,12 @@ SetVisible:
         For Each Dept In TopNodes
             Dept.RecurseDown(Sub(x As TS_Department)
                                  'Department Rules
-                                 x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, 0, SqlConn)
+                                 x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, UserDeptType.Department, SqlConn)
                                  'Users Rules
                                  For Each u As TS_User In x.Users
-                                     ' The third argument is 0 for department rules keyed by
-                                     ' IdDept and 1 for user rules keyed by idUser_db.
-                                     u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, 1, SqlConn)
+                                     ' The third argument is Department for department rules keyed
+                                     ' by IdDept and UserAccount for user rules keyed by idUser_db.
+                                     u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, UserDeptType.UserAccount, SqlConn)
                                  Next
                              End Sub)
         Next
@@ -699,20 +699,20 @@ SetVisible:
             uDept = Find(Function(TNode As TS_Department) TNode.Users.Any(Function(x) x Is u))
             If u Is Nothing Then Throw New Exception("User does not exist in tree")
             'rules for user
-            u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, 1, SqlConn)
+            u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, UserDeptType.UserAccount, SqlConn)
         Else
             uDept = Find(Function(TNode As TS_Department) TNode Is Subject)
             ' The departments below the selection and their users get their rules as well:
             ' GetRules reads them for every user of the selection.
             If uDept IsNot Nothing Then uDept.RecurseDown(Sub(x As TS_Department)
-                                                              x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, 0, SqlConn)
-                                                              For Each u As TS_User In x.Users : u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, 1, SqlConn) : Next
+                                                              x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, UserDeptType.Department, SqlConn)
+                                                              For Each u As TS_User In x.Users : u.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, u.idUser_db, UserDeptType.UserAccount, SqlConn) : Next
                                                           End Sub)
         End If
         If uDept Is Nothing Then Throw New Exception("Department does not exist in tree")
         uDept.RecurseUp(Sub(x As TS_Department)
                             'rules for dept
-                            x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, 0, SqlConn)
+                            x.RoundRules = New TS_Rule(TS_Rules_Codes.Rounding, x.IdDept, UserDeptType.Department, SqlConn)
                         End Sub)
 
     End Sub

@@ -54,7 +54,7 @@ Partial Public Module mdlCloud
                     .logCode = rec_wrk_id,
                     .idUser = rec_pro_usernumber,
                     .logAction = rec_direction,
-                    .logMode = 6
+                    .logMode = TS_RecordMode.Cloud
                 }
 
                 If Not LogMe.DoesDuplicateRecordExist(cn, LogMe.idLog, False) Then

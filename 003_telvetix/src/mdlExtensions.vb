@@ -306,7 +306,7 @@ Public Module mdlExtensions
     End Sub
     Public Sub DoubleBuffering(ByRef Control As Control, ByVal enable As Boolean)
         If TypeOf Control Is TabControl Or TypeOf Control Is TabPage Then
-            SendMessage(Control.Handle, 4396, CInt(CType(4, IntPtr)), CStr(CInt(CType(4, IntPtr))))
+            SendMessage(Control.Handle, TVM_SETEXTENDEDSTYLE, TVS_EX_DOUBLEBUFFER, CStr(TVS_EX_DOUBLEBUFFER))
         End If
         ' SetStyle is protected on Control, so it is reached through reflection.
         Dim method__1 = GetType(Control).GetMethod("SetStyle", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -329,7 +329,7 @@ Public Module mdlExtensions
     Public Function GetControlScrollPos(Cont As Control) As Point
         ' Bar 0 is horizontal and bar 1 is vertical, so X holds the horizontal position and Y the
         ' vertical one.
-        Return New Point(GetScrollPos(Cont.Handle, 0), GetScrollPos(Cont.Handle, 1))
+        Return New Point(GetScrollPos(Cont.Handle, SB_HORZ), GetScrollPos(Cont.Handle, SB_VERT))
     End Function
     Public Function GetControlScrollPos(Cont As ListView) As Integer
         Dim SBInfo As New SCROLLINFO

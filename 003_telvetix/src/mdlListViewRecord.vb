@@ -144,8 +144,8 @@ Public Module mdlListViewRecord
                     ' requested period.
                     If rh.RecordState = RecordSource.ShiftRecord Or rh.RecordState = RecordSource.WorkCodeRecord Or (rh.Day < PeriodStart Or rh.Day > PeriodEnd) Then Continue For
                     If Not rh.IsModified AndAlso Options.ShowOnlyEdited Then Continue For
-                    ' With ShowOnlyManual only logMode 9 passes.
-                    If rh.logMode <> 9 AndAlso Options.ShowOnlyManual Then Continue For
+                    ' With ShowOnlyManual only Manual records pass.
+                    If rh.logMode <> TS_RecordMode.Manual AndAlso Options.ShowOnlyManual Then Continue For
 
                     '* Aggiunge un nuovo Item...
                     Dim lv1 As New ListView_Record
@@ -184,7 +184,7 @@ Public Module mdlListViewRecord
                     WDay.Tag = ActualDay.DayOfWeek
                     WDay.ForeColor = last_color
                     WDay.BackColor = lv1.BackColor
-                    WDay.Text = APP.WriteDayShort(ActualDay.DayOfWeek, CType(-1, AppMultilanguage.MultilanguageLangs))
+                    WDay.Text = APP.WriteDayShort(ActualDay.DayOfWeek, AppMultilanguage.MultilanguageLangs.undefined)
                     lv1.SubItems.Add(WDay)
                     lv1.SubItems.Add(Format(ActualDay, "dd/MM/yyyy"))
                     lv1.SubItems.Add(Format(ActualDay, "HH:mm:ss"))
