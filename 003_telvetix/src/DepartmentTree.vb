@@ -742,20 +742,20 @@ SetVisible:
             uDept = Find(Function(TNode As TS_Department) TNode.IdDept = Subject.id)
         End If
         If uDept Is Nothing Then Throw New Exception("Department does not exist in tree")
-        Dim OutDept As TS_Rule = Nothing
+        Dim FoundRule As TS_Rule = Nothing
         ' Walks up from the department looking for one whose rule exists. Nothing is returned if
         ' no department on the chain has one.
         uDept.RecurseUp(Function(x As TS_Department) As Boolean
                             'rules for dept
                             If x.RoundRules.exist Then
-                                OutDept = x.RoundRules
+                                FoundRule = x.RoundRules
                                 Return True
                             Else
                                 Return False
                             End If
                         End Function)
 
-        Return OutDept
+        Return FoundRule
 
 
     End Function

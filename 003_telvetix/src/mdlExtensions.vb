@@ -169,8 +169,8 @@ Public Module mdlExtensions
         ElseIf LastNodeCollection Is Tn Then
             Return True
         Else
-            For Each treena As TreeNode In LastNodeCollection.Nodes
-                If Rec_CheckNode(Tn, treena) Then Return True
+            For Each childNode As TreeNode In LastNodeCollection.Nodes
+                If Rec_CheckNode(Tn, childNode) Then Return True
             Next
             Return False
         End If
@@ -184,8 +184,8 @@ Public Module mdlExtensions
         ElseIf Func.Invoke(Tn) Then
             Return Tn
         Else
-            For Each treena As TreeNode In Tn.Nodes()
-                Dim result As TreeNode = Rec_SerachNodeByValue(treena, Func)
+            For Each childNode As TreeNode In Tn.Nodes()
+                Dim result As TreeNode = Rec_SerachNodeByValue(childNode, Func)
                 If Not IsNothing(result) Then
                     Return result
                 End If
@@ -198,8 +198,8 @@ Public Module mdlExtensions
     ''' </summary>
     Public Function ContainsNode(ByVal Tv As TreeView, ByVal Tn As TreeNode) As Boolean
         If Tv.Nodes.Count > 0 Then
-            For Each treena As TreeNode In Tv.Nodes
-                If Rec_CheckNode(Tn, treena) Then Return True
+            For Each childNode As TreeNode In Tv.Nodes
+                If Rec_CheckNode(Tn, childNode) Then Return True
             Next
             Return False
         Else
@@ -208,8 +208,8 @@ Public Module mdlExtensions
     End Function
     Public Function SerachNodeByValue(ByVal Tv As TreeView, ByVal Func As Func(Of TreeNode, Boolean)) As TreeNode
         If Tv.Nodes.Count > 0 Then
-            For Each treena As TreeNode In Tv.Nodes
-                Dim result As TreeNode = Rec_SerachNodeByValue(treena, Func)
+            For Each childNode As TreeNode In Tv.Nodes
+                Dim result As TreeNode = Rec_SerachNodeByValue(childNode, Func)
                 If Not IsNothing(result) Then
                     Return result
                 End If
@@ -309,15 +309,15 @@ Public Module mdlExtensions
             SendMessage(Control.Handle, TVM_SETEXTENDEDSTYLE, TVS_EX_DOUBLEBUFFER, CStr(TVS_EX_DOUBLEBUFFER))
         End If
         ' SetStyle is protected on Control, so it is reached through reflection.
-        Dim method__1 = GetType(Control).GetMethod("SetStyle", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim setStyleMethod = GetType(Control).GetMethod("SetStyle", BindingFlags.Instance Or BindingFlags.NonPublic)
         ' TableLayoutPanel also gets UserPaint, and TreeView gets AllPaintingInWmPaint; other
         ' controls get only OptimizedDoubleBuffer.
         If TypeOf Control Is TableLayoutPanel Then
-            method__1.Invoke(Control, New Object() {ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, enable})
+            setStyleMethod.Invoke(Control, New Object() {ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, enable})
         ElseIf TypeOf Control Is TreeView Then
-            method__1.Invoke(Control, New Object() {ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, enable})
+            setStyleMethod.Invoke(Control, New Object() {ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, enable})
         Else
-            method__1.Invoke(Control, New Object() {ControlStyles.OptimizedDoubleBuffer, enable})
+            setStyleMethod.Invoke(Control, New Object() {ControlStyles.OptimizedDoubleBuffer, enable})
         End If
     End Sub
     <Extension()>

@@ -87,9 +87,9 @@ Public Module mdlTools
         If GACList.Count < 1 Then
             RetriveGAC()
         End If
-        Dim Constant As String = Environment.ExpandEnvironmentVariables(Key)
-        If Directory.Exists(Constant) Then
-            For Each folder As String In Directory.GetDirectories(Constant)
+        Dim AssemblyFolder As String = Environment.ExpandEnvironmentVariables(Key)
+        If Directory.Exists(AssemblyFolder) Then
+            For Each folder As String In Directory.GetDirectories(AssemblyFolder)
                 Try
                     ' The version is the last path segment up to its first underscore, in the
                     ' folder layout name\version__token.
@@ -110,9 +110,9 @@ Public Module mdlTools
         If GACList.Count < 1 Then
             RetriveGAC()
         End If
-        Dim Constant As String = Environment.ExpandEnvironmentVariables(Key)
-        If Directory.Exists(Constant) Then
-            For Each folder As String In Directory.GetDirectories(Constant)
+        Dim AssemblyFolder As String = Environment.ExpandEnvironmentVariables(Key)
+        If Directory.Exists(AssemblyFolder) Then
+            For Each folder As String In Directory.GetDirectories(AssemblyFolder)
                 Try
                     If Not String.IsNullOrEmpty(Culture) Then
                         ' The culture is the segment after the first underscore. A name without
