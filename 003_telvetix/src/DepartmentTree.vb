@@ -135,8 +135,7 @@ Public Class DepartmentTree
     ''' Users are loaded by default.
     ''' </summary>
     Public Overloads Sub FillTree(ByVal ISel As IUserDept, ByVal Direction As FillDirection)
-        Dim FillOptions As New DTreeUserOptions(True)
-        FillTree(ISel, Direction, FillOptions)
+        FillTree(ISel, Direction, New DTreeUserOptions(True))
     End Sub
 
     Public Overloads Sub FillTree(ByVal ISel As IUserDept, ByVal Direction As FillDirection, UserOptions As DTreeUserOptions)
@@ -217,9 +216,7 @@ SetVisible:
                 Dim Dept As New TS_Department(UtenteDeptDr("idDept").ToString, UtenteDeptDr("DeptName").ToString, UtenteDeptDr("idUpDept").ToString)
                 ' The user's department is visible only when it is exactly
                 ' HighestVisibileDepartment.
-                Dim IsVis As Boolean = HighestVisibileDepartment = Dept.IdDept
-
-                Dept.IsVisibile = IsVis
+                Dept.IsVisibile = (HighestVisibileDepartment = Dept.IdDept)
                 Dept.Users.Add(Utente)
                 FillTreeDepartments(DepartmentTable, Dept, Direction, New DTreeUserOptions(False))
             End If
@@ -240,9 +237,7 @@ SetVisible:
         ' Precondition: the user's idDept has a row in Ts_Depts.
         Dim UtenteDept As New TS_Department(UtenteDeptDr("IdDept").ToString, UtenteDeptDr("DeptName").ToString, UtenteDeptDr("IdUpDept").ToString)
         UtenteDept.Users.Add(SingleUser)
-        Dim TreeOptions As New DTreeUserOptions(False)
-
-        FillTreeDepartments(DepartmentTable, UtenteDept, FillDirection.Upwards, TreeOptions)
+        FillTreeDepartments(DepartmentTable, UtenteDept, FillDirection.Upwards, New DTreeUserOptions(False))
     End Sub
     Private Sub Helper_FillTree(ByVal OriginDepartment As TS_Department, Direction As FillDirection, UserOptions As DTreeUserOptions)
         Dim DepartmentTable As DataTable = AsyncFunc(SqlTask, Function() As DataTable
@@ -724,12 +719,11 @@ SetVisible:
             'Find the tree Department Parent
             Dim User As TS_User = Nothing
             uDept = Find(Function(TNode As TS_Department)
-                             Dim b As Boolean = TNode.Users.Any(Function(x)
+                             Return TNode.Users.Any(Function(x)
                                                                     Dim b1 As Boolean = x.idUser_db = Subject.id
                                                                     If b1 Then User = x
                                                                     Return b1
                                                                 End Function)
-                             Return b
                          End Function)
 
             If User Is Nothing Then Throw New Exception("User does not exist in tree")

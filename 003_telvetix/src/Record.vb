@@ -320,23 +320,19 @@ Public Class TS_WorkCode_Parameter
         End Function
 
         Public Sub Add(ByVal Val As Object, ByVal Typ As System.Type, ByVal ContTitle As String)
-            Dim p As New TS_WorkCode_Parameter(_Parent, Val, Typ, ContTitle)
-            Add(p)
+            Add(New TS_WorkCode_Parameter(_Parent, Val, Typ, ContTitle))
         End Sub
 
         Public Sub Add(ByVal Val As Object, ByVal Typ As System.Type, ByVal ContTitle As String, ByVal ControlSize As System.Drawing.Size)
-            Dim p As New TS_WorkCode_Parameter(_Parent, Val, Typ, ContTitle, ControlSize)
-            Add(p)
+            Add(New TS_WorkCode_Parameter(_Parent, Val, Typ, ContTitle, ControlSize))
         End Sub
 
         Public Sub Add(ByVal List As ComponentModel.BindingList(Of mdlComune.ComboElement), ByVal Val As Object, ByVal ContTitle As String)
-            Dim p As New TS_WorkCode_Parameter(_Parent, List, Val, ContTitle)
-            Add(p)
+            Add(New TS_WorkCode_Parameter(_Parent, List, Val, ContTitle))
         End Sub
 
         Public Sub Add(ByVal Val As Object, ByVal ContTitle As String, Optional ByVal inc As Double = 15, Optional ByVal NumericMode As ToolKit.Controls.TimeUpDownMode = ToolKit.Controls.TimeUpDownMode.TotalMinutes)
-            Dim p As New TS_WorkCode_Parameter(_Parent, Val, ContTitle, inc, NumericMode)
-            Add(p)
+            Add(New TS_WorkCode_Parameter(_Parent, Val, ContTitle, inc, NumericMode))
         End Sub
 
         ''' <summary>

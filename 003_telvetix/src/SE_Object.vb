@@ -62,8 +62,7 @@ Public Class SE_Object
 
     Public ReadOnly Property TreeNodeView As TreeNode Implements ISERepeatable.TreeNodeView
         Get
-            Dim Node As New TreeNode With {.Text = NameView, .Name = "OBJ", .Tag = Me}
-            Return Node
+            Return New TreeNode With {.Text = NameView, .Name = "OBJ", .Tag = Me}
         End Get
     End Property
 

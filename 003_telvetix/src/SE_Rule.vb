@@ -48,16 +48,13 @@ Public Class SE_Rule
     '''</summary>
     Public ValueList As List(Of TS_ControlBinding)
     Public Sub AddValue(ByVal Val As Object, ValType As Type, ByVal ControlTitle As String)
-        Dim b As New TS_ControlBinding(Val, ValType, ControlTitle)
-        ValueList.Add(b)
+        ValueList.Add(New TS_ControlBinding(Val, ValType, ControlTitle))
     End Sub
     Public Sub AddValue(BList As BindingList(Of ComboElement), val As Object, ByVal ControlTitle As String)
-        Dim b As New TS_ControlBinding(BList, val, ControlTitle)
-        ValueList.Add(b)
+        ValueList.Add(New TS_ControlBinding(BList, val, ControlTitle))
     End Sub
     Public Sub AddValue(ByVal Val As Object, ValType As Type, ByVal ControlTitle As String, ByVal ControlSize As System.Drawing.Size)
-        Dim b As New TS_ControlBinding(Val, ValType, ControlTitle, ControlSize)
-        ValueList.Add(b)
+        ValueList.Add(New TS_ControlBinding(Val, ValType, ControlTitle, ControlSize))
     End Sub
     Public Function ApplyRule(ByVal Value As String) As String
         ' The rule passes itself so the code can read its input values.

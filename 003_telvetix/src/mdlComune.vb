@@ -173,8 +173,7 @@ Public Class TS_Database
     End Sub
 
     Public Function checkDB() As dbConnTry
-        Dim ck As Integer = checkDB(Name, Addr, CStr(Port), User, Psw)
-        Return CType(ck, dbConnTry)
+        Return CType(checkDB(Name, Addr, CStr(Port), User, Psw), dbConnTry)
     End Function
 
     Public Shared Function checkDB(dbname As String, dbaddr As String, dbport As String, dbuser As String, dbpass As String) As Integer
@@ -254,16 +253,14 @@ Public Class TS_Database
 
     Private ReadOnly Property DumpExe As String
         Get
-            Dim dmpexe As String = String.Format("{0}\iAccess\MySQL\bin\mysqldump.exe", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
-            Return dmpexe
+            Return String.Format("{0}\iAccess\MySQL\bin\mysqldump.exe", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
         End Get
     End Property
 
 
     Private ReadOnly Property MysqlExe As String
         Get
-            Dim msqlexe As String = String.Format("{0}\iAccess\MySQL\bin\mysql.exe", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
-            Return msqlexe
+            Return String.Format("{0}\iAccess\MySQL\bin\mysql.exe", Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles))
         End Get
     End Property
 

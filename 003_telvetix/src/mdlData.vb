@@ -126,8 +126,7 @@ Public Module mdlData
             Else
 
 
-                Dim T As Task = Task.Run(Sub() TaskToDo(Device, oggetto))
-                Jobs.Add(T)
+                Jobs.Add(Task.Run(Sub() TaskToDo(Device, oggetto)))
 
 
             End If
@@ -138,8 +137,7 @@ Public Module mdlData
         ''' always gets a fresh Task.Run and never reuses the finished one.
         ''' </summary>
         Private Sub UpdateJob(TaskToDo As DeviceTaskTV, ByRef Job As Tasks.Task, Device As IA_Device, Oggetto As TreeNode)
-            Dim Action As Action = Sub() TaskToDo(Device, Oggetto)
-            Job = Task.Run(Action)
+            Job = Task.Run(Sub() TaskToDo(Device, Oggetto))
 
         End Sub
         Public Sub Clear()

@@ -324,8 +324,7 @@ Public Module mdlUpdates
                     If common.IsDBNullOrNothing(mysql.Scalar("Select Val5 FROM ts_settings WHERE Cod = 2", cn)) Then
                         ' The value is set only while Val5 is still null, so an existing value is
                         ' kept.
-                        Dim saldoVal = "0;1;1"
-                        mysql.Execute("UPDATE ts_settings SET Val5 = @saldo WHERE Cod = 2", cn, saldoVal)
+                        mysql.Execute("UPDATE ts_settings SET Val5 = @saldo WHERE Cod = 2", cn, "0;1;1")
                     End If
                     Update_ver(cn, 10117, dbVer)
                 End If
