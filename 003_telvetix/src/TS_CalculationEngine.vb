@@ -1151,10 +1151,10 @@ Public Class TS_CalculationEngine
         ' breakamount(BreakRem) throw KeyNotFoundException.
         Dim breakamount As New Dictionary(Of Integer, Integer)
 
-        breakamount.Add(0, 0)
-        breakamount.Add(1, 0)
-        breakamount.Add(2, 0)
-        breakamount.Add(3, 0)
+        breakamount.Add(AutoBreakContainerType.OT_day, 0)
+        breakamount.Add(AutoBreakContainerType.OT_Night, 0)
+        breakamount.Add(AutoBreakContainerType.SR_Day, 0)
+        breakamount.Add(AutoBreakContainerType.SR_Night, 0)
         For Each ABreak In RepDay.TimeLine.AutoBreakChunks
             Dim IsOrdinary = True
             ' Full-weekly days always judge a break against total service time.
@@ -1176,7 +1176,7 @@ Public Class TS_CalculationEngine
             ' With no priority set, an ordinary break goes to the side with more service and
             ' any other break to the side with more overtime. An unknown priority leaves
             ' BreakRem at its default of 0.
-            If ABreak.RemoveOptionPriority = 0 Then
+            If ABreak.RemoveOptionPriority = AutoBreakRemoveFrom.Auto Then
                 If IsOrdinary Then
                     BreakRem = If(RepDay.ServiceTimeDay > RepDay.ServiceTimeNight, AutoBreakContainerType.OT_day, AutoBreakContainerType.OT_Night)
                 Else
@@ -1215,9 +1215,9 @@ Public Class TS_CalculationEngine
         Dim DayB = 0
 
 
-        If breakamount(0) > 0 Then
+        If breakamount(AutoBreakContainerType.OT_day) > 0 Then
             If Not RepDay.TimeLine.Flexibility = TimeFlexibility.full_daily AndAlso Not RepDay.TimeLine.Flexibility = TimeFlexibility.full_weekly Then
-                Dim Break = breakamount(0)
+                Dim Break = breakamount(AutoBreakContainerType.OT_day)
                 RepDay.Pause += Break
                 Dim TheDay = 0, TheNight = 0
                 ' On scheduled days, the break is taken first from overtime earned inside
@@ -1238,7 +1238,7 @@ Public Class TS_CalculationEngine
 
 
             Else
-                Dim Break = breakamount(0)
+                Dim Break = breakamount(AutoBreakContainerType.OT_day)
                 RepDay.Pause += Break
                 Dim ooo = RepDay.Ordinary_Day
                 RemoveFromFirstValueThenSecond(RepDay.OverTime_Day, RepDay.Ordinary_Day, Break, DayB)
@@ -1257,9 +1257,9 @@ Public Class TS_CalculationEngine
             End If
         End If
 
-        If breakamount(1) > 0 Then
-            If RepDay.TimeLine.Flexibility < 2 AndAlso RepDay.TimeLine.Flexibility < 3 Then
-                Dim Break = breakamount(1)
+        If breakamount(AutoBreakContainerType.OT_Night) > 0 Then
+            If RepDay.TimeLine.Flexibility < TimeFlexibility.full_daily AndAlso RepDay.TimeLine.Flexibility < TimeFlexibility.full_weekly Then
+                Dim Break = breakamount(AutoBreakContainerType.OT_Night)
                 RepDay.Pause += Break
                 Dim TheDay = 0, TheNight = 0
                 RemoveFromFirstValueThenSecond(RepDay.OverTime_Night_InsideService, RepDay.OverTime_Day_InsideService, Break, TheDay, TheNight)
@@ -1278,7 +1278,7 @@ Public Class TS_CalculationEngine
 
             Else
 
-                Dim Break = breakamount(1)
+                Dim Break = breakamount(AutoBreakContainerType.OT_Night)
                 RepDay.Pause += Break
 
                 Dim ooo = RepDay.Ordinary_Night
@@ -1298,8 +1298,8 @@ Public Class TS_CalculationEngine
             End If
         End If
         Dim zzz = 0
-        If breakamount(2) > 0 Then
-            Dim Break = breakamount(2)
+        If breakamount(AutoBreakContainerType.SR_Day) > 0 Then
+            Dim Break = breakamount(AutoBreakContainerType.SR_Day)
             RepDay.Pause += Break
             ' The overtime buckets are taken from overtime first and then from the
             ' partial-flexibility counters.
@@ -1308,8 +1308,8 @@ Public Class TS_CalculationEngine
             RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.PartialFlexNight, Break)
 
         End If
-        If breakamount(3) > 0 Then
-            Dim Break = breakamount(3)
+        If breakamount(AutoBreakContainerType.SR_Night) > 0 Then
+            Dim Break = breakamount(AutoBreakContainerType.SR_Night)
             RepDay.Pause += Break
             RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.PartialFlexNight, Break, zzz)
             Break -= zzz
@@ -1633,10 +1633,10 @@ Public Class TS_CalculationEngine
         Dim IsSoftCalendar As Boolean = False
         Dim ReferenceRecord As TS_Record
         If ExitRecord Is Nothing Then
-            If EntranceRecord.Corrections.logAction = 0 Then Exit Sub
+            If EntranceRecord.Corrections.logAction = ts_directions.entrata Then Exit Sub
             ReferenceRecord = EntranceRecord
         Else
-            If ExitRecord.Corrections.logAction = 1 Then Exit Sub
+            If ExitRecord.Corrections.logAction = ts_directions.uscita Then Exit Sub
             ReferenceRecord = ExitRecord
         End If
 
@@ -1674,8 +1674,8 @@ Public Class TS_CalculationEngine
     ''' </summary>
     Private Function CheckVirtualRecordValid(ByVal EntranceRecord As TS_Record, ByVal ExitRecord As TS_Record, ByVal Records As List(Of TS_Record), ByVal Enumerator As Integer, ByVal TimeLine As TS_TimeLine) As ForFlow
         Dim IsValidToScroll As Boolean = False
-        Dim RecordType As ts_directions = If(ExitRecord Is Nothing, 0, 1)
-        Dim OppositeType As telvetix.ts_directions = If(ExitRecord Is Nothing, 1, 0)
+        Dim RecordType As ts_directions = If(ExitRecord Is Nothing, ts_directions.entrata, ts_directions.uscita)
+        Dim OppositeType As telvetix.ts_directions = If(ExitRecord Is Nothing, ts_directions.uscita, ts_directions.entrata)
         Dim Reference As TS_Record = If(ExitRecord Is Nothing, EntranceRecord, ExitRecord)
 
         If ExitRecord IsNot Nothing Then
@@ -1765,7 +1765,7 @@ Public Class TS_CalculationEngine
     ''' <param name="EntranceRecord"></param>
     ''' <param name="CurrentRecords"></param>
     Private Sub SequencialFlip(ByRef EntranceRecord As TS_Record, ByVal CurrentRecords As List(Of TS_Record), Optional ByRef ExitRecord As TS_Record = Nothing)
-        Dim IsCheckingEntrance As Boolean = EntranceRecord.Corrections.logAction = 0
+        Dim IsCheckingEntrance As Boolean = EntranceRecord.Corrections.logAction = ts_directions.entrata
         Dim ReferenceRecord As TS_Record = If(ExitRecord Is Nothing, EntranceRecord, ExitRecord)
 
         Dim FirstEnterIndex = CurrentRecords.IndexOf(ReferenceRecord)
@@ -1806,14 +1806,14 @@ Public Class TS_CalculationEngine
                         ' closes an exit/entrance/exit pattern. An odd run takes a next-day
                         ' exit as the end of a long shift.
                         If EntranceList.Count Mod 2 = 0 Then
-                            If EntranceList(EntranceList.Count - 1).logAction = 0 AndAlso EntranceList(EntranceList.Count - 2).logAction = 1 AndAlso NextRecord.logAction = 1 Then
+                            If EntranceList(EntranceList.Count - 1).logAction = ts_directions.entrata AndAlso EntranceList(EntranceList.Count - 2).logAction = ts_directions.uscita AndAlso NextRecord.logAction = ts_directions.uscita Then
 
                                 EntranceList.Add(NextRecord)
                             End If
 
                             IsValidEntrance = False
                         Else
-                            If NextRecord.Corrections.logAction = 1 Then
+                            If NextRecord.Corrections.logAction = ts_directions.uscita Then
                                 LengthyShift = True
                                 EntranceList.Add(NextRecord)
                             End If
@@ -1833,12 +1833,12 @@ Public Class TS_CalculationEngine
                 If EntranceList.Count Mod 2 = 0 Then
                     EntranceRecord.ChangeRecordState(RecordStateUpdate.UnvalidCorrection)
                 Else
-                    If EntranceList.Count >= 3 AndAlso EntranceList(1).Corrections.logAction = 1 And EntranceList(2).Corrections.logAction = 0 Then
+                    If EntranceList.Count >= 3 AndAlso EntranceList(1).Corrections.logAction = ts_directions.uscita And EntranceList(2).Corrections.logAction = ts_directions.entrata Then
                         EntranceRecord.ChangeRecordState(RecordStateUpdate.NoService)
                         EntranceList(1).ChangeRecordState(RecordStateUpdate.NoService)
-                    ElseIf EntranceList(1).Corrections.logAction = 1 Then
+                    ElseIf EntranceList(1).Corrections.logAction = ts_directions.uscita Then
                         EntranceRecord.ChangeRecordState(RecordStateUpdate.UnvalidCorrection)
-                    ElseIf EntranceList.Count >= 3 AndAlso EntranceList(1).Corrections.logAction = 1 And EntranceList(2).Corrections.logAction = 1 Then
+                    ElseIf EntranceList.Count >= 3 AndAlso EntranceList(1).Corrections.logAction = ts_directions.uscita And EntranceList(2).Corrections.logAction = ts_directions.uscita Then
                         EntranceRecord.ChangeRecordState(RecordStateUpdate.UnvalidCorrection)
                     ElseIf (EntranceList.Count - 1) Mod 2 = 0 AndAlso EntranceList(EntranceList.Count - 1).Day <> EntranceRecord.Day Then
                         EntranceRecord.ChangeRecordState(RecordStateUpdate.UnvalidCorrection)
@@ -1849,10 +1849,10 @@ Public Class TS_CalculationEngine
             ' An exit whose corrected direction is an entrance: an even run marks the pair
             ' invalid. The exception is a long shift that ends in entrance/exit, where the
             ' entrance is dropped instead.
-            If ExitRecord IsNot Nothing AndAlso ExitRecord.Corrections.logAction = 0 Then
+            If ExitRecord IsNot Nothing AndAlso ExitRecord.Corrections.logAction = ts_directions.entrata Then
                 If EntranceList.Count Mod 2 = 0 Then
                     If EntranceList.Count > 2 And EntranceList.Count < 5 Then
-                        If LengthyShift AndAlso EntranceList(EntranceList.Count - 2).logAction = 0 And EntranceList(EntranceList.Count - 1).logAction = 1 Then
+                        If LengthyShift AndAlso EntranceList(EntranceList.Count - 2).logAction = ts_directions.entrata And EntranceList(EntranceList.Count - 1).logAction = ts_directions.uscita Then
                             EntranceRecord.ChangeRecordState(RecordStateUpdate.NoService)
                             Exit Sub
                         End If
@@ -1867,7 +1867,7 @@ Public Class TS_CalculationEngine
                 End If
                 ' A third record that is an exit leaves two candidate exits.
                 ' BiasToSmallPresence decides which side is dropped.
-                If EntranceList.Count > 2 AndAlso EntranceList(2).Corrections.logAction = 1 Then
+                If EntranceList.Count > 2 AndAlso EntranceList(2).Corrections.logAction = ts_directions.uscita Then
                     If BiasToSmallPresence Then
                         EntranceRecord.ChangeRecordState(RecordStateUpdate.NoService)
                     Else
@@ -1941,20 +1941,20 @@ Public Class TS_CalculationEngine
         Dim ReferenceRecord As TS_Record, ExpectedType As telvetix.ts_directions
         If ExitRecord IsNot Nothing Then
             'when exit is different from the one before then do not flip
-            If ExitRecord.logAction = 1 Then Exit Sub
+            If ExitRecord.logAction = ts_directions.uscita Then Exit Sub
             FlipEvent = TimePointType.EndService
             ReferenceRecord = ExitRecord
             ExpectedType = ts_directions.uscita
         Else
             'when entrance is different from the one before then do not flip
-            If EntranceRecord.logAction = 0 Then Exit Sub
+            If EntranceRecord.logAction = ts_directions.entrata Then Exit Sub
             FlipEvent = TimePointType.StartService
             ReferenceRecord = EntranceRecord
             ExpectedType = ts_directions.entrata
         End If
         If ReferenceRecord.RecordState <> RecordSource.Virtual Then
             For Each TLpoint As TS_TimeTableTimePoint In (From T As TS_TimeTableTimePoint In TimeLine.TimePoints Where T.Type = FlipEvent And T.RecordFlipAligned = False).OrderBy(Function(x) (x.Time - ReferenceRecord.logTime.TimeOfDay).TotalMinutes)
-                If TLpoint.Precision >= 2 Then
+                If TLpoint.Precision >= TimePrecision.flip_records Then
                     'Ok, it means that is a must, precision musth be at least flip range or higher, but never below.
                     'The search window for a flip, is the same as the clock correction windows at that point 
                     Dim PreWindow = If(TLpoint.AlignmentPre > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
@@ -2006,7 +2006,7 @@ Public Class TS_CalculationEngine
             FlipEvent = TimePointType.StartService
         End If
         For Each TLpoint As TS_TimeTableTimePoint In (From T As TS_TimeTableTimePoint In TimeLine.TimePoints Where T.Type = FlipEvent And T.RecordFlipAligned = False).OrderBy(Function(x) (x.Time - RecordToCheck.logTime.TimeOfDay).TotalMinutes)
-            If TLpoint.Precision >= 2 Then
+            If TLpoint.Precision >= TimePrecision.flip_records Then
                 'Ok, it means that is a must, precision musth be at least flip range or higher, but never below.
                 'The search window for a flip, is the same as the clock correction windows at that point 
                 Dim PreWindow = If(TLpoint.AlignmentPre > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
@@ -2033,8 +2033,8 @@ Public Class TS_CalculationEngine
     ''' </summary>
     Private Function RoundRecordToTime(ByVal Dtime As DateTime, ByVal LogAction As ts_directions, Optional ByVal CurrentTimeLine As TS_TimeLine = Nothing) As Date
         Try
-            Dim Increments = If(LogAction = 0, RepOpts.RoundingIn, RepOpts.RoundingOut)
-            Dim RoundingOver = If(LogAction = 0, RepOpts.RoundingIn_Over, RepOpts.RoundingOut_Over)
+            Dim Increments = If(LogAction = ts_directions.entrata, RepOpts.RoundingIn, RepOpts.RoundingOut)
+            Dim RoundingOver = If(LogAction = ts_directions.entrata, RepOpts.RoundingIn_Over, RepOpts.RoundingOut_Over)
             Dim RoundTo As Integer = 0
 
             If Increments = 0 Then Return Dtime
@@ -2042,7 +2042,7 @@ Public Class TS_CalculationEngine
             Dim ExitCompare As TimePointType
             If CurrentTimeLine IsNot Nothing Then
 
-                If LogAction = 0 Then
+                If LogAction = ts_directions.entrata Then
                     ExitCompare = TimePointType.EndService
                 Else
                     ExitCompare = TimePointType.StartService
@@ -2071,9 +2071,9 @@ Public Class TS_CalculationEngine
             If Mod1 = 0 Then Return Dtime
             Dim multiplier As Double = Increments / 100
             Dim roundTo1 As Double
-            If LogAction = 0 Then
+            If LogAction = ts_directions.entrata Then
                 roundTo1 = RoundingOver / multiplier
-            ElseIf LogAction = 1 Then
+            ElseIf LogAction = ts_directions.uscita Then
                 roundTo1 = RoundingOver / multiplier
             Else
                 roundTo1 = RoundingOver / multiplier
