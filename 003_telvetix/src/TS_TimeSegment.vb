@@ -125,9 +125,9 @@ Public Class TS_TimeSegment
             Return Pause_Mode = PauseMode.flexible
         End Get
         Set(value As Boolean)
-            ' The getter compares with PauseMode.flexible. The round trip holds only while
-            ' flexible is 1 and the other mode is 0.
-            Pause_Mode = If(value, 1, 0)
+            ' The getter compares with PauseMode.flexible, so setting flexible for True and fixed
+            ' for False makes the round trip hold.
+            Pause_Mode = If(value, PauseMode.flexible, PauseMode.fixed)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Pause_ModeFlexEnabled"))
         End Set
     End Property
