@@ -175,7 +175,7 @@ Public Class SmartExport_Schedule
             name = .Item("exs_name").ToString()
             SE_id = CType(.Item("exs_template_id"), Integer)
             ' A type of 0 loads a department; any other value loads a user.
-            Subject = If(CType(.Item("exs_subj_type"), Integer) <> 0, New TS_User(CType(.Item("exs_subj_id"), Integer)), New TS_Department(CType(.Item("exs_subj_id"), Integer)))
+            Subject = If(CType(.Item("exs_subj_type"), Integer) <> UserDeptType.Department, New TS_User(CType(.Item("exs_subj_id"), Integer)), New TS_Department(CType(.Item("exs_subj_id"), Integer)))
             export_period = CInt(.Item("exs_period"))
             export_when = CInt(.Item("exs_execute"))
             export_when_specific_dow = CType(.Item("exs_execute_dow"), Integer)
