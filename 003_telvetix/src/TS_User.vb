@@ -502,7 +502,6 @@ Public Class UpdateLog
         ' Me is serialised when the thread runs, so changes made to the fields before then are
         ' included in the report.
         Dim t As New System.Threading.Thread(
-            CType(
                 Sub()
                     Try
                         Dim Req = New telvetix.SecureReq(url, CModule.tsglobal.Iapp.ProxyConf.Proxy, Nothing, Nothing)
@@ -513,8 +512,7 @@ Public Class UpdateLog
 
                     End Try
 
-                End Sub, ThreadStart
-            ))
+                End Sub)
         ' A background thread does not keep the process alive, so a send still running at exit
         ' can be cut off.
         t.IsBackground = True
