@@ -546,8 +546,7 @@ Public Class TS_ProjectsManager
                 Next
             End If
             ' The comparer's order overrides the WorkCode_Number order from the query.
-            Dim Wzx As New WorkCodeSComparer
-            WorkCodes.Sort(Wzx)
+            WorkCodes.Sort(New WorkCodeSComparer)
         Catch ex As Exception
 
         End Try
