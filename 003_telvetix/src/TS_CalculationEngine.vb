@@ -198,8 +198,7 @@ Public Class TS_CalculationEngine
     ''' and is left untouched when there is none.
     ''' </summary>
     Public Function IsUserInService(ByVal User As TS_User, ByVal TimeToCheck As DateTime, ByVal Records As List(Of TS_Record), ByVal Cals As List(Of TS_Calendar), ByVal Absences As List(Of mdlData.UserSchedulesEx), ByRef ReturnEntrance As TS_Record) As EUserCurrentState
-        Dim Connection As Devart.Data.MySql.MySqlConnection = Nothing
-        Dim ProjMan As TS_ProjectsManager = TS_ProjectsManager.GetManager(Connection, False)
+        Dim ProjMan As TS_ProjectsManager = TS_ProjectsManager.GetManager(Nothing, False)
         ' Every record's WorkCode is replaced as a side effect, including records that end up
         ' filtered out.
         Dim UserRecords As List(Of TS_Record) = Records.Where(Function(r)
