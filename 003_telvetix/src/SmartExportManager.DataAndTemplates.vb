@@ -208,7 +208,7 @@ Partial Public Class SmartExportManager
 
 
         For Each lt In LinkLevel
-            Dim CurrentTab As New TabControlDataItem With {.TabName = mdlComune.LoopTypeToString(CType(lt, LoopType))}
+            Dim CurrentTab As New TabControlDataItem With {.TabName = mdlComune.LoopTypeToString(lt)}
 
             Dim AllObjectPerLevel = InternalObject_List.Where(Function(x) FitsLevel(x, lt))
 
@@ -351,9 +351,7 @@ Partial Public Class SmartExportManager
         ' object is built.
         CheckTemplateTypes(JsonString)
 
-        Dim A = ToolKit.common.FromJson(Of telvetix.SmartExportManager)(JsonString, serialsetting)
-
-        Return A
+        Return ToolKit.common.FromJson(Of telvetix.SmartExportManager)(JsonString, serialsetting)
 
     End Function
 

@@ -199,8 +199,7 @@ Partial Public Class SmartExportManager
                 If TypeOf SeOe Is SE_Loop Then
                     Dim CSeLoop As SE_Loop = SeOe
                     ' A top-level loop has no outer pointer data, so Nothing is passed.
-                    Dim APP As List(Of Object) = Nothing
-                    RunExportLoop(FormattedData, ExportSb, CSeLoop, Users, APP)
+                    RunExportLoop(FormattedData, ExportSb, CSeLoop, Users, Nothing)
                 ElseIf TypeOf SeOe Is SE_Object Then
                     Dim SeObj As SE_Object = SeOe
                     ' Outside any loop there is no record context, so Nothing is passed for the
@@ -358,8 +357,7 @@ Partial Public Class SmartExportManager
         }
         Dim SeRu As New List(Of SE_Rule)
         Rule_List.Where(Function(x) x.Filter.HasFlag(RuleFilterFlag.LengthRules)).ToList.ForEach(Sub(IR)
-                                                                                                     Dim RU As SE_Rule = IR.Clone
-                                                                                                     SeRu.Add(RU)
+                                                                                                     SeRu.Add(IR.Clone)
                                                                                                  End Sub)
 
         SEG.Rules = SeRu
@@ -527,8 +525,7 @@ Partial Public Class SmartExportManager
             For Each U As telvetix.TS_User In USL
                 ' One task per user runs in parallel, and all tasks share DTree, GU and CE.
                 TaskList.Add(Task.Run(Function()
-                                          Dim SU As SmartExportUser = SmartExportUser.BuildSmartObjectFromUser(U, DTree, If(GU.ContainsKey(U.idUser), GU(U.idUser), New List(Of TS_Record)), DateStart, DateEnd, CE)
-                                          Return SU
+                                          Return SmartExportUser.BuildSmartObjectFromUser(U, DTree, If(GU.ContainsKey(U.idUser), GU(U.idUser), New List(Of TS_Record)), DateStart, DateEnd, CE)
                                       End Function))
             Next
             ' WaitAll runs inside the Using block, so the connection stays open until every user
