@@ -1049,10 +1049,10 @@ Public Class TS_CalculationEngine
         If RepDay.TimeLine IsNot Nothing Then
             ' Any unused full-flex allowance becomes unjustified absence on non-weekly days.
             ' For example, an allowance of 480 with 400 used adds 80.
-            Dim unitTovirtual = If(RepDay.FullFlexMax - RepDay.FlexServiceUsed > 0, RepDay.FullFlexMax - RepDay.FlexServiceUsed, 0)
+            Dim UnusedFullFlex = If(RepDay.FullFlexMax - RepDay.FlexServiceUsed > 0, RepDay.FullFlexMax - RepDay.FlexServiceUsed, 0)
             If RepDay.TimeLine.Flexibility <> TimeFlexibility.full_weekly Then
-                If unitTovirtual > 0 Then
-                    RepDay.AbsenceNG += unitTovirtual
+                If UnusedFullFlex > 0 Then
+                    RepDay.AbsenceNG += UnusedFullFlex
                 End If
             End If
         End If
@@ -1239,9 +1239,9 @@ Public Class TS_CalculationEngine
             Else
                 Dim Break = breakamount(AutoBreakContainerType.OT_day)
                 RepDay.Pause += Break
-                Dim ooo = RepDay.Ordinary_Day
+                Dim OrdinaryBefore = RepDay.Ordinary_Day
                 RemoveFromFirstValueThenSecond(RepDay.OverTime_Day, RepDay.Ordinary_Day, Break, DayB)
-                Dim atake = ooo - RepDay.Ordinary_Day
+                Dim atake = OrdinaryBefore - RepDay.Ordinary_Day
                 Break -= DayB
                 RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.Ordinary_Night, Break, RepDay.AbsenceNG)
                 ' Ordinary day time cut by the break is returned from night overtime as far as
@@ -1280,9 +1280,9 @@ Public Class TS_CalculationEngine
                 Dim Break = breakamount(AutoBreakContainerType.OT_Night)
                 RepDay.Pause += Break
 
-                Dim ooo = RepDay.Ordinary_Night
+                Dim OrdinaryBefore = RepDay.Ordinary_Night
                 RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.Ordinary_Night, Break, DayB)
-                Dim atake = ooo - RepDay.Ordinary_Night
+                Dim atake = OrdinaryBefore - RepDay.Ordinary_Night
 
 
                 Break -= DayB
@@ -1296,22 +1296,22 @@ Public Class TS_CalculationEngine
                 End If
             End If
         End If
-        Dim zzz = 0
+        Dim Removed = 0
         If breakamount(AutoBreakContainerType.SR_Day) > 0 Then
             Dim Break = breakamount(AutoBreakContainerType.SR_Day)
             RepDay.Pause += Break
             ' The overtime buckets are taken from overtime first and then from the
             ' partial-flexibility counters.
-            RemoveFromFirstValueThenSecond(RepDay.OverTime_Day, RepDay.PartialFlexDay, Break, zzz)
-            Break -= zzz
+            RemoveFromFirstValueThenSecond(RepDay.OverTime_Day, RepDay.PartialFlexDay, Break, Removed)
+            Break -= Removed
             RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.PartialFlexNight, Break)
 
         End If
         If breakamount(AutoBreakContainerType.SR_Night) > 0 Then
             Dim Break = breakamount(AutoBreakContainerType.SR_Night)
             RepDay.Pause += Break
-            RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.PartialFlexNight, Break, zzz)
-            Break -= zzz
+            RemoveFromFirstValueThenSecond(RepDay.Overtime_Night, RepDay.PartialFlexNight, Break, Removed)
+            Break -= Removed
             RemoveFromFirstValueThenSecond(RepDay.OverTime_Day, RepDay.PartialFlexDay, Break)
 
         End If
