@@ -263,9 +263,9 @@ Partial Public Class SmartExportManager
     Public Shared Function SaveTemplate(ByRef SEM As SmartExportManager) As Boolean
         Try
             If SEM.id_db = -1 Then
-                Dim test As Integer = ToolKit.mysql.Execute_ReturnInsert("INSERT INTO ts_export_templates (tp_name) VALUES (@tp_name)", SEM.SchemaName)
-                If CStr(test).IsNumeric Then
-                    SEM.id_db = test
+                Dim NewId As Integer = ToolKit.mysql.Execute_ReturnInsert("INSERT INTO ts_export_templates (tp_name) VALUES (@tp_name)", SEM.SchemaName)
+                If CStr(NewId).IsNumeric Then
+                    SEM.id_db = NewId
                 Else
                     Return False
                 End If

@@ -215,16 +215,16 @@ Partial Public Class SmartExportManager
                 ElseIf TypeOf SeOe Is SE_Group Then
                     ' Top-level groups skip the group and object conditions, sums and static
                     ' handling. Every object is executed directly.
-                    Dim SeObj As String = ""
+                    Dim GroupText As String = ""
                     For Each SeOb As SE_Object In CType(SeOe, SE_Group).GroupedObjects
-                        SeObj &= SeOb.CallExecute(SeOb, Nothing, False)
+                        GroupText &= SeOb.CallExecute(SeOb, Nothing, False)
                     Next
                     For Each Ru In CType(SeOe, SE_Group).Rules
                         If Ru.Valid = True Then
-                            SeObj = Ru.ApplyRule(SeObj)
+                            GroupText = Ru.ApplyRule(GroupText)
                         End If
                     Next
-                    ExportSb.Append(SeObj)
+                    ExportSb.Append(GroupText)
                 End If
                 ' Interrupts are checked after each top-level item. The interrupted path returns
                 ' before any file is touched.

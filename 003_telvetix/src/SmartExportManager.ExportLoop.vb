@@ -381,14 +381,14 @@ Partial Public Class SmartExportManager
             Next
 
             If SeLoop.DataType = LoopType.Day Then
-                Dim LengthOfList = New List(Of Object)
+                Dim DayList = New List(Of Object)
                 ' Day loops ignore filters and list every calendar day from DateStart to DateEnd
                 ' inclusive. For example, a span of 2 days gives I = 0..2, which is three dates.
                 Dim ResultSpan As TimeSpan = DateEnd - DateStart
                 For I As Integer = 0 To ResultSpan.Days
-                    LengthOfList.Add(DateStart.Date.AddDays(I))
+                    DayList.Add(DateStart.Date.AddDays(I))
                 Next
-                SeLoop.RecordLoop = LengthOfList
+                SeLoop.RecordLoop = DayList
             Else
                 Dim TotallyFiltered As Boolean = False
                 If Not FilterBy Is Nothing Then
