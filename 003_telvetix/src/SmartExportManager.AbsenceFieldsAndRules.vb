@@ -245,23 +245,23 @@ Partial Public Class SmartExportManager
         End If
     End Function
 
-    Private Shared Function GetRuleValidA(x As String, c As SE_Rule) As String
+    Private Shared Function IncludeInvalidRecordsRule(x As String, c As SE_Rule) As String
         Return c.Valid.ToString
     End Function
 
-    Private Shared Function GetRuleValidB(x As String, c As SE_Rule) As String
+    Private Shared Function IncludeGeneratedRecordsRule(x As String, c As SE_Rule) As String
         Return c.Valid.ToString
     End Function
 
-    Private Shared Function GetRuleFirstValueA(x As String, c As SE_Rule) As String
+    Private Shared Function MinimumLoopsRule(x As String, c As SE_Rule) As String
         Return c.ValueList(0).Value.ToString
     End Function
 
-    Private Shared Function GetRuleFirstValueB(x As String, c As SE_Rule) As String
+    Private Shared Function MaximumLoopsRule(x As String, c As SE_Rule) As String
         Return c.ValueList(0).Value.ToString
     End Function
 
-    Private Shared Function GetRuleValidC(x As String, c As SE_Rule) As String
+    Private Shared Function AbsenceOutOfPeriodRule(x As String, c As SE_Rule) As String
         Return c.Valid.ToString
     End Function
 

@@ -67,21 +67,21 @@ Partial Public Class SmartExportManager
         Rule_List.Add(rule)
         ' Rules 6 and 7 carry no editable values and have RuleExecutionBefore set. The With
         ' initializer sets the same properties as the step-by-step form used for the other rules.
-        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecInv"), AddressOf GetRuleValidA) With {
+        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecInv"), AddressOf IncludeInvalidRecordsRule) With {
                       .Filter = RuleFilterFlag.CalcLoopRules, .RuleExecutionBefore = True, .RuleID = 6
                       })
-        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecGen"), AddressOf GetRuleValidB) With {
+        Rule_List.Add(New SE_Rule(GLS(languageSection, "IncRecGen"), AddressOf IncludeGeneratedRecordsRule) With {
                       .Filter = RuleFilterFlag.CalcLoopRules, .RuleExecutionBefore = True, .RuleID = 7
                       })
         ' Rules 8 and 9 each take one quantity typed Integer, whose default is given as the string
         ' "0". Like rules 6, 7 and 10 they have RuleExecutionBefore set.
-        rule = New SE_Rule(GLS(languageSection, "ImpGirMin"), AddressOf GetRuleFirstValueA)
+        rule = New SE_Rule(GLS(languageSection, "ImpGirMin"), AddressOf MinimumLoopsRule)
         rule.AddValue("0", GetType(Integer), GLS(languageSection, "Quantita"))
         rule.Filter = RuleFilterFlag.LoopLength
         rule.RuleExecutionBefore = True
         rule.RuleID = 8
         Rule_List.Add(rule)
-        rule = New SE_Rule(GLS(languageSection, "ImpGirMax"), AddressOf GetRuleFirstValueB)
+        rule = New SE_Rule(GLS(languageSection, "ImpGirMax"), AddressOf MaximumLoopsRule)
         rule.AddValue("0", GetType(Integer), GLS(languageSection, "Quantita"))
         rule.Filter = RuleFilterFlag.LoopLength
         rule.RuleExecutionBefore = True
@@ -89,7 +89,7 @@ Partial Public Class SmartExportManager
         Rule_List.Add(rule)
         ' Rule 10 offers a choice list whose entries carry the values 1 (Split) and 2 (Ignora),
         ' with 0 passed as the initial selection. Its Filter is AbsenceLoopRules.
-        rule = New SE_Rule(GLS(languageSection, "ExclAssStartEndOutPer"), AddressOf GetRuleValidC)
+        rule = New SE_Rule(GLS(languageSection, "ExclAssStartEndOutPer"), AddressOf AbsenceOutOfPeriodRule)
         rule.AddValue(New BindingList(Of mdlComune.ComboElement) From {
             New mdlComune.ComboElement(GLS(languageSection, "Split"), 1),
             New mdlComune.ComboElement(GLS(languageSection, "Ignora"), 2)
