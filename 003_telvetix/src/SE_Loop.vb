@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 ''' <summary>
 ''' A loop of an export template: it runs its items once per record that its filter yields
 ''' (users, days, records, calculated days, absences). DataType and LoopType are the same value.
-''' Parent, LoopParent and SemPerant are not written to JSON; after loading,
+''' Parent, LoopParent and SemParent are not written to JSON; after loading,
 ''' SmartExportMethods.RegenerateSmartExport links them again.
 ''' </summary>
 Public Class SE_Loop
@@ -31,7 +31,7 @@ Public Class SE_Loop
     <JsonIgnore>
     Public Property LoopParent As SE_Loop
     <JsonIgnore>
-    Public Property SemPerant As SmartExportManager
+    Public Property SemParent As SmartExportManager
     Public Property AttachConditonal As SE_Conditional_Attach Implements ISERepeatable.AttachConditonal
     Public Property AttachSums As SE_Arithmatic_Attach Implements ISERepeatable.AttachSums
 
@@ -116,7 +116,7 @@ Public Class SE_Loop
 
     ''' <summary>
     ''' Deep copy of the loop and its items. The copied items get the copy as Parent, and copied
-    ''' inner loops get it as LoopParent. Parent, LoopParent and SemPerant of the copy itself are
+    ''' inner loops get it as LoopParent. Parent, LoopParent and SemParent of the copy itself are
     ''' shared with this loop; run state (RecordLoop, Pointer) is not copied.
     ''' </summary>
     Public Function Clone() As SE_Loop
@@ -125,7 +125,7 @@ Public Class SE_Loop
             .DataType = DataType,
             .Parent = Parent,
             .LoopParent = LoopParent,
-            .SemPerant = SemPerant,
+            .SemParent = SemParent,
             .LoopNumber = LoopNumber,
             .MinimumNumberOfLoops = MinimumNumberOfLoops,
             .MaxNumberOfLoops = MaxNumberOfLoops

@@ -2,7 +2,7 @@ Imports Newtonsoft.Json
 
 ''' <summary>
 ''' One field of an export template: Execute turns the data of its loop into text, and Rules
-''' format that text. Execute, Parent and SemPerant are not written to JSON; after loading,
+''' format that text. Execute, Parent and SemParent are not written to JSON; after loading,
 ''' SmartExportMethods.RegenerateSmartExport links them again (Execute by DelegateId).
 ''' </summary>
 Public Class SE_Object
@@ -25,7 +25,7 @@ Public Class SE_Object
     Public Property DelegateId As SEObjectDelegate = SEObjectDelegate.undefined
     Public Property Rules As New List(Of SE_Rule)
     <JsonIgnore>
-    Public Property SemPerant As SmartExportManager
+    Public Property SemParent As SmartExportManager
     ''' <summary>
     ''' True for the period totals, which read the user of the enclosing User loop.
     ''' </summary>
@@ -68,7 +68,7 @@ Public Class SE_Object
 
     ''' <summary>
     ''' Deep copy: rules, values and attachments are copied, so editing the copy leaves this field
-    ''' (and the catalogue rules it may share) unchanged. Execute, Parent and SemPerant are shared.
+    ''' (and the catalogue rules it may share) unchanged. Execute, Parent and SemParent are shared.
     ''' </summary>
     Public Function Clone() As SE_Object
         Dim Copy As New SE_Object With {
@@ -79,7 +79,7 @@ Public Class SE_Object
             .DataType = DataType,
             .Flags = Flags,
             .DelegateId = DelegateId,
-            .SemPerant = SemPerant,
+            .SemParent = SemParent,
             .UsesUser = UsesUser,
             .Enabled = Enabled,
             .LoopNumber = LoopNumber

@@ -381,7 +381,7 @@ Partial Public Class SmartExportManager
             .Rules = Rule_List.Where(Function(r) ((r.Filter And RuleFilterFlag.DateRules) <> 0)).ToList
         }
         InternalObject_List.Add(common_today)
-        ' Period start and end are the only objects in this method given SemPerant = Me, a
+        ' Period start and end are the only objects in this method given SemParent = Me, a
         ' reference back to this manager. Other objects built here carry no such link.
         Dim common_export_date_start As New SE_Object With {
             .Execute = AddressOf ParentDateStart,
@@ -391,7 +391,7 @@ Partial Public Class SmartExportManager
             .Flags = RuleFilterFlag.DateRules,
             .DelegateId = SEObjectDelegate.common_export_date_start,
             .Rules = Rule_List.Where(Function(r) ((r.Filter And RuleFilterFlag.DateRules) <> 0)).ToList,
-            .SemPerant = Me
+            .SemParent = Me
         }
         InternalObject_List.Add(common_export_date_start)
         Dim common_export_date_end As New SE_Object With {
@@ -402,7 +402,7 @@ Partial Public Class SmartExportManager
             .Flags = RuleFilterFlag.DateRules,
             .DelegateId = SEObjectDelegate.common_export_date_end,
             .Rules = Rule_List.Where(Function(r) ((r.Filter And RuleFilterFlag.DateRules) <> 0)).ToList,
-            .SemPerant = Me
+            .SemParent = Me
         }
         InternalObject_List.Add(common_export_date_end)
         ' Repeated text holds its own values on the object instead of on a rule: a text defaulting

@@ -133,12 +133,12 @@ Partial Public Class SmartExportManager
         If ThInterrupt Or tsglobal.STOP_ALL Then Exit Sub
     End Sub
     ''' <summary>
-    ''' Only SE_Object items receive SemPerant. Loops and groups are walked for their children but
+    ''' Only SE_Object items receive SemParent. Loops and groups are walked for their children but
     ''' are not assigned themselves.
     ''' </summary>
     Private Sub LinkSEObjectsToSEM(ByRef Obj As ISERepeatable, ByRef SEM As SmartExportManager)
         If TypeOf Obj Is SE_Object Then
-            CType(Obj, SE_Object).SemPerant = SEM
+            CType(Obj, SE_Object).SemParent = SEM
         ElseIf TypeOf Obj Is SE_Loop Then
             For Each IR In CType(Obj, SE_Loop).SeoToLoop
                 LinkSEObjectsToSEM(IR, SEM)
@@ -185,7 +185,7 @@ Partial Public Class SmartExportManager
 
             Dim FormattedData As SE_DataCollection = New SE_DataCollection
             Dim PreCompileOp = New Text.StringBuilder
-            ' SemPerant must be set on every object before formatting and execution begin.
+            ' SemParent must be set on every object before formatting and execution begin.
             For Each eoe In ObjectExport_List
                 LinkSEObjectsToSEM(eoe, Me)
             Next
@@ -393,7 +393,7 @@ Partial Public Class SmartExportManager
             .LoopParent = If(TypeOf SelectedLoop Is SE_Loop, CType(SelectedLoop, SE_Loop), FindLastLoop(SelectedLoop)),
             .Parent = SelectedLoop,
             .DataType = Type,
-            .SemPerant = Me
+            .SemParent = Me
         }
         GetLoopRules(Rule_List, NewSeoLoop)
         Return NewSeoLoop

@@ -51,7 +51,7 @@ Partial Public Class SmartExportManager
         ' Day gives "UserDay" and Day then User "DayUser". A chain with no entry in
         ' FilterDelegates takes the source of the loop's own kind.
         FilterType.ForEach(Sub(o) Key &= o.ToString)
-        If SeLoop.SemPerant Is Nothing Then SeLoop.SemPerant = Me
+        If SeLoop.SemParent Is Nothing Then SeLoop.SemParent = Me
         If FilterDelegates.ContainsKey(Key) Then Return FilterDelegates.Item(Key).Invoke(Users, FilterBy, SeLoop)
         Return FilterByLoopType(Users, FilterBy, SeLoop)
     End Function

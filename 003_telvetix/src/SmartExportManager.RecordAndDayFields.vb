@@ -89,14 +89,14 @@ Partial Public Class SmartExportManager
     End Function
     Private Function ParentDateStart(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
         Me.ExpCounter += 1 + v.Rules.Count
-        ' Here o must be an SE_Object whose SemPerant is set.
+        ' Here o must be an SE_Object whose SemParent is set.
         Dim OV As SE_Object = o
-        Return ApplyRules(OV.SemPerant.DateStart, v.Rules, SkipSum)
+        Return ApplyRules(OV.SemParent.DateStart, v.Rules, SkipSum)
     End Function
     Private Function ParentDateEnd(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String
         Me.ExpCounter += 1 + v.Rules.Count
         Dim OV As SE_Object = o
-        Return ApplyRules(OV.SemPerant.DateEnd, v.Rules, SkipSum)
+        Return ApplyRules(OV.SemParent.DateEnd, v.Rules, SkipSum)
     End Function
 
     Private Function RepeatText(ByRef o As Object, u As SmartExportUser, v As SE_Object, SkipSum As Boolean) As String

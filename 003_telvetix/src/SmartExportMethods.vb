@@ -7,7 +7,7 @@ Public Module SmartExportMethods
     ''' <summary>
     ''' Makes a template read from JSON runnable: rebuilds the catalogue tables, links each field's
     ''' Execute again by DelegateId and each rule's code by RuleID, and sets Parent, LoopParent and
-    ''' SemPerant through the whole tree, condition and sum operands included.
+    ''' SemParent through the whole tree, condition and sum operands included.
     ''' </summary>
     Public Sub RegenerateSmartExport(ByRef SE As SmartExportManager)
         SE.RebuildCatalogue()
@@ -24,7 +24,7 @@ Public Module SmartExportMethods
         ElseIf TypeOf Item Is SE_Loop Then
             Dim L As SE_Loop = CType(Item, SE_Loop)
             L.LoopParent = LoopParent
-            L.SemPerant = SE
+            L.SemParent = SE
             RelinkRules(SE, L.Rules)
             For Each Child In L.SeoToLoop
                 RelinkItem(SE, Child, L, L)
@@ -71,7 +71,7 @@ Public Module SmartExportMethods
     End Sub
 
     Private Sub RelinkObject(SE As SmartExportManager, Obj As SE_Object)
-        Obj.SemPerant = SE
+        Obj.SemParent = SE
         Dim Def As SE_Object = SE.InternalObject_List.FirstOrDefault(Function(x) x.DelegateId = Obj.DelegateId)
         If Def IsNot Nothing Then Obj.Execute = Def.Execute
         RelinkRules(SE, Obj.Rules)
@@ -118,8 +118,8 @@ Public Module SmartExportMethods
     Public Function FilterAbsencePeriods(SeLoop As SE_Loop, Absences As List(Of mdlData.UserSchedulesEx), User As SmartExportUser) As List(Of Object)
         Dim Result As New List(Of Object)
         If Absences Is Nothing Then Return Result
-        Dim PeriodStart As Date = SeLoop.SemPerant.DateStart.Date
-        Dim PeriodEnd As Date = SeLoop.SemPerant.DateEnd.Date
+        Dim PeriodStart As Date = SeLoop.SemParent.DateStart.Date
+        Dim PeriodEnd As Date = SeLoop.SemParent.DateEnd.Date
 
         Dim Action As Integer = 0
         Dim OutRule As SE_Rule = SeLoop.Rules.FirstOrDefault(Function(r) r.RuleID = 10)
