@@ -155,8 +155,6 @@ namespace CModule.Devices
                 Console.WriteLine("AV socket start failed");
                 return false;
             }
-            // ret is reset so that -1 from _Connect can be told apart from a stale value.
-            ret = 0;
             var connected = _Connect(ForceSyncClock, ping_device, max_latency);
 
             // Any failure, -1 included, stops the session and reports ConnFailed.
