@@ -296,7 +296,7 @@ Public Module MdlSorting
                 ' before "10". Otherwise dates are used if both sides are dates, and plain text as
                 ' the last resort.
                 If IsNumeric(string_x) And IsNumeric(string_y) Then
-                    Return Val(string_x).CompareTo(Val(string_y))
+                    Return CDbl(string_x).CompareTo(CDbl(string_y))
                 ElseIf IsDate(string_x) And IsDate(string_y) Then
                     Return Date.Parse(string_x).CompareTo(Date.Parse(string_y))
                 Else
@@ -305,7 +305,7 @@ Public Module MdlSorting
             Else
                 ' Descending swaps the arguments instead of negating the result.
                 If IsNumeric(string_x) And IsNumeric(string_y) Then
-                    Return Val(string_y).CompareTo(Val(string_x))
+                    Return CDbl(string_y).CompareTo(CDbl(string_x))
                 ElseIf IsDate(string_x) And IsDate(string_y) Then
                     Return Date.Parse(string_y).CompareTo(Date.Parse(string_x))
                 Else
