@@ -148,16 +148,17 @@ Public Class TS_WorkCode
 
         _Functions.Add(func)
         ' Any property change in the function marks this work code as modified.
-        AddHandler func.PropertyChanged, Sub(s, e) ParentHasModified()
+        AddHandler func.PropertyChanged, AddressOf ParentHasModified
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Functions"))
         IsModified = True
     End Sub
 
     Sub RemoveFunction(func As IWorkCode_Function) Implements IWorkCode.RemoveFunction
-        ' Removes every hook value whose flag is set in func.hook.
+        ' Removes every hook value whose flag is set in func.hook and in no other function.
         For Each h As WorkCodeHooks In [Enum].GetValues(GetType(WorkCodeHooks)).Cast(Of WorkCodeHooks).Where(Function(ByVal kv) func.hook.HasFlag(kv))
-            If _Hooks.Contains(h) Then _Hooks.Remove(h)
+            If _Hooks.Contains(h) AndAlso Not _Functions.Any(Function(f) f IsNot func AndAlso f.hook.HasFlag(h)) Then _Hooks.Remove(h)
         Next
+        RemoveHandler func.PropertyChanged, AddressOf ParentHasModified
         _Functions.Remove(func)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Functions"))
         IsModified = True
@@ -222,13 +223,14 @@ Public Class TS_WorkCode
         a.Record = NewParent
 
         ' Each function is cloned with the new work code as its parent. The clones go straight
-        ' into the list, so no change handler is attached to them.
+        ' into the list, and a change handler is attached to each of them.
         For Each func As IWorkCode_Function In Me._Functions
-            a._Functions.Add(func.Clone(a))
+            Dim fc As IWorkCode_Function = func.Clone(a)
+            a._Functions.Add(fc)
+            AddHandler fc.PropertyChanged, AddressOf a.ParentHasModified
         Next
-        ' This assigns the same list instance, so a hook added to or removed from the copy
-        ' also changes the original's hooks.
-        a._Hooks = Me._Hooks
+        ' The copy gets its own hook list with the same values.
+        a._Hooks = New List(Of WorkCodeHooks)(Me._Hooks)
         a._IsModified = False
 
         Return a
@@ -386,6 +388,9 @@ Public Class TS_WorkCode_Parameter
         End Sub
 
         Public Sub Clear() Implements ICollection(Of TS_WorkCode_Parameter).Clear
+            For Each p As TS_WorkCode_Parameter In InternalList
+                RemoveHandler p.PropertyChanged, AddressOf ParentHasModified
+            Next
             InternalList.Clear()
         End Sub
 
@@ -398,7 +403,9 @@ Public Class TS_WorkCode_Parameter
         End Sub
 
         Public Function Remove(ByVal item As TS_WorkCode_Parameter) As Boolean Implements ICollection(Of TS_WorkCode_Parameter).Remove
-            Return InternalList.Remove(item)
+            Dim removed As Boolean = InternalList.Remove(item)
+            If removed Then RemoveHandler item.PropertyChanged, AddressOf ParentHasModified
+            Return removed
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of TS_WorkCode_Parameter) Implements IEnumerable(Of TS_WorkCode_Parameter).GetEnumerator
