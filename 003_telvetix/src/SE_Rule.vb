@@ -70,7 +70,7 @@ Public Class SE_Rule
         rv.Name = Name
         ' Parent is shared, not copied.
         rv.Parent = Parent
-        rv.RuleCode = RuleCode.Clone()
+        If RuleCode IsNot Nothing Then rv.RuleCode = RuleCode.Clone()
         rv.Filter = Filter
         rv.Valid = Valid
         rv.RuleExecutionBefore = RuleExecutionBefore
