@@ -1046,9 +1046,9 @@ Partial Public Class SmartExportManager
         FilterDelegates.Add(LoopType.Day.ToString & LoopType.User.ToString & LoopType.AbsenceDay.ToString(),
                             AddressOf SourceDayUserFilterDataAssences)
 
-        ' CalcCalFilterQuery is added under several spellings, including User+CalcCalendar and
+        ' CalcCalFilterQuery is added under several spellings, including User+Day+CalcCalendar and
         ' Day+User+CalcCalendar, so it serves both nesting orders.
-        FilterDelegates.Add(LoopType.User.ToString & LoopType.CalcCalendar.ToString(),
+        FilterDelegates.Add(LoopType.User.ToString & LoopType.Day.ToString & LoopType.CalcCalendar.ToString(),
                AddressOf CalcCalFilterQuery)
         FilterDelegates.Add(LoopType.Day.ToString & LoopType.User.ToString & LoopType.CalcCalendar.ToString(),
                AddressOf CalcCalFilterQuery)
