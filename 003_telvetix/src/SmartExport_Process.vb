@@ -53,12 +53,16 @@ Public Class SmartExport_Process
             binded_dlg.Ev_CounterChanged = Sub(s, ev)
                                                ' Invoke runs on the dialog's UI thread, so
                                                ' lastupdate is only read and written there.
-                                               binded_dlg.Invoke(Sub()
-                                                                     If (DateTime.UtcNow - lastupdate).TotalMilliseconds > 350 Then
-                                                                         binded_dlg.Lb_CounterTest.Text = GPS(languageSection, "initEvents_elaboration", ev.Counter)
-                                                                         lastupdate = DateTime.UtcNow
-                                                                     End If
-                                                                 End Sub)
+                                               Try
+                                                   binded_dlg.Invoke(Sub()
+                                                                         If (DateTime.UtcNow - lastupdate).TotalMilliseconds > 350 Then
+                                                                             binded_dlg.Lb_CounterTest.Text = GPS(languageSection, "initEvents_elaboration", ev.Counter)
+                                                                             lastupdate = DateTime.UtcNow
+                                                                         End If
+                                                                     End Sub)
+                                               Catch ex As Exception
+                                                   Console.WriteLine(String.Format("[Ex]Ev_CounterChanged event: {0}", ex.Message))
+                                               End Try
                                            End Sub
 
 
