@@ -94,7 +94,7 @@ Public Class SmartExport_Schedule
                     Dim last_exec_target_dt As Date = Today.StartOfMonth()
                     If specific_given Then
                         ' A given day 15 means the first of the month plus 14 days.
-                        last_exec_target_dt = last_exec_target_dt.AddDays(spec_date.Day - 1).AddHours(spec_date.Hour).AddMinutes(spec_date.Minute)
+                        last_exec_target_dt = last_exec_target_dt.AddDays(Math.Min(spec_date.Day, DateTime.DaysInMonth(last_exec_target_dt.Year, last_exec_target_dt.Month)) - 1).AddHours(spec_date.Hour).AddMinutes(spec_date.Minute)
                         If Now < last_exec_target_dt Then Return False
                     End If
                     Return IsNothing(last_execution) OrElse last_execution < last_exec_target_dt
