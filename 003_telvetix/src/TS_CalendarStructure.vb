@@ -1,6 +1,6 @@
 ''' <summary>
-''' Holds one user's punch records, split into days keyed by date and weeks keyed by calendar year
-''' and ISO week number.
+''' Holds one user's punch records, split into days keyed by date and weeks keyed by ISO
+''' week-numbering year and ISO week number.
 ''' </summary>
 Public Class TS_CalcPeriod
     <Newtonsoft.Json.JsonConstructor>
@@ -81,11 +81,11 @@ Public Class TS_CalcPeriod
     End Property
 
     ''' <summary>
-    ''' Builds the week key from the date's year and week number with no padding, so year 2024 and
-    ''' week 7 give "2024-7".
+    ''' Builds the week key from the ISO year (the year of the week's Thursday) and week number with
+    ''' no padding, so year 2024 and week 7 give "2024-7".
     ''' </summary>
     Private Sub GenareateDayAndWeek(CurrDate As Date)
-        Dim CalcWeekID As String = (CurrDate.Year.ToString & "-" & GetIso8601WeekOfYear(CurrDate).ToString)
+        Dim CalcWeekID As String = (CurrDate.AddDays(3 - InternalDayOfWeek(CurrDate.DayOfWeek)).Year.ToString & "-" & GetIso8601WeekOfYear(CurrDate).ToString)
         ' A date seen again is skipped, so each date keeps exactly one day object and one week
         ' slot.
         If Days.ContainsKey(CurrDate) = False Then
@@ -201,6 +201,8 @@ Public Class TS_CalcPeriod
                                  RetVal = -1
                              ElseIf x.Corrections.logAction = ts_directions.IN And y.Corrections.logAction = ts_directions.OUT Then
                                  RetVal = -1
+                             ElseIf x.Corrections.logAction = ts_directions.OUT And y.Corrections.logAction = ts_directions.IN Then
+                                 RetVal = 1
                              Else
                                  RetVal = 0
                              End If
