@@ -233,6 +233,7 @@ Public Class TS_Project
         If dt.Rows.Count > 0 Then
             dr = dt.Rows(0)
         Else
+            IsLoading = False
             Return False
         End If
         ProjectID = If(Not IsDBNull(dr.Item("prj_project_id")), dr.Field(Of Integer)("prj_project_id"), "")
