@@ -84,7 +84,7 @@ Public Class TS_TimeSegment
 
             _Type = value
             For i = 0 To Days.Count - 1
-                Days(i).Type = _Type
+                Days(i).Type = Type
             Next
 
             ' This clears the old error. The Type event that follows re-runs Validate and sets a
@@ -411,18 +411,18 @@ Public Class TS_TimeSegment
 
                 ' Only an empty name or another type's default name is replaced, so a name the
                 ' user typed survives a type change. Nothing compares equal to "" here.
-                If SegmentName = "" Or SegmentName = defaultName_PauseSegment Then
+                If SegmentName = "" Or SegmentName = defaultName_PauseSegment Or SegmentName = defaultName_TimeWithPauseSegment Then
                     SegmentName = defaultName_TimeSegment
                 End If
 
             Case SegmentType.TimeWithPause
 
-                If SegmentName = "" Or SegmentName = defaultName_TimeSegment Then
+                If SegmentName = "" Or SegmentName = defaultName_TimeSegment Or SegmentName = defaultName_PauseSegment Then
                     SegmentName = defaultName_TimeWithPauseSegment
                 End If
 
             Case SegmentType.Pause
-                If SegmentName = "" Or SegmentName = defaultName_TimeSegment Then
+                If SegmentName = "" Or SegmentName = defaultName_TimeSegment Or SegmentName = defaultName_TimeWithPauseSegment Then
                     SegmentName = defaultName_PauseSegment
                 End If
 
