@@ -214,6 +214,7 @@ Public Class TS_TimeSegment_Day
     Public Sub New(ByVal segType As SegmentType, ByVal daynumber As DayOfWeek, ByVal Parent As TS_TimeSegment)
         ' Pause segments get a flexible break and all others a fixed one.
         New_Sub(segType, daynumber, If(segType = SegmentType.Pause, PauseMode.flexible, PauseMode.fixed))
+        Me.Parent = Parent
     End Sub
     Public Sub New(ByVal segType As SegmentType, ByVal daynumber As DayOfWeek, ByVal pMode As PauseMode)
         New_Sub(segType, daynumber, pMode)
@@ -254,7 +255,7 @@ Public Class TS_TimeSegment_Day
         Else
             ' The other segment's end is its own EndTime, which includes its break when it has
             ' one.
-            Return ((OtherSegment.ServiceChunk.StartTime >= Me.ServiceChunk.StartTime And OtherSegment.ServiceChunk.StartTime <= EndTime) Or (OtherSegment.EndTime >= Me.ServiceChunk.StartTime And OtherSegment.EndTime <= EndTime))
+            Return ((OtherSegment.ServiceChunk.StartTime >= Me.ServiceChunk.StartTime And OtherSegment.ServiceChunk.StartTime <= EndTime) Or (OtherSegment.EndTime >= Me.ServiceChunk.StartTime And OtherSegment.EndTime <= EndTime) Or (OtherSegment.ServiceChunk.StartTime <= Me.ServiceChunk.StartTime And OtherSegment.EndTime >= EndTime))
         End If
     End Function
 
@@ -262,7 +263,7 @@ Public Class TS_TimeSegment_Day
         If Type = SegmentType.Pause Then
             Return False
         Else
-            Return ((TimeToCheckStart >= ServiceChunk.StartTime And TimeToCheckStart <= EndTime) Or (TimeToCheckEnd >= ServiceChunk.StartTime And TimeToCheckEnd <= EndTime))
+            Return ((TimeToCheckStart >= ServiceChunk.StartTime And TimeToCheckStart <= EndTime) Or (TimeToCheckEnd >= ServiceChunk.StartTime And TimeToCheckEnd <= EndTime) Or (TimeToCheckStart <= ServiceChunk.StartTime And TimeToCheckEnd >= EndTime))
         End If
     End Function
 
