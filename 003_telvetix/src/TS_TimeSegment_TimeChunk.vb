@@ -22,10 +22,14 @@ Public Class TS_TimeSegment_TimeChunk
     Private _MaxDuration As TimeSpan
     Private _MinimumService As TimeSpan
 
-    Public ReadOnly Property PeriodType As PeriodType
+    <JsonProperty()>
+    Public Property PeriodType As PeriodType
         Get
             Return _PeriodType
         End Get
+        Private Set(value As PeriodType)
+            _PeriodType = value
+        End Set
     End Property
 
     Public Overrides Property StartTime As TimeSpan
