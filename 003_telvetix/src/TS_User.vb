@@ -183,7 +183,9 @@ Public Class TS_User
         ' Calendars is replaced, not appended to, so each call reflects only the last period
         ' loaded.
         Calendars = New List(Of TS_Calendar)
+        Dim CloseConn As Boolean = Conn Is Nothing
         If Conn Is Nothing Then Conn = mysql.NewCN(True)
+        Try
 
         With mysql.FillDT(Sql, Conn, args)
             For Each dr As DataRow In .Rows
@@ -194,6 +196,12 @@ Public Class TS_User
                 Calendars.Add(c)
             Next
         End With
+        Finally
+            If CloseConn Then
+                Conn.Close()
+                Conn.Dispose()
+            End If
+        End Try
 
         Calendars = Calendars
     End Sub
@@ -225,6 +233,7 @@ Public Class TS_User
             SqlConnection = mysql.NewCN(False)
             CloseConn = True
         End If
+        Try
 
         'Creo la stringa della query
         Dim SqlQuery As String = mdlTS.Helper_GetRecordsQuery(Me, PeriodStart, PeriodEnd, Selection, ExtraData)
@@ -241,13 +250,14 @@ Public Class TS_User
                 ' partial list.
                 If CModule.tsglobal.STOP_ALL Then Exit For
             Next
-
+        End With
+        Return Records
+        Finally
             If CloseConn = True Then
                 SqlConnection.Close()
                 SqlConnection.Dispose()
             End If
-        End With
-        Return Records
+        End Try
     End Function
 
     ''' <summary>
