@@ -55,6 +55,7 @@ Public Class TS_WorkCode_Function
         TempRet.ID = ID
         TempRet.Title = Title
         TempRet.hook = hook
+        TempRet.Repeatable = Repeatable
         TempRet.Order = Order
         Return TempRet
     End Function
