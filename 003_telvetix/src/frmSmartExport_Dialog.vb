@@ -30,11 +30,15 @@ Public Class frmSmartExport_Dialog
         ' Threading.Timer runs on a pool thread, at once and then every 350 ms, so the label is
         ' updated through Invoke. hh is only the hours part, so 26 hours shows as 02:00:00.
         TimerUpdate = New System.Threading.Timer(Sub(x)
-                                                     Lb_TimeTaken.Invoke(
-                                                         Sub()
-                                                             Lb_TimeTaken.Text = $"Elapsed Time: {Sp.Elapsed.ToString("hh\:mm\:ss")}"
-                                                         End Sub
-                                                     )
+                                                     Try
+                                                         Lb_TimeTaken.Invoke(
+                                                             Sub()
+                                                                 Lb_TimeTaken.Text = $"Elapsed Time: {Sp.Elapsed.ToString("hh\:mm\:ss")}"
+                                                             End Sub
+                                                         )
+                                                     Catch ex As ObjectDisposedException
+                                                     Catch ex As InvalidOperationException
+                                                     End Try
                                                  End Sub, Nothing, 0, 350)
 
         ' Set up progress
@@ -67,10 +71,10 @@ Public Class frmSmartExport_Dialog
                                                                     End Sub
                                                                 )
                                                               SE_Proc.SE.ThInterrupt = True
-                                                              Cursor.Current = Cursors.WaitCursor
+                                                              Me.Invoke(Sub() Me.UseWaitCursor = True)
                                                               SE_Proc.SE.ThMain.Join()
-                                                              Cursor.Current = Cursors.Default
-                                                              Me.Close()
+                                                              Me.Invoke(Sub() Me.UseWaitCursor = False)
+                                                              Me.Invoke(Sub() Me.Close())
                                                           End Sub)
                 thwait.IsBackground = True
                 thwait.Start()
