@@ -171,6 +171,7 @@ Partial Public Module mdlCloud
 
 
                                                    Catch ex As Exception
+                                                       tsglobal.WriteLog($"[Ex]ts_web_send_mail.Send(): {ex.Message}", True)
 
 
                                                    End Try
