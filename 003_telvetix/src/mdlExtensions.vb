@@ -259,6 +259,7 @@ Public Module mdlExtensions
             s = New ListViewColumnSorter
             listview.ListViewItemSorter = s
             s.SortColumn = If(column_number Is Nothing, 0, column_number)
+            column_number = s.SortColumn
             s.Order = SortOrder.Ascending
             toChange = False
         Else
