@@ -252,11 +252,11 @@ Public Module mdlListViewRecord
                             If rh.Corrections.CalculationState = RecordCalculationState.Pending Or rh.Corrections.CalculationState = RecordCalculationState.CalculationLocked Or rh.Corrections.HasCorrection Then
                                 Dim window_past As Date = Now.AddMinutes(-APP.TimeSettings.MaxTimeBetweenRecords)
                                 Dim window_fut As Date = Now.Date.AddDays(1).AddSeconds(-1)
-                                ' The user's latest valid record, if it is a check-in whose date
-                                ' at midnight lies between Now minus MaxTimeBetweenRecords minutes
+                                ' The user's latest valid record, if it is a check-in whose time
+                                ' lies between Now minus MaxTimeBetweenRecords minutes
                                 ' and 23:59:59 today, is left uncoloured. With 600 minutes the
                                 ' window opens 10 hours ago.
-                                If Not (rh.logAction = ts_directions.CheckIn AndAlso rh.logTime.Date.Between(window_past, window_fut) AndAlso rh Is itemTrecords_col(rh.idUser).Last(Function(m) m.Valid)) Then
+                                If Not (rh.logAction = ts_directions.CheckIn AndAlso rh.logTime.Between(window_past, window_fut) AndAlso rh Is itemTrecords_col(rh.idUser).Last(Function(m) m.Valid)) Then
                                     lv1.BackColor = O1
                                 End If
                             End If
