@@ -177,11 +177,11 @@ namespace CModule.Classes.Presence
 
                
 
-                // Days get the stored type, not the effective one the getter returns; a later
-                // Flexibility change pushes the effective type instead (see OnMePropertyChanged).
+                // Days get the effective type the getter returns, as a Flexibility change pushes
+                // it (see OnMePropertyChanged).
                 for (int i = 0; i < Days.Count(); i++)
                 {
-                    Days[i].Type = _Type;
+                    Days[i].Type = Type;
                 }
                 // Clears any message left by an earlier Validate, since that message was computed
                 // for the previous type.
@@ -539,23 +539,21 @@ namespace CModule.Classes.Presence
             switch (this.Type)
             {
                 case ESegmentType.Time:
-                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_PauseSegment)
+                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_PauseSegment || this.SegmentName == this.defaultName_TimeWithPauseSegment)
                     {
                         this.SegmentName = this.defaultName_TimeSegment;
                     }
                     break;
 
                 case ESegmentType.Pause:
-                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_TimeSegment)
+                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_TimeSegment || this.SegmentName == this.defaultName_TimeWithPauseSegment)
                     {
                         this.SegmentName = this.defaultName_PauseSegment;
                     }
                     break;
 
                 case ESegmentType.TimeWithPause:
-                    // Only the plain working-time default is replaced here; the pause default is
-                    // kept.
-                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_TimeSegment)
+                    if (this.SegmentName == "" || this.SegmentName == this.defaultName_TimeSegment || this.SegmentName == this.defaultName_PauseSegment)
                     {
                         this.SegmentName = this.defaultName_TimeWithPauseSegment;
                     }

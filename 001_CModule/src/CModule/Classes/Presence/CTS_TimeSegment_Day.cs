@@ -206,10 +206,11 @@ namespace CModule.Classes.Presence
             if ((Type == ESegmentType.Pause) || OtherSegment.Type == ESegmentType.Pause)
                 return false;
 
-            // True when either endpoint of the other segment lies within this one, bounds
-            // inclusive.
+            // True when either endpoint of the other segment lies within this one, or the other
+            // segment encloses this one, bounds inclusive.
             return (OtherSegment.ServiceChunk.StartTime >= ServiceChunk.StartTime && OtherSegment.ServiceChunk.StartTime <= EndTime) ||
-                (OtherSegment.EndTime >= ServiceChunk.StartTime && OtherSegment.EndTime <= EndTime);
+                (OtherSegment.EndTime >= ServiceChunk.StartTime && OtherSegment.EndTime <= EndTime) ||
+                (OtherSegment.ServiceChunk.StartTime <= ServiceChunk.StartTime && OtherSegment.EndTime >= EndTime);
         }
 
         public bool IsInside(TimeSpan TimeToCheckStart, TimeSpan TimeToCheckEnd)
@@ -219,7 +220,8 @@ namespace CModule.Classes.Presence
 
 
             return (TimeToCheckStart >= ServiceChunk.StartTime && TimeToCheckStart <= EndTime) ||
-                (TimeToCheckEnd >= ServiceChunk.StartTime && TimeToCheckEnd <= EndTime);
+                (TimeToCheckEnd >= ServiceChunk.StartTime && TimeToCheckEnd <= EndTime) ||
+                (TimeToCheckStart <= ServiceChunk.StartTime && TimeToCheckEnd >= EndTime);
         }
 
         public bool Validate()
