@@ -167,6 +167,26 @@ Public Class CalculationEngineTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The period of a report: a week across New Year stays one week, and of an entrance and an exit
+    ''' of the same minute the entrance comes first, in whatever order they are read.
+    ''' </summary>
+    <Fact>
+    Public Sub CalcPeriod_KeepsAWeekAcrossNewYearWhole_AndPutsTheEntranceBeforeTheExitOfTheSameMinute()
+        Using db As New TestDatabase()
+            SeedStaff()
+            Dim Anna As New TS_User(101, False)
+            Dim NewYear As New TS_CalcPeriod(#12/30/2024#, #1/5/2025#, Anna, New TS_CalcOptions)
+            Assert.Same(NewYear.Days(#12/31/2024#).Week, NewYear.Days(#1/1/2025#).Week)
+
+            Punch(101, 0, 12, ts_directions.Exit) : Punch(101, 0, 12, ts_directions.Entrance)
+            Dim Records = Tree().GetRecordsDividedByUser(Monday, Sunday, RecordDirections.Both, RecordExtraInformation.None)(101)
+            Dim Period As New TS_CalcPeriod(Monday, Sunday, Anna, New TS_CalcOptions)
+            Period.PreProccess(Records.OrderByDescending(Function(r) r.logAction).ToList, TS_ProjectsManager.GetManager(True))
+            Assert.Equal({CInt(ts_directions.Entrance), CInt(ts_directions.Exit)}, Period.Records.Select(Function(r) CInt(r.Corrections.logAction)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Report_RoundsTheDaysTotals_SharingTheRoundingBetweenDayAndNight()
         Using db As New TestDatabase()

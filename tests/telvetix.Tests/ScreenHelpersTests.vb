@@ -121,6 +121,31 @@ Public Class ScreenHelpersTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The first sort of a list without a sorter takes its first column; the simple sorter reads
+    ''' numbers in the culture's format (Italian: "1.000" is a thousand).
+    ''' </summary>
+    <Fact>
+    Public Sub ListSorters_FirstSortTakesTheFirstColumn_SimpleSorterReadsNumbersInTheCulturesFormat()
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Using form As New Form, list As New ListView With {.View = View.Details}
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+            form.Controls.Add(list)
+            form.Show()
+            list.Columns.Add("Hours")
+            For Each Hours In {"20", "1.000", "5"}
+                list.Items.Add(Hours)
+            Next
+            Dim texts = Function() list.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray
+            SortByColumn(list)
+            Assert.Equal({"1.000", "5", "20"}, texts())
+            list.ListViewItemSorter = New simpleListviewSorter(0, SortOrder.Ascending)
+            list.Sort()
+            Assert.Equal({"5", "20", "1.000"}, texts())
+        End Using
+        Threading.Thread.CurrentThread.CurrentCulture = Culture
+    End Sub
+
     <Fact>
     Public Sub Check_SAP_version_AcceptsTheRuntimeFromP22_InTheAssemblyCache()
         Dim root As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))

@@ -142,9 +142,14 @@ Public Class WorkCodeTests
             Man.RefreshFromDB()
             Assert.Equal("yes yes no", May("7"))
 
-            Man.Projects.Find(Function(p) p.Name = "Site works").Delete()
+            Site = Man.Projects.Find(Function(p) p.Name = "Site works")
+            Site.Delete()
             Man.RefreshFromDB()
             Assert.Equal("no no no", May("7"))
+            ' Reverting the deleted project finds no row; it is still edited as any other.
+            Assert.False(Site.Revert())
+            Site.Name = "Site"
+            Assert.True(Site.RequiresSave)
         End Using
     End Sub
 
@@ -164,6 +169,8 @@ Public Class WorkCodeTests
             Visit.AddFunction(Man.GetWorkcodeFunctions()(3).Clone(Visit))
             Man.SaveWorkcodes()
             Visit.RemoveFunction(Visit.Functions.First)
+            ' The remaining function still hooks the day's calculation.
+            Assert.True(Visit.Hooks.Contains(WorkCodeHooks.BeforeCalculateWholeDay))
             Visit.Title = "Visits"
             Man.SaveWorkcodes()
 
