@@ -127,7 +127,8 @@ Public Class TS_TimeSegment_TimeChunk
         Me.Duration = Duration
         Me.MaxDuration = MaxDuration
         Me.MinimumService = MinimumService
-        ' The period type can only be set here and is read-only afterwards.
+        ' The period type is set here; afterwards only the JSON reader sets it, through the
+        ' private setter.
         Me._PeriodType = PeriodType
         Me.PauseMode = PauseMode
 
