@@ -298,12 +298,12 @@ Public Class TS_Database
             End While
 
 
-            ' The timeout is 2 min = 120000 ms. On timeout the process is killed, ret stays False,
-            ' and the partial .sql is not compressed.
+            ' The timeout is 2 min = 120000 ms. On timeout the process is killed; then, or when
+            ' mysqldump ends with an error, ret stays False and the .sql is not compressed.
             Dim msec As Integer = 2 * 60 * 1000
             If Not processDump.WaitForExit(msec) Then
                 processDump.Kill()
-            Else
+            ElseIf processDump.ExitCode = 0 Then
                 ret = True
                 Console.WriteLine(String.Format("DB dump completed '{0}', dump output: [{1}]", sqlTemp, sb.ToString))
             End If
@@ -317,8 +317,10 @@ Public Class TS_Database
                 Dim er As String = ""
                 If Not SharpZip.CompressFileToZip(sqlTemp, DumpName, er, "", False) Then
                     WriteLog(er, False)
+                    ret = False
+                Else
+                    Console.WriteLine(String.Format("Dump compression completed '{0}'", DumpName))
                 End If
-                Console.WriteLine(String.Format("Dump compression completed '{0}'", DumpName))
             End If
 
             IO.File.Delete(sqlTemp)
@@ -358,14 +360,14 @@ Public Class TS_Database
             processDump.StandardInput.Close()
 
             ' The timeout is 10 min = 600000 ms. The dump file is deleted only when the restore
-            ' ends in time and delete_dump_after_restore is True.
+            ' ends in time without an error and delete_dump_after_restore is True.
             Dim msec As Integer = 10 * 60 * 1000
 
             WriteLog("DB restore starting now", True)
             If Not processDump.WaitForExit(msec) Then
                 WriteLog("DB restore timeout :-(", True)
                 processDump.Kill()
-            Else
+            ElseIf processDump.ExitCode = 0 Then
 
                 If delete_dump_after_restore Then
                     IO.File.Delete(DumpFile)

@@ -58,6 +58,19 @@ Public Class DatabaseTests
                 Assert.Equal(7, ToolKit.mysql.Scalar(Of Integer)("SELECT idUser FROM ts_records"))
                 Assert.Equal("db-token", ToolKit.mysql.Scalar(Of String)("SELECT Val1 FROM ts_settings WHERE Cod = 8"))
                 Assert.False(File.Exists(tsglobal.Folder.Tmp & "restore.sql"))
+
+                ' A dump that mysqldump refuses or that cannot be zipped, and a restore that mysql
+                ' refuses, fail; the refused dump is kept.
+                database.Name = "no_such_database"
+                Assert.False(database.Dump())
+                database.Name = source.Name
+                File.WriteAllText(folders.Dir & "file", "")
+                database.dumpPath = folders.Dir & "file/"
+                Assert.False(database.Dump())
+                database.Name = target.Name
+                File.WriteAllText(tsglobal.Folder.Tmp & "restore.sql", "NOT SQL;")
+                Assert.False(database.Restore())
+                Assert.True(File.Exists(tsglobal.Folder.Tmp & "restore.sql"))
             Finally
                 database.dumpPath = dumpPath
                 ToolKit.mysql.ConnectionString = TestDatabase.Server
