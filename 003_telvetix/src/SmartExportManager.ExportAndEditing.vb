@@ -425,7 +425,7 @@ Partial Public Class SmartExportManager
             Dim SeObj As SE_Loop = Obj
             Dim Oo = SeObj.Clone
             If Not (IsNothing(SeObj.Parent)) Then
-                CType(SelectedLoop.Parent, ISERepeatableContainer).AddNewItem(Oo)
+                CType(SeObj.Parent, ISERepeatableContainer).AddNewItem(Oo)
             Else
                 ObjectExport_List.Add(Oo)
             End If
@@ -453,8 +453,8 @@ Partial Public Class SmartExportManager
         ElseIf TypeOf Obj Is ISERepeatableContainer Then
             Dim SeLo As ISERepeatableContainer = Obj
             If Not (IsNothing(SeLo.Parent)) Then
-                Dim Ob As ISERepeatableContainer = CType(SelectedLoop.Parent, ISERepeatableContainer)
-                Ob.RemoveItem(SelectedLoop)
+                Dim Ob As ISERepeatableContainer = CType(SeLo.Parent, ISERepeatableContainer)
+                Ob.RemoveItem(SeLo)
                 SelectedLoop = Ob
             Else
                 ObjectExport_List.Remove(Obj)
