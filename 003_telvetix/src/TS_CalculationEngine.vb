@@ -186,7 +186,7 @@ Public Class TS_CalculationEngine
         UserDeptSelection.FillAbsences(ISel, TS_CalcPeriod.GetCalcDateStart(DateStart), TS_CalcPeriod.GetCalcDateEnd(DateEnd))
         UserDeptSelection.FillRules(ISel)
         For Each U In Users
-            Dim UserRecords As List(Of TS_Record) = RecordsDividedByUser(U.idUser)
+            Dim UserRecords As List(Of TS_Record) = If(RecordsDividedByUser.ContainsKey(U.idUser), RecordsDividedByUser(U.idUser), New List(Of TS_Record))
             Result.Add(U, GetReportData(UserDeptSelection, UserRecords, U, DateStart, DateEnd))
         Next
         Return Result
@@ -1579,14 +1579,12 @@ Public Class TS_CalculationEngine
             BinOne += MinutesToTakeAway + ValueOne
             ValueTwo += ValueOne
             If ValueTwo < 0 Then
-                BinTwo -= ValueTwo - ValueOne
+                BinTwo += ValueTwo - ValueOne
                 ValueTwo = 0
             Else
                 BinTwo -= (ValueOne)
             End If
             ValueOne = 0
-
-            BinTwo = Math.Abs(BinTwo)
         Else
             BinOne += MinutesToTakeAway
         End If
@@ -1957,7 +1955,7 @@ Public Class TS_CalculationEngine
                     'Ok, it means that is a must, precision musth be at least flip range or higher, but never below.
                     'The search window for a flip, is the same as the clock correction windows at that point 
                     Dim PreWindow = If(TLpoint.AlignmentPre > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
-                    Dim PostWindow = If(TLpoint.AlignmentPost > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
+                    Dim PostWindow = If(TLpoint.AlignmentPost > TLpoint.FlipRange, TLpoint.AlignmentPost, TLpoint.FlipRange)
                     ' The search window reaches at least FlipRange on each side of the
                     ' schedule point.
                     Dim StartSearchTime As TimeSpan = TLpoint.Time.Add(New TimeSpan(0, 0 - PostWindow, 0))
@@ -2009,7 +2007,7 @@ Public Class TS_CalculationEngine
                 'Ok, it means that is a must, precision musth be at least flip range or higher, but never below.
                 'The search window for a flip, is the same as the clock correction windows at that point 
                 Dim PreWindow = If(TLpoint.AlignmentPre > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
-                Dim PostWindow = If(TLpoint.AlignmentPost > TLpoint.FlipRange, TLpoint.AlignmentPre, TLpoint.FlipRange)
+                Dim PostWindow = If(TLpoint.AlignmentPost > TLpoint.FlipRange, TLpoint.AlignmentPost, TLpoint.FlipRange)
                 Dim StartSearchTime As TimeSpan = TLpoint.Time.Add(New TimeSpan(0, 0 - PostWindow, 0))
                 Dim EndInSearchTime As TimeSpan = TLpoint.Time.Add(New TimeSpan(0, PreWindow, 0))
                 Dim WorkTimeChunk As New TS_TimeChunk(StartSearchTime, EndInSearchTime)

@@ -187,6 +187,14 @@ Public Class CalculationEngineTests
         End Using
     End Sub
 
+    ''' <summary>Minutes taken from two amounts are added to what their bins already hold.</summary>
+    <Fact>
+    Public Sub RemoveFromFirstValueThenSecond_AddsWhatItTakesToTheBins()
+        Dim One = 30, Two = 50, BinOne = 5, BinTwo = 10
+        TS_CalculationEngine.RemoveFromFirstValueThenSecond(One, Two, 100, BinOne, BinTwo)
+        Assert.Equal({0, 0, 35, 60}, {One, Two, BinOne, BinTwo})
+    End Sub
+
     <Fact>
     Public Sub Report_RoundsTheDaysTotals_SharingTheRoundingBetweenDayAndNight()
         Using db As New TestDatabase()
@@ -205,6 +213,12 @@ Public Class CalculationEngineTests
             ' 367 minutes of overtime, 300 by day and 67 by night, round down to 360: the night
             ' part gives up its odd minutes, 300 and 60.
             Assert.Equal("cal 480 ord 480/0 ot 300/60 disc 0/0 svc 780/67 absG 0 absNG 0 pause 0", Totals(Report(102).Days(Monday)))
+            ' The department's report holds Anna, who has no punches: her planned day is an absence.
+            Dim Tree = EngineWeek.Tree()
+            Dim Engine = NewEngine()
+            Dim Reports = Engine.GetReportData(Tree, Tree.Find(Function(d) d.IdDept = 2), Monday, Sunday)
+            Reports.Values.ToList.ForEach(Sub(p) Engine.Calc(p))
+            Assert.Equal("cal 480 ord 0/0 ot 0/0 disc 0/0 svc 0/0 absG 0 absNG 480 pause 0", Totals(Reports.Single(Function(r) r.Key.idUser = 101).Value.Days(Monday)))
         End Using
     End Sub
 End Class
