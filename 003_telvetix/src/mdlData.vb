@@ -283,7 +283,7 @@ Public Module mdlData
                 Dim dr As MySqlDataReader =
                     ToolKit.mysql.Reader(
                         "Select * from Ts_Schedules_ex e " &
-                        "INNER JOIN ts_schedules_ex_cloud c USING (ex_id) Where ExID = @ExID",
+                        "INNER JOIN ts_schedules_ex_cloud c USING (IdEx) Where e.IdEx = @ExID",
                         cn, {ExID})
                 While dr.Read
                     idEx = CInt(dr("IdEx"))
@@ -297,7 +297,7 @@ Public Module mdlData
                     exCode = CStr(dr("exCode"))
                     exLen_time = CInt(dr("exLen_time"))
                     exLen_days = CInt(dr("exLen_days"))
-                    cloud_cod = CStr(dr("ada_req_cod"))
+                    cloud_cod = CStr(dr("ada_cod"))
                 End While
             End Using
 
@@ -411,8 +411,8 @@ Public Module mdlData
 
         End Function
 
-        Public Function Clone() As TS_Calendar
-            Return DirectCast(MemberwiseClone(), TS_Calendar)
+        Public Function Clone() As UserSchedulesEx_Record
+            Return DirectCast(MemberwiseClone(), UserSchedulesEx_Record)
         End Function
 
         Public ReadOnly Property WriteEx As String
@@ -433,11 +433,11 @@ Public Module mdlData
         End Property
         Public Function DateInsideAbssencePeriod(DateToCheck As Date) As Boolean
             Dim StartSchedule As Date = dayStart
-            ' The check is inclusive at both ends from dayStart to dayStart + exLen_days; e.g.
-            ' dayStart 10th, exLen_days 3 is true from the 10th through the 13th.
+            ' The check runs from dayStart up to, not including, dayStart + exLen_days; e.g.
+            ' dayStart 10th, exLen_days 3 is true from the 10th through the end of the 12th.
             Dim EndSchedule As Date = dayStart.AddDays(exLen_days)
 
-            If StartSchedule <= DateToCheck And DateToCheck <= EndSchedule Then
+            If StartSchedule <= DateToCheck And DateToCheck < EndSchedule Then
                 Return True
             Else
                 Return False

@@ -20,6 +20,12 @@ Public Class AbsenceTests
             ' A period the absence does not reach finds nothing.
             Assert.False(New mdlData.UserSchedulesEx(UserDbId(101), Monday.AddDays(4), Sunday).HasRecords)
             Assert.Equal(Holiday.idEx, New mdlData.UserSchedulesEx_Record("ADA-1").idEx)
+            ' Read by its key, with its cloud code; a copy; the day after its last day is outside it.
+            Dim ById As New mdlData.UserSchedulesEx_Record(Holiday.idEx)
+            Assert.Equal("ADA-1 FR", ById.cloud_cod & " " & ById.exCode)
+            Assert.Equal("Ferie", ById.Clone().exWhy)
+            Assert.True(ById.DateInsideAbssencePeriod(Monday.AddDays(3).AddHours(12)))
+            Assert.False(ById.DateInsideAbssencePeriod(Monday.AddDays(4)))
 
             ' Shortened to two hours on two days.
             Stored.exLen_days = 2
