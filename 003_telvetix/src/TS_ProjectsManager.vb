@@ -237,7 +237,7 @@ Public Class TS_ProjectsManager
                 Return GenarateFakeWorkcode(PNumber)
             End If
         Catch ex As Exception
-            Return GenarateFakeWorkcode(PNumber)
+            Return GenarateFakeWorkcode(0)
         End Try
     End Function
 

@@ -133,6 +133,8 @@ Public Class WorkCodeTests
             ' Anna, Bruno, Carla; code 0 is anybody's.
             Assert.Equal("yes no yes", May("7"))
             Assert.Equal("yes yes yes", May("0"))
+            ' A number that is no number stands for code 0.
+            Assert.Equal("yes yes yes", May("x"))
 
             Site = Man.Projects.Find(Function(p) p.Name = "Site works")
             Site.ExclUsers.Clear()
