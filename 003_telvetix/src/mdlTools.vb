@@ -96,7 +96,7 @@ Public Module mdlTools
                     Dim V As String = Path.GetFileName(folder).Split("_")(0)
                     If Version = V Then
                         Return True
-                    ElseIf IsNumeric(V.Replace(".", "")) AndAlso IsNumeric(Version.Replace(".", "")) AndAlso CInt(V.Replace(".", "")) >= CInt(Version.Replace(".", "")) Then
+                    ElseIf IsNumeric(V.Replace(".", "")) AndAlso IsNumeric(Version.Replace(".", "")) AndAlso New System.Version(V) >= New System.Version(Version) Then
                         Return True
                     End If
                 Catch ex As Exception

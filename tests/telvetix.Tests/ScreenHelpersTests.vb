@@ -157,6 +157,9 @@ Public Class ScreenHelpersTests
             Directory.CreateDirectory(Path.Combine(engine, "13.0.2000.0__692fbea5521e1304"))
             Assert.False(Check_SAP_version())
             Assert.Equal("13.0.2000.0__692fbea5521e1304", Path.GetFileName(GetAssembly(GACKey.SAP_CR.CR_X86_Engine, "13.0.2000.0")))
+            ' A build of the base with a longer last part is still below P22.
+            Directory.CreateDirectory(Path.Combine(engine, "13.0.2000.10__692fbea5521e1304"))
+            Assert.False(Check_SAP_version())
             Directory.CreateDirectory(Path.Combine(engine, "13.0.4000.0__692fbea5521e1304"))
             Assert.True(Check_SAP_version())
         Finally
