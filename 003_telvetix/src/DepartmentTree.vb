@@ -178,12 +178,12 @@ SetVisible:
     End Sub
 
     ''' <summary>
-    ''' Fills from department 1 downwards. TopNodes is not cleared first, so repeated calls add
-    ''' another copy of the tree.
+    ''' Fills from department 1 downwards, in place of the previous top nodes.
     ''' </summary>
     Public Overrides Sub FillTree(UserOptions As DTreeUserOptions)
         'Default behaviour
         'Fills Tree DOWNARDS from first top departmento
+        TopNodes.Clear()
 
         Helper_FillTree(1, UserDeptType.Department, FillDirection.Downwards, UserOptions)
         'Controllo

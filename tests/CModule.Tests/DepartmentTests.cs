@@ -83,6 +83,8 @@ namespace CModule.Tests
                 Seed();
                 var tree = new CDepartmentTree();
                 tree.FillTree(new DTreeUserOptions { ShowInactive = true });
+                // filled again, it holds the same nodes once
+                tree.FillTree(new DTreeUserOptions { ShowInactive = true });
 
                 Assert.Equal(new[] { 1, 2, 3, 4 }, Ids(tree));
                 Assert.Equal(new[] { "Bianchi", "Rossi", "Verdi" }, Names(tree.GetUsers()));

@@ -10,6 +10,8 @@ Public Class DepartmentTreeTests
         Using db As New TestDatabase()
             Seed()
             Dim Tree = EngineWeek.Tree()
+            ' Filled again, it holds the same nodes once.
+            Tree.FillTree()
             Dim Root = Tree.TopNodes.Single()
             Assert.Equal({1, 2}, Tree.ListAllNodes.Select(Function(d) d.IdDept).ToArray)
             Dim Users = Tree.GetUsers(Root)

@@ -225,11 +225,12 @@ namespace CModule
         }
 
         /// <summary>
-        /// Always fills downwards from department 1, which must exist in ts_depts. If it does not,
-        /// nothing is added.
+        /// Always fills downwards from department 1, which must exist in ts_depts, in place of the
+        /// previous top nodes. If it does not exist, the tree is left empty.
         /// </summary>
         public override void FillTree(DTreeUserOptions UserOptions)
         {
+            TopNodes.Clear();
             Helper_FillTree(1, UserDeptType.Dept, EFillDirection.Downwards, UserOptions);
             SetDeptVisible();
         }
