@@ -432,6 +432,24 @@ namespace CModule.Tests
                     new CTS_User { idUser = 5, Username = "Elena", Card = "1001", Pwd = "" } }, ref cancel);
                 Assert.Equal("incomplete uncompatible", string.Join(" ", result.rows.Select(r => r.result)));
                 Assert.Equal(2, TCVIOACCESS_COM.Simulator.Users.Count);
+                // a card number past the 32-bit signed range goes up whole
+                Assert.True(device.SetUsers(new List<CTS_User> { new CTS_User { idUser = 6, Username = "Franco", Card = "3000000000", Pwd = "" } }, ref cancel).Success);
+                Assert.Contains(TCVIOACCESS_COM.Simulator.Users, u => u.CardID == "B2D05E00");
+            }
+        }
+
+        [Fact]
+        public void CardController_APunchOfAPasswordCard_GoesToTheUserOfTheWholePassword()
+        {
+            using (new TestDatabase())
+            {
+                Seed(ts_devices.M3);
+                mysql.Execute("INSERT INTO ts_users (idUser, Username, Pwd) VALUES (8, 'Short', '12345'), (9, 'Whole', '123456')");
+                TCVIOACCESS_COM.Simulator.Records.Clear();
+                TCVIOACCESS_COM.Simulator.Records.Add(new CvRecord { CardID = "12345600", Time = new DateTime(2024, 3, 4, 8, 0, 0), TypeID = 1 });
+                IA_Device device = NewDevice(ts_devices.M3);
+                Assert.True(device.Connect(false));
+                Assert.Equal(9, device.GetRecords().Single().idUser);
             }
         }
 

@@ -387,15 +387,15 @@ namespace CModule.Devices
                                 string CardPwdCut = item.tmp1.ToString().Substring(0, 6).Replace("F", "0");
                                 // The list holds the 6-character cut plus each shorter form made
                                 // by dropping a trailing character while the last one is '0', so
-                                // "120000" also tries "12000", "1200", "120" and "12"; the first
-                                // match by idUser wins.
+                                // "120000" also tries "12000", "1200", "120" and "12", and
+                                // "123456" only itself; the first match by idUser wins.
                                 string strQ = "SELECT idUser FROM ts_users WHERE (Pwd = '" + CardPwdCut +"'";
-                                do
+                                while (CardPwdCut.Substring(CardPwdCut.Length - 1, 1) == "0")
                                 {
                                     CardPwdCut = CardPwdCut.Substring(0, CardPwdCut.Length - 1);
                                     if (CardPwdCut.Length == 0) break;
                                     strQ += " Or Pwd = '" + CardPwdCut + "'";
-                                } while (CardPwdCut.Substring(CardPwdCut.Length - 1, 1) == "0");
+                                }
                                 strQ += ") ORDER BY idUser";
 
                                 int? id = mysql.Scalar<int?>(strQ);
@@ -743,12 +743,12 @@ namespace CModule.Devices
                                 // field.
                                 if (hc.Length > 0 && hp.Length > 0)
                                 {
-                                    hc = hc.ToInt().ToString("X");
+                                    hc = ((long)hc.ToDecimal()).ToString("X");
                                     type = 2;
                                 }
                                 else if (hc.Length > 0 && hp.Length == 0)
                                 {
-                                    hc = hc.ToInt().ToString("X");
+                                    hc = ((long)hc.ToDecimal()).ToString("X");
                                     hp = "FFFFFF";
                                     type = 0;
                                 }
