@@ -338,7 +338,7 @@ namespace Launcher
 
             Process tuoProcesso = mainProcess?
                 .AsEnumerable()
-                .Where(p => p.StartInfo.Environment["Username"] == Environment.UserName)?
+                .Where(p => p.SessionId == Process.GetCurrentProcess().SessionId)?
                 .First();
             while (tuoProcesso?.HasExited == false)
             {
@@ -352,7 +352,7 @@ namespace Launcher
                 if (mainProcess != null && mainProcess.Length != 0)
                     tuoProcesso = mainProcess?
                     .AsEnumerable()
-                    .Where(p => p.StartInfo.Environment["Username"] == Environment.UserName)?
+                    .Where(p => p.SessionId == Process.GetCurrentProcess().SessionId)?
                     .First();
             }
             lLog.Text = tsglobal.GLS(Program.LauncherLanguageSection, "Llog_startUpdateCheck");
@@ -365,7 +365,7 @@ namespace Launcher
                 return false;
 
             return mainProcess.AsEnumerable()
-                .Any(p => p.StartInfo.Environment["Username"] == Environment.UserName && !p.HasExited);
+                .Any(p => p.SessionId == Process.GetCurrentProcess().SessionId && !p.HasExited);
         }
 
         private void CheckDiskSpace()
