@@ -187,6 +187,28 @@ Public Class CalculationEngineTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The flip window of the 17:00 exit reaches as far as its late alignment (60 minutes) where
+    ''' that is wider than the flip range (10): an entrance punched at 16:52 is taken as the exit.
+    ''' </summary>
+    <Fact>
+    Public Sub CorrectedRecords_AnEntranceInsideTheFlipWindowOfTheExit_IsTakenAsTheExit()
+        Using db As New TestDatabase()
+            SeedStaff()
+            Dim Office = OfficeTimetable()
+            Office.Segments(0).FlipRange = 10
+            Office.Segments(0).allineamento_out = New TS_Allineamento(2, 60)
+            Plan(Office, telvetix_IUserDept.NewIUserDept(UserDeptType.Dept, 2), 1)
+            Punch(101, 0, 8, ts_directions.Entrance) : Punch(101, 0, 12, ts_directions.Exit)
+            Punch(101, 0, 13, ts_directions.Entrance) : Punch(101, 0, 16 + 52 / 60, ts_directions.Entrance)
+            Dim Engine = NewEngine()
+            Engine.SequentialFlipEnabled = False
+            Dim Tree = EngineWeek.Tree()
+            Dim Records = Engine.GetCorrectedRecordsDividedByUser(Tree, Tree.Find(Function(d) d.IdDept = 2), Monday, Sunday, RecordDirections.All, RecordExtraInformation.All)(101)
+            Assert.Equal("16:52 out pair", Corrected(Records, 0, 16 + 52 / 60))
+        End Using
+    End Sub
+
     ''' <summary>Minutes taken from two amounts are added to what their bins already hold.</summary>
     <Fact>
     Public Sub RemoveFromFirstValueThenSecond_AddsWhatItTakesToTheBins()
