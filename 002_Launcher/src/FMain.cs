@@ -211,6 +211,8 @@ namespace Launcher
         private int mousey;
         private CancellationTokenSource Cancellation;
         private string launchIniPath;
+        /// <summary>The Windows session the launcher runs in, where the main program of its user runs too.</summary>
+        private readonly int OwnSessionId = Process.GetCurrentProcess().SessionId;
 
         private void FrmMouseUp(object sender, MouseEventArgs e)
         {
@@ -338,7 +340,7 @@ namespace Launcher
 
             Process tuoProcesso = mainProcess?
                 .AsEnumerable()
-                .Where(p => p.SessionId == Process.GetCurrentProcess().SessionId)?
+                .Where(p => p.SessionId == OwnSessionId)?
                 .First();
             while (tuoProcesso?.HasExited == false)
             {
@@ -352,7 +354,7 @@ namespace Launcher
                 if (mainProcess != null && mainProcess.Length != 0)
                     tuoProcesso = mainProcess?
                     .AsEnumerable()
-                    .Where(p => p.SessionId == Process.GetCurrentProcess().SessionId)?
+                    .Where(p => p.SessionId == OwnSessionId)?
                     .First();
             }
             lLog.Text = tsglobal.GLS(Program.LauncherLanguageSection, "Llog_startUpdateCheck");
@@ -365,7 +367,7 @@ namespace Launcher
                 return false;
 
             return mainProcess.AsEnumerable()
-                .Any(p => p.SessionId == Process.GetCurrentProcess().SessionId && !p.HasExited);
+                .Any(p => p.SessionId == OwnSessionId && !p.HasExited);
         }
 
         private void CheckDiskSpace()
